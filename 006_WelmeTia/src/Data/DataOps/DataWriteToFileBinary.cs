@@ -1,0 +1,69 @@
+using System;
+using System.Collections.Concurrent;
+using System.Collections.Generic;
+using System.IO;
+
+namespace WelmeTia.Data.DataOps
+{
+    /// <summary>
+    /// Writes byte arrays to file paths. The buffered path, WriteBufferToFile, throws
+    /// NotSupportedException, and the worker reports it through the error event.
+    /// </summary>
+    public class DataWriteToFileBinary : AbstractDataWriteToFile<WriteItemBinaryToFile, string, byte[]>
+    {
+        protected ConcurrentQueue<WriteItemBinaryToFile> _ConcurrentQueue { get; }
+            = new ConcurrentQueue<WriteItemBinaryToFile>();
+
+        protected override ConcurrentQueue<WriteItemBinaryToFile> Queue
+        {
+            get
+            {
+                return _ConcurrentQueue;
+            }
+        }
+
+        protected override bool WriteToTarget(WriteItemBinaryToFile item)
+        {
+            try
+            {
+                // A null or empty body writes nothing and returns false.
+                if (item.Body != null && item.Body.Length != 0)
+                {
+                    // OpenWrite does not truncate, so a shorter body leaves the old trailing bytes
+                    // of the file in place.
+                    using (FileStream fs = File.OpenWrite(item.URI))
+                    {
+                        fs.Write(item.Body, 0, item.Body.Length);
+                    }
+
+                    return true;
+                }
+            }
+            catch (Exception ex)
+            {
+                RaiseOnErrorEvent(ex, "");
+            }
+            return false;
+        }
+
+        public virtual void Write(byte[] body, string filepath)
+        {
+            base.Write(new WriteItemBinaryToFile(body, filepath));
+        }
+
+        protected override bool WriteToTarget(IEnumerable<WriteItemBinaryToFile> items)
+        {
+            throw new NotSupportedException();
+        }
+
+        public override void CleanAll()
+        {
+            throw new NotSupportedException();
+        }
+
+        public override bool WriteBufferToFile(string uri, List<WriteItemBinaryToFile> items)
+        {
+            throw new NotSupportedException();
+        }
+    }
+}
