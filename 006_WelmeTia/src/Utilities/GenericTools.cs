@@ -35,7 +35,7 @@ namespace WelmeTia.Utilities
         /// Returns the first index at or after startIndex whose item Equals pattern, or -1; null
         /// items are skipped, so a null pattern is never found.
         /// </summary>
-        public static int FindArrayIndex<T>(T[] array, T pattern, int startIndex = 0)
+        public static int FindArrayIndex<T>(this T[] array, T pattern, int startIndex = 0)
         {
             if(array != null)
             {
@@ -137,7 +137,7 @@ namespace WelmeTia.Utilities
         /// Returns a new array of array1 followed by array2, or null if either array is null; two
         /// empty arrays give an empty array.
         /// </summary>
-        public static T[] MergeTwoArrays<T>(T[] array1, T[] array2)
+        public static T[] MergeTwoArrays<T>(this T[] array1, T[] array2)
         {
             if(array1 != null && array2 != null)
             {

@@ -15,7 +15,7 @@ namespace WelmeTia.Utilities
         /// <summary>
         /// 0001 to 9999
         /// </summary>
-        public static bool Validate26002700SerialNumber(string sn)
+        public static bool Validate26002700SerialNumber(this string sn)
         {
             // Exactly four digits; char.IsDigit also accepts non-ASCII Unicode digits, and "0000"
             // passes.
@@ -49,7 +49,7 @@ namespace WelmeTia.Utilities
         /// <summary>
         /// Null or empty input gives an empty string; decoding errors are reported and give null.
         /// </summary>
-        public static string ByteArrayToString(byte[] byteArray)
+        public static string ByteArrayToString(this byte[] byteArray)
         {
             string ret = null;
 
@@ -85,7 +85,7 @@ namespace WelmeTia.Utilities
             return byteArray != null ? BitConverter.ToString(byteArray).Replace("-", separator) : null;
         }
 
-        public static byte StringToAscByte(string str)
+        public static byte StringToAscByte(this string str)
         {
             // Returns the first ASCII byte, or 0 for null or empty; non-ASCII characters encode as
             // '?'.
@@ -97,7 +97,7 @@ namespace WelmeTia.Utilities
             return (str != null && str.Length > 0) ? Encoding.ASCII.GetBytes(str) : null;
         }
 
-        public static byte[] StringToBytes(string str)
+        public static byte[] StringToBytes(this string str)
         {
             return (str != null && str.Length > 0) ? Encoding.Default.GetBytes(str) : null;
         }
