@@ -1,5 +1,4 @@
 using System.Collections.Concurrent;
-using WelmeTia.Common;
 
 namespace WelmeTia.Devices
 {

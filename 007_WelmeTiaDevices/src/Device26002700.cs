@@ -1288,7 +1288,7 @@ namespace WelmeTia.Devices
             // becomes "12.5,3,40".
             response = response.Replace(AutoSamplerSuccessfulResponseOK, "").Replace("(", "").Replace(")", "");
 
-            var arr = response.Split(",", StringSplitOptions.RemoveEmptyEntries);
+            var arr = response.Split(new[] { "," }, StringSplitOptions.RemoveEmptyEntries);
 
             if (arr.Length == 3)
             {
@@ -1325,8 +1325,8 @@ namespace WelmeTia.Devices
             {
                 rawCommunition = new RawCommunition
                 (
-                       e.direction == SerialPort.CommunicationDirection.Rx ?
-                            Types.CommunicationDirection.Rx : Types.CommunicationDirection.Tx, e.body
+                       e.direction == SerialPort.CommunicationDirection.IN ?
+                            Types.CommunicationDirection.IN : Types.CommunicationDirection.OUT, e.body
                 )
             });
         }

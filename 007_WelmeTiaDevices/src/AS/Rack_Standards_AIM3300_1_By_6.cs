@@ -2,8 +2,6 @@ namespace WelmeTia.Devices.AS;
 
 using System;
 using System.ComponentModel; // for enum and enum count
-using WelmeTia.Helpers;
-using WelmeTia.Utilities.Common;
 
 /// <summary>
 /// Standards rack with six ways in one row.

@@ -6,8 +6,6 @@ namespace WelmeTia.Devices.AS;
 
 using System;
 using System.ComponentModel; // for enum and enum count
-using WelmeTia.Helpers;
-using WelmeTia.Utilities.Common;
 
 
 /// <summary>

@@ -1,8 +1,6 @@
 #nullable enable
 using System;
 using System.ComponentModel; // for enum and enum count
-using WelmeTia.Helpers;
-using WelmeTia.Utilities.Common;
 
 
 using WelmeTia.Utilities;

@@ -1,7 +1,6 @@
 global using System;
 global using System.Collections.Generic;
 global using System.Data;
-global using WelmeTia.DB;
 
 namespace WelmeTia.Devices.Data26002700
 {

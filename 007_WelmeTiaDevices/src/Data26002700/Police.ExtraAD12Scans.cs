@@ -1,6 +1,4 @@
-using WelmeTia.DB;
 using WelmeTia.Devices.DataFrame;
-using WelmeTia.Devices.SerialPortCommunication;
 using WelmeTia.Devices.Sequence;
 
 namespace WelmeTia.Devices.Data26002700

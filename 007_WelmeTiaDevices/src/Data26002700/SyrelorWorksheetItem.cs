@@ -4,7 +4,7 @@ using WelmeTia.Devices.AS;
 using WelmeTia.Devices.Data26002700;
 using WelmeTia.Devices.DataFrame;
 using WelmeTia.Devices.Sequence;
-using static WelmeTia.Devices.Data26002700.Types;
+using static WelmeTia.Devices.Types;
 
 namespace WelmeTia.Devices.Data26002700
 {

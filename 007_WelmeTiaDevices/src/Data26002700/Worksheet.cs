@@ -3,8 +3,6 @@ global using DocumentFormat.OpenXml.Spreadsheet;
 
 global using WelmeTia.Devices.Data26002700;
 global using WelmeTia.Devices.DataFrame;
-global using WelmeTia.Devices.Instruments;
-global using WelmeTia.Devices.SerialPortCommunication;
 global using WelmeTia.Devices.Sequence;
 using DocumentFormat.OpenXml.Packaging;
 

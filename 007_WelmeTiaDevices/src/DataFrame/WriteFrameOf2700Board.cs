@@ -4,7 +4,7 @@ namespace WelmeTia.Devices.DataFrame
     using System.IO.Ports;
     using WelmeTia.Devices;
     using WelmeTia.Devices.DataFrame;
-    using WelmeTia.Devices.Types;
+    using static WelmeTia.Devices.Types;
     using WelmeTia.Utilities;
 
     /// <summary>

@@ -2,7 +2,7 @@ namespace WelmeTia.Devices.Sequence
 {
     public class Command : IEquatable<Command>, IComparable<Command>, ICloneable
     {
-        public int SequenceCommandType { get; set; } = (int)Types.Sequence2600CommandType.SystemValve1;
+        public int SequenceCommandType { get; set; } = (int)Types.Sequence2600CommandType.HeaterA;
         public string CommandETFValue { get; set; } = "1";
         public double CommandStartTime { get; set; } = 0;
         public double CommandRestartTime { get; set; } = -1;
@@ -256,7 +256,7 @@ namespace WelmeTia.Devices.Sequence
             if (instrumentType == Types.InstrumentTypeOf26002700.Instrument2600)
             {
                 return CommandFactory.Create(instrumentType,
-                                             (int)Types.Sequence2600CommandType.AD12,
+                                             (int)Types.Sequence2600CommandType.AD12Scan,
                                              commandETFValue,
                                              commandNote,
                                              commandStartTime,
@@ -265,7 +265,7 @@ namespace WelmeTia.Devices.Sequence
             else
             {
                 return CommandFactory.Create(instrumentType,
-                                             (int)Types.Sequence2700CommandType.AD12,
+                                             (int)Types.Sequence2700CommandType.ProcessValueScan,
                                              commandETFValue,
                                              commandNote,
                                              commandStartTime,
@@ -402,7 +402,7 @@ namespace WelmeTia.Devices.Sequence
             string? currentCommandDescription;
             // This check uses the 2700 code for every instrument, so a 2600 command whose type has
             // the same number also takes this branch.
-            if (cmdType == (int)Types.Sequence2700CommandType.AutosampleWashing)
+            if (cmdType == (int)Types.Sequence2700CommandType.AutoSamplerMove)
             {
                 currentCommandDescription = $"{GetFriendlyName(instruType, cmdType)} {Types.AutosampleMoveBehaviorStr(moveBehavior)} {" - ("}";
             }
@@ -424,31 +424,31 @@ namespace WelmeTia.Devices.Sequence
                 case Types.InstrumentTypeOf26002700.Instrument2600:
                     switch (cmdType)
                     {
-                        case (int)Types.Sequence2600CommandType.AD12:
+                        case (int)Types.Sequence2600CommandType.AD12Scan:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2600CommandType.Delay:
+                        case (int)Types.Sequence2600CommandType.AD24Start:
                             currentCommandDescription += "from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2600CommandType.EndOfSystem:
+                        case (int)Types.Sequence2600CommandType.Done:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2600CommandType.BeginFlag:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2600CommandType.DP1:
-                        case (int)Types.Sequence2600CommandType.DP2:
-                        case (int)Types.Sequence2600CommandType.DP3:
-                        case (int)Types.Sequence2600CommandType.DP4:
-                        case (int)Types.Sequence2600CommandType.DP5:
-                        case (int)Types.Sequence2600CommandType.DP6:
-                        case (int)Types.Sequence2600CommandType.DP7:
-                        case (int)Types.Sequence2600CommandType.DP8:
+                        case (int)Types.Sequence2600CommandType.FanA:
+                        case (int)Types.Sequence2600CommandType.FanB:
+                        case (int)Types.Sequence2600CommandType.V1Vent:
+                        case (int)Types.Sequence2600CommandType.V2LoadA:
+                        case (int)Types.Sequence2600CommandType.V3Gas:
+                        case (int)Types.Sequence2600CommandType.V4WashPmp:
+                        case (int)Types.Sequence2600CommandType.Opt1Aux:
+                        case (int)Types.Sequence2600CommandType.Opt2Beep:
                             friendlyValueOutput = "ON";
                             currentCommandDescription += friendlyValueOutput + " from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2600CommandType.SystemValve1:
-                        case (int)Types.Sequence2600CommandType.SystemValve2:
+                        case (int)Types.Sequence2600CommandType.HeaterA:
+                        case (int)Types.Sequence2600CommandType.HeaterB:
                             // Values of 0 or less, after rounding, are shown unscaled. A positive
                             // value is scaled from 254 to percent, so 127 shows as 50.0%.
                             if (Convert.ToInt32(Math.Floor(Convert.ToDouble(temp + 0.5))) > 0)
@@ -459,7 +459,7 @@ namespace WelmeTia.Devices.Sequence
                             valueUnitOutput = "%";
                             currentCommandDescription += "at " + friendlyValueOutput + valueUnitOutput + " from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2600CommandType.MFC500:
+                        case (int)Types.Sequence2600CommandType.MFC:
                             if (Convert.ToInt32(Math.Floor(Convert.ToDouble(temp + 0.5))) > 0)
                             {
                                 temp = DeviceTools.ETF_MFC_Value_To_FriendlyValue(temp);
@@ -468,7 +468,7 @@ namespace WelmeTia.Devices.Sequence
                             valueUnitOutput = "ml/min";
                             currentCommandDescription += "at " + friendlyValueOutput + " " + valueUnitOutput + " from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2600CommandType.MFC1:
+                        case (int)Types.Sequence2600CommandType.Pump:
                             if (Convert.ToInt32(Math.Floor(Convert.ToDouble(temp + 0.5))) > 0)
                             {
                                 // The full scale is 4095 here, so 2048 shows as 50.0%.
@@ -478,13 +478,13 @@ namespace WelmeTia.Devices.Sequence
                             valueUnitOutput = "%";
                             currentCommandDescription += "at " + friendlyValueOutput + valueUnitOutput + " from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2600CommandType.BaselineMeasurement:
+                        case (int)Types.Sequence2600CommandType.AS_Down:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2600CommandType.BackFlush:
-                        case (int)Types.Sequence2600CommandType.Inject:
-                        case (int)Types.Sequence2600CommandType.Load:
-                        case (int)Types.Sequence2600CommandType.Flush:
+                        case (int)Types.Sequence2600CommandType.AS_UP:
+                        case (int)Types.Sequence2600CommandType.AS_Move:
+                        case (int)Types.Sequence2600CommandType.AS_Reset:
+                        case (int)Types.Sequence2600CommandType.AD24Stop:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2600CommandType.ScreenStringOut:
@@ -496,31 +496,31 @@ namespace WelmeTia.Devices.Sequence
                 case Types.InstrumentTypeOf26002700.Instrument2700:
                     switch (cmdType)
                     {
-                        case (int)Types.Sequence2700CommandType.DelayNSecs:
+                        case (int)Types.Sequence2700CommandType.AD24Start:
                             currentCommandDescription += "from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2700CommandType.EndRun:
+                        case (int)Types.Sequence2700CommandType.Done:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2700CommandType.BaselineMeasurement:
+                        case (int)Types.Sequence2700CommandType.AutoSamplerDown:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2700CommandType.AutosampleWashing:
+                        case (int)Types.Sequence2700CommandType.AutoSamplerMove:
                             // Replaces the whole prefix according to the rounded value. A value
                             // that matches no move behavior keeps the prefix built from the
                             // moveBehavior argument.
                             switch (Convert.ToInt32(Math.Floor(Convert.ToDouble(temp + 0.5))))
                             {
-                                case (int)Types.AutosampleMoveBehavior.MoveToWashStation:
+                                case 0:
                                     currentCommandDescription = GetFriendlyName(instruType, cmdType) + " Wash Station - (";
                                     break;
-                                case (int)Types.AutosampleMoveBehavior.MoveToRinse:
+                                case -1:
                                     currentCommandDescription = GetFriendlyName(instruType, cmdType) + " Rinse - (";
                                     break;
-                                case (int)Types.AutosampleMoveBehavior.ToSample:
+                                case -2:
                                     currentCommandDescription = GetFriendlyName(instruType, cmdType) + " Sample - (";
                                     break;
-                                case (int)Types.AutosampleMoveBehavior.ToNextSampleS:
+                                case -3:
                                     currentCommandDescription = GetFriendlyName(instruType, cmdType) + " Next Sample - (";
                                     break;
 
@@ -531,10 +531,10 @@ namespace WelmeTia.Devices.Sequence
                             friendlyValueOutput = cmdETFValue;
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2700CommandType.SwitchSampleValve:
+                        case (int)Types.Sequence2700CommandType.ValveStateScan:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2700CommandType.Get_Oven_Temperature:
+                        case (int)Types.Sequence2700CommandType.AutoSamplerWashPump:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.DDECapture:
@@ -543,50 +543,50 @@ namespace WelmeTia.Devices.Sequence
                         case (int)Types.Sequence2700CommandType.BeginFlag:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2700CommandType.AD12:
+                        case (int)Types.Sequence2700CommandType.ProcessValueScan:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2700CommandType.Start_Run:
+                        case (int)Types.Sequence2700CommandType.StatusBits:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2700CommandType.Detector_Get_Value:
+                        case (int)Types.Sequence2700CommandType.SyringePump:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2700CommandType.ScreenCapture:
+                        case (int)Types.Sequence2700CommandType.AutoSamplerUp:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2700CommandType.Remote_Start:
+                        case (int)Types.Sequence2700CommandType.SystemReset:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2700CommandType.OvenTemperatureSetting:
-                        case (int)Types.Sequence2700CommandType.BlockTemperature:
-                        case (int)Types.Sequence2700CommandType.SourceTemperature:
-                        case (int)Types.Sequence2700CommandType.LineTemperature:
+                        case (int)Types.Sequence2700CommandType.TrapOvenTemp:
+                        case (int)Types.Sequence2700CommandType.GCOvenTemp:
+                        case (int)Types.Sequence2700CommandType.PyroTemp:
+                        case (int)Types.Sequence2700CommandType.HotPlateHeater:
                             friendlyValueOutput = temp.ToString("F1");
                             valueUnitOutput = "°C";
                             currentCommandDescription += "at " + friendlyValueOutput + valueUnitOutput + " from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2700CommandType.SwitchDAC:
-                        case (int)Types.Sequence2700CommandType.DCLevel:
-                        case (int)Types.Sequence2700CommandType.ReductionGasLevel:
-                        case (int)Types.Sequence2700CommandType.OldReductionGasLevel:
-                        case (int)Types.Sequence2700CommandType.OxidizerLevel:
-                        case (int)Types.Sequence2700CommandType.PulseVolatge:
-                        case (int)Types.Sequence2700CommandType.DisableTC:
-                        case (int)Types.Sequence2700CommandType.Collector_Heater_ON:
-                        case (int)Types.Sequence2700CommandType.Disable_CollectorPump:
-                        case (int)Types.Sequence2700CommandType.Disable_SCALE_Heater:
-                        case (int)Types.Sequence2700CommandType.DispCmd:
-                        case (int)Types.Sequence2700CommandType.Enable_Valve1:
-                        case (int)Types.Sequence2700CommandType.Enable_Valve2:
-                        case (int)Types.Sequence2700CommandType.Disable_Valve1:
-                        case (int)Types.Sequence2700CommandType.Disable_Valve2:
-                        case (int)Types.Sequence2700CommandType.DPLevel:
-                        case (int)Types.Sequence2700CommandType.Collector_Adjust:
+                        case (int)Types.Sequence2700CommandType.V01:
+                        case (int)Types.Sequence2700CommandType.V02:
+                        case (int)Types.Sequence2700CommandType.V03:
+                        case (int)Types.Sequence2700CommandType.V04:
+                        case (int)Types.Sequence2700CommandType.V05:
+                        case (int)Types.Sequence2700CommandType.V06:
+                        case (int)Types.Sequence2700CommandType.V07:
+                        case (int)Types.Sequence2700CommandType.V08:
+                        case (int)Types.Sequence2700CommandType.V09:
+                        case (int)Types.Sequence2700CommandType.V10:
+                        case (int)Types.Sequence2700CommandType.V11:
+                        case (int)Types.Sequence2700CommandType.UserOut0:
+                        case (int)Types.Sequence2700CommandType.UserOut1:
+                        case (int)Types.Sequence2700CommandType.UserOut2:
+                        case (int)Types.Sequence2700CommandType.UserOut3:
+                        case (int)Types.Sequence2700CommandType.UserOut4:
+                        case (int)Types.Sequence2700CommandType.UserOut5:
                             friendlyValueOutput = "ON";
                             currentCommandDescription += friendlyValueOutput + " from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
                             break;
-                        case (int)Types.Sequence2700CommandType.Set_FlwAir:
+                        case (int)Types.Sequence2700CommandType.AD24Stop:
                             currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
                             break;
                     }
@@ -605,8 +605,8 @@ namespace WelmeTia.Devices.Sequence
         {
             string? answerString = null;
             // 真正的序列命令
-            if (index >= Types.Sequence2600CommandType.SystemValve1
-                && index <= Types.Sequence2600CommandType.AD12)
+            if (index >= Types.Sequence2600CommandType.HeaterA
+                && index <= Types.Sequence2600CommandType.AD12Scan)
             {
                 answerString = Definitions.Sequence2600CommandNames[Convert.ToInt32(index) - 1];
             }
@@ -664,32 +664,32 @@ namespace WelmeTia.Devices.Sequence
         {
             string? answerString = null;
             // 真正的序列命令
-            if (index >= Types.Sequence2700CommandType.OvenTemperatureSetting
-                && index <= Types.Sequence2700CommandType.DispCmd)
+            if (index >= Types.Sequence2700CommandType.TrapOvenTemp
+                && index <= Types.Sequence2700CommandType.V11)
             {
                 answerString = Definitions.Sequence2700CommandNames[Convert.ToInt32(index) - 1];
             }
             // 辅助用的命令1
-            else if (index >= Types.Sequence2700CommandType.Detector_Get_Value
-                    && index <= Types.Sequence2700CommandType.AutosampleWashing)
+            else if (index >= Types.Sequence2700CommandType.SyringePump
+                    && index <= Types.Sequence2700CommandType.AutoSamplerMove)
             {
                 answerString = Definitions.Sequence2700CommandNames[Convert.ToInt32(index) - 3];
             }
             // 辅助用的命令2
-            else if (index >= Types.Sequence2700CommandType.BaselineMeasurement
-                    && index <= Types.Sequence2700CommandType.Get_Oven_Temperature)
+            else if (index >= Types.Sequence2700CommandType.AutoSamplerDown
+                    && index <= Types.Sequence2700CommandType.AutoSamplerWashPump)
             {
                 answerString = Definitions.Sequence2700CommandNames[Convert.ToInt32(index) - 4];
             }
             // 辅助用的命令3
-            else if (index >= Types.Sequence2700CommandType.Remote_Start
-                    && index <= Types.Sequence2700CommandType.Start_Run)
+            else if (index >= Types.Sequence2700CommandType.SystemReset
+                    && index <= Types.Sequence2700CommandType.StatusBits)
             {
                 answerString = Definitions.Sequence2700CommandNames[Convert.ToInt32(index) - 8];
             }
             // 辅助用的命令4
-            else if (index >= Types.Sequence2700CommandType.Enable_Valve1
-                    && index <= Types.Sequence2700CommandType.Collector_Adjust)
+            else if (index >= Types.Sequence2700CommandType.UserOut0
+                    && index <= Types.Sequence2700CommandType.UserOut5)
             {
                 answerString = Definitions.Sequence2700CommandNames[Convert.ToInt32(index) - 12];
             }

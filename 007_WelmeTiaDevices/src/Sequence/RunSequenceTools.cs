@@ -1,4 +1,3 @@
-using WelmeTia.Configuration;
 using WelmeTia.Utilities;
 
 namespace WelmeTia.Devices.Sequence
