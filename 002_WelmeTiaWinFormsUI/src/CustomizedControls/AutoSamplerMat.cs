@@ -1252,8 +1252,8 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
         {
             // Sample rack positions are spaced by the size of a single-slot OEM rack, so a rack
             // spanning N slots lands where N single racks would begin and fills those N slots.
-            return GetSampleRackSize(Rack.Create(
-                Rack.AutoSamplerRackType.OEM));
+            return GetSampleRackSize(RackFactory.Create(
+                Rack.AutoSamplerRackType.Original_3_By_7));
         }
 
         /// <summary>

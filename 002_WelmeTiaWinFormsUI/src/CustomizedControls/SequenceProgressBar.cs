@@ -260,7 +260,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                 ProgressBars.CurrentCounter = currentCounting;
                 DrawProgressBars();
                 // Both numbers use the application culture so they match the time-mark labels.
-                AddTitleSafe(ProgressBars.CurrentSequenceName + "  -  Running - " + currentCounting.ToString(StringTools.CurrentAppCultureInfo) + "/" + totalTime.ToString(StringTools.CurrentAppCultureInfo));
+                AddTitleSafe(ProgressBars.CurrentSequenceName + "  -  Running - " + currentCounting.ToString(StringTools.CurrentAppCulturInfo) + "/" + totalTime.ToString(StringTools.CurrentAppCulturInfo));
             }
             else
             {
@@ -554,14 +554,14 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                     // This is the mark's x in pixels, rounded to the nearest whole pixel.
                     linePointX = (int)Math.Floor((startX + (senconds * scale))+0.5);
                     _graphics.DrawLine(pen3, linePointX, startY, linePointX, (startY + height));
-                    SizeF sizeOfTextWidth = _graphics.MeasureString(senconds.ToString(StringTools.CurrentAppCultureInfo), font);
+                    SizeF sizeOfTextWidth = _graphics.MeasureString(senconds.ToString(StringTools.CurrentAppCulturInfo), font);
                     // Half the label width, so the number is centred on its mark line.
                     TX = (int)Math.Floor ((double)sizeOfTextWidth.Width/2 + 0.5);
                     // The label's top is its text height minus 10, which places the number inside
                     // the 25 px top band above the bars.
                     TYMinus = 0 - distanceBetweenTwoBars + (int)Math.Floor(sizeOfTextWidth.Height);
                     SolidBrush forwardBrush = new SolidBrush(TimeMarkerColor);
-                    _graphics.DrawString(senconds.ToString(StringTools.CurrentAppCultureInfo), font, forwardBrush, linePointX - TX, TYMinus);
+                    _graphics.DrawString(senconds.ToString(StringTools.CurrentAppCulturInfo), font, forwardBrush, linePointX - TX, TYMinus);
                     forwardBrush.Dispose();
                 }
                 //画当前进度的时间点这条虚线

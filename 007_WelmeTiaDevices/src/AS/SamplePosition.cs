@@ -21,6 +21,22 @@ public class SamplePosition : IComparable<SamplePosition>
     }
 
     /// <summary>
+    /// The position name "rack-sample", e.g. "1-3"; GetSamplePositionByPositionName reads it back.
+    /// </summary>
+    public override string ToString() => $"{RackIndex}-{SampleIndex}";
+
+    /// <summary>
+    /// Null when the name is not two indexes of 0 or more in the form ToString writes.
+    /// </summary>
+    public static SamplePosition? GetSamplePositionByPositionName(string name)
+    {
+        var parts = name?.Split('-');
+        if (parts?.Length == 2 && int.TryParse(parts[0], out var rack) && int.TryParse(parts[1], out var sample) && rack >= 0 && sample >= 0)
+            return new SamplePosition(rack, sample);
+        return null;
+    }
+
+    /// <summary>
     /// Orders by rack first, then by sample; a null other sorts before this one.
     /// </summary>
     public int CompareTo(SamplePosition? other)
