@@ -532,11 +532,11 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                     // 1.1 Standard
                     for (int i = 0; i < CurrentMat.StandardRacks.Count; i++)
                     {
-                        // Standard and sample racks use the 1-based list position as their rack
-                        // index, so index 0 stays with the wash station.
+                        // Standard racks share rack index 0 with the wash station (their sample
+                        // indexes start at 1), as SetSelectedStatus and the autosampler read them.
                         AutoSamplerRack standardRackControl = CreateARack(
                             CurrentMat.StandardRacks[i].RackType,
-                            i+1,
+                            i,
                             GetStandardRackSize(),
                             GetStandardRackPosition(i),
                             AllowMultiSelect);
@@ -596,6 +596,8 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
             rack.Size = size;
             rack.Location = location;
             rack.AllowMultiSelect = allowMultiSelect;
+            foreach (AutoSamplerRack.PropertyType type in Enum.GetValues(typeof(AutoSamplerRack.PropertyType)))
+                ChangeProperties(type, rack);
 
             return rack;
         }
@@ -1101,8 +1103,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
 
 
         /// <summary>
-        /// Only racks that exist now get the value; racks created later keep their own defaults,
-        /// since CreateARack does not apply these properties.
+        /// Racks that exist now get the value; CreateARack gives it to racks created later.
         /// </summary>
         protected void ChangeProperties(AutoSamplerRack.PropertyType type)
         {
