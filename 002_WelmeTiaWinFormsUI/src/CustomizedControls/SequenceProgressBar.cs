@@ -461,19 +461,22 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
             {
                 var leftPointX = (ProgressBars[i].StartPoint - ProgressBars.StartPoint) * scale;
                 var rightPoint = (ProgressBars[i].EndPoint - ProgressBars.StartPoint) * scale;
+                // A bar given its own colour draws its pending part in it.
+                using var barPen = ProgressBars[i].Color.IsEmpty ? null : new Pen(ProgressBars[i].Color, 5);
+                var pendingPen = barPen ?? pen2;
                 // A bar starting at or after the current point is drawn entirely in the pending
                 // colour. A bar the point falls inside is split at the point. Anything else is
                 // drawn entirely in the done colour.
                 if (leftPointX >= currentPointX)
                 {
-                    _graphics.DrawLine(pen2, startX + (int)leftPointX, (startY + barHeight) + (i * (heightOfEveryBar + distanceBetweenTwoBars)), startX + (int)rightPoint, (startY + barHeight) + (i * (heightOfEveryBar + distanceBetweenTwoBars)));
+                    _graphics.DrawLine(pendingPen, startX + (int)leftPointX, (startY + barHeight) + (i * (heightOfEveryBar + distanceBetweenTwoBars)), startX + (int)rightPoint, (startY + barHeight) + (i * (heightOfEveryBar + distanceBetweenTwoBars)));
                 }
                 else if ((leftPointX < currentPointX) && (currentPointX < rightPoint))
                 {
                     //画一段黄色
                     _graphics.DrawLine(pen, startX + (int)leftPointX, (startY + barHeight) + (i * (heightOfEveryBar + distanceBetweenTwoBars)), startX + (int)currentPointX, (startY + barHeight) + (i * (heightOfEveryBar + distanceBetweenTwoBars)));
                     //画一段蓝色
-                    _graphics.DrawLine(pen2, startX + (int)currentPointX, (startY + barHeight) + (i * (heightOfEveryBar + distanceBetweenTwoBars)), startX + (int)rightPoint, (startY + barHeight) + (i * (heightOfEveryBar + distanceBetweenTwoBars)));
+                    _graphics.DrawLine(pendingPen, startX + (int)currentPointX, (startY + barHeight) + (i * (heightOfEveryBar + distanceBetweenTwoBars)), startX + (int)rightPoint, (startY + barHeight) + (i * (heightOfEveryBar + distanceBetweenTwoBars)));
                 }
                 else
                 {
