@@ -1,6 +1,5 @@
 using System;
 using WelmeTia.Data.DataProcess;
-using WelmeTia.Data.SingletonData;
 using WelmeTia.Utilities;
 
 namespace WelmeTia.MSChart

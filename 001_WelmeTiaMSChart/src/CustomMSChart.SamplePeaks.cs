@@ -1,7 +1,6 @@
 using System;
 using System.Windows.Forms.DataVisualization.Charting;
 using WelmeTia.Data.DataProcess;
-using WelmeTia.Data.SingletonData;
 using WelmeTia.Utilities;
 
 namespace WelmeTia.MSChart

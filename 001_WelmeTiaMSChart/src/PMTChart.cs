@@ -58,7 +58,7 @@ namespace WelmeTia.MSChart
         private readonly Dictionary<string, bool> _curveEnableStatus = new Dictionary<string, bool>();
 
         [DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)]
-        public EnumChartPageSize ChartPageSize { get; set; } = EnumChartPageSize.S1200;
+        public ChartPageSizeEnum ChartPageSize { get; set; } = ChartPageSizeEnum.TwoMinutes;
 
         public ToolTip ChartToolTip { get; } = new ToolTip();
 
@@ -172,7 +172,7 @@ namespace WelmeTia.MSChart
 
         public DataPoints ReadingCurvePoints => Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]];
 
-        public DataPoints MACurvePoints => Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings_MA]];
+        public DataPoints MACurvePoints => Curves[ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage]];
 
         public int CurrentPageNumber => hScrollBarChartX.Value;
 
@@ -183,11 +183,11 @@ namespace WelmeTia.MSChart
             set
             {
                 _isAutoBalanced = value;
-                EnableACurve(ChartCurveLegendNameList[(int)ChartCurveType.ReadingsBalanced], value);
+                EnableACurve(ChartCurveLegendNameList[(int)ChartCurveType.Balanced], value);
                 ProcessBalancedReadings(value);
 
                 var readingsSerie = chart1.Series.FindByName(ChartCurveLegendNameList[(int)ChartCurveType.Readings]);
-                var balancedSerie = chart1.Series.FindByName(ChartCurveLegendNameList[(int)ChartCurveType.ReadingsBalanced]);
+                var balancedSerie = chart1.Series.FindByName(ChartCurveLegendNameList[(int)ChartCurveType.Balanced]);
                 if (balancedSerie != null && readingsSerie != null &&
                     readingsSerie.Points.Count > 0 && balancedSerie.Points.Count < 1)
                 {
@@ -204,15 +204,15 @@ namespace WelmeTia.MSChart
 
         public event YAxisScaleChangedEventHandlerDelegate OnYAxisScaleChanged;
 
-        public delegate void CalculatedResultsChangedEventHandlerDelegate(object sender, PMTCalculateResultsOf26002700 result);
+        public delegate void CalculatedResultsChangedEventHandlerDelegate(object sender, CalcuResultsOf26002700 result);
 
         public event CalculatedResultsChangedEventHandlerDelegate OnCalculatedResultsChanged;
 
-        private PMTCalculateResultsOf26002700 CalculationResult { get; set; }
+        private CalcuResultsOf26002700 CalculationResult { get; set; }
 
-        private PMTCalculateResultsOf26002700 CalculationResultOfMA { get; set; }
+        private CalcuResultsOf26002700 CalculationResultOfMA { get; set; }
 
-        private PMTCalculateResultsOf26002700 CalculationResultOfBalanced { get; set; }
+        private CalcuResultsOf26002700 CalculationResultOfBalanced { get; set; }
 
         public event EventHandler<CursorPointsChangedEventArgs> CursorPointsChanged;
         public event EventHandler<CustomizedPeakChangedEventArgs> CustomizedPeakChanged;
@@ -708,7 +708,7 @@ namespace WelmeTia.MSChart
         {
             return AddXY(chartStartTime,
                 ChartCurveLegendNameList[(int)ChartCurveType.Readings], XValue, YValue,
-                 ChartCurveLegendNameList[(int)ChartCurveType.Readings_MA], pointsOfMA, ref chartYMax, ref chartYMin);
+                 ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage], pointsOfMA, ref chartYMax, ref chartYMin);
         }
 
         public bool AddXY(DateTime chartStartTime,
@@ -862,13 +862,14 @@ namespace WelmeTia.MSChart
                                         ? miniatureChartPageSize
                                         : readingsPoints.MiniatureDataPointsList[ActualMiniatureLevelIndex].Count;
 
-                                UtilitiesForDataPoints.GetMaxAndMin(readingsPoints.MiniatureDataPointsList[ActualMiniatureLevelIndex]
+                                if (UtilitiesForDataPoints.GetMaxAndMin(readingsPoints.MiniatureDataPointsList[ActualMiniatureLevelIndex]
                                     , brknPtr
                                     , brknLength
-                                    , ref CurrentPageMinValue
-                                    , ref CurrentPageMaxValue
-                                    , ref changed
-                                    , ref temIndex);
+                                    , out var pageMin
+                                    , out var pageMax
+                                    , out changed
+                                    , out temIndex))
+                                    (CurrentPageMinValue, CurrentPageMaxValue) = (pageMin, pageMax);
                             }
                             else
                             {
@@ -1082,7 +1083,7 @@ namespace WelmeTia.MSChart
 
         #region Curve analysis
 
-        public PMTCalculateResultsOf26002700 CalcResults
+        public CalcuResultsOf26002700 CalcResults
         {
             get
             {
@@ -1095,22 +1096,22 @@ namespace WelmeTia.MSChart
             }
         }
 
-        public PMTCalculateResultsOf26002700 CalcResultsOfMA
+        public CalcuResultsOf26002700 CalcResultsOfMA
         {
             get
             {
                 if (CalculationResultOfMA == null)
-                    CurveAnalysis(out _, ChartCurveType.Readings_MA);
+                    CurveAnalysis(out _, ChartCurveType.MovingAverage);
                 return CalculationResultOfMA?.Clone();
             }
         }
 
-        public PMTCalculateResultsOf26002700 CalcResultsOfBalanced
+        public CalcuResultsOf26002700 CalcResultsOfBalanced
         {
             get
             {
                 if (CalculationResultOfBalanced == null)
-                    CurveAnalysis(out _, ChartCurveType.ReadingsBalanced);
+                    CurveAnalysis(out _, ChartCurveType.Balanced);
                 return CalculationResultOfBalanced?.Clone();
             }
         }
@@ -1141,11 +1142,11 @@ namespace WelmeTia.MSChart
 
                 switch (curveType)
                 {
-                    case ChartCurveType.Readings_MA:
-                        data = Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings_MA]];
+                    case ChartCurveType.MovingAverage:
+                        data = Curves[ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage]];
                         break;
-                    case ChartCurveType.ReadingsBalanced:
-                        data = Curves[ChartCurveLegendNameList[(int)ChartCurveType.ReadingsBalanced]];
+                    case ChartCurveType.Balanced:
+                        data = Curves[ChartCurveLegendNameList[(int)ChartCurveType.Balanced]];
                         break;
                     case ChartCurveType.Readings:
                         data = Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]];
@@ -1389,10 +1390,10 @@ namespace WelmeTia.MSChart
             // overwrites all of its fields, so arguments left out become NaN.
             switch (curveType)
             {
-                case ChartCurveType.ReadingsBalanced:
+                case ChartCurveType.Balanced:
 
                     if (CalculationResultOfBalanced == null)
-                        CalculationResultOfBalanced = new PMTCalculateResultsOf26002700();
+                        CalculationResultOfBalanced = new CalcuResultsOf26002700();
 
                     CalculationResultOfBalanced._FWHM = FWHM;
                     CalculationResultOfBalanced._PeakHeight = PeakHeight;
@@ -1406,10 +1407,10 @@ namespace WelmeTia.MSChart
                     CalculationResultOfBalanced._BaselineNoise = baseline;
                     break;
 
-                case ChartCurveType.Readings_MA:
+                case ChartCurveType.MovingAverage:
 
                     if (CalculationResultOfMA == null)
-                        CalculationResultOfMA = new PMTCalculateResultsOf26002700();
+                        CalculationResultOfMA = new CalcuResultsOf26002700();
 
                     CalculationResultOfMA._FWHM = FWHM;
                     CalculationResultOfMA._PeakHeight = PeakHeight;
@@ -1425,7 +1426,7 @@ namespace WelmeTia.MSChart
                 case ChartCurveType.Readings:
 
                     if (CalculationResult == null)
-                        CalculationResult = new PMTCalculateResultsOf26002700();
+                        CalculationResult = new CalcuResultsOf26002700();
 
                     CalculationResult._FWHM = FWHM;
                     CalculationResult._PeakHeight = PeakHeight;
@@ -1453,7 +1454,7 @@ namespace WelmeTia.MSChart
 
             try
             {
-                UtilitiesForDataPoints.StandardDeviationAndMaxMin(Curves[ChartCurveLegendNameList[(int)ChartCurveType.ReadingsBalanced]],
+                UtilitiesForDataPoints.StandardDeviationAndMaxMin(Curves[ChartCurveLegendNameList[(int)ChartCurveType.Balanced]],
                     out double minValue, out double maxValue, out double standardDeviation, false, out IList<double> _, out IList<double> _);
                 SetBalancedCalcResults(minValue, maxValue, standardDeviation);
             }
@@ -1470,7 +1471,7 @@ namespace WelmeTia.MSChart
             // Balanced statistics are stored on the Readings result, not on
             // CalculationResultOfBalanced.
             if (CalculationResult == null)
-                CalculationResult = new PMTCalculateResultsOf26002700();
+                CalculationResult = new CalcuResultsOf26002700();
 
             //Calc balanced SD & Min & Max
             CalculationResult._BalancedTotalMin = balancedMin;
@@ -1506,7 +1507,7 @@ namespace WelmeTia.MSChart
 
             // An existing balanced curve is reused as is. It is rebuilt only after the curves have
             // been cleared, for example by CleanDataPointsAndCharts.
-            Curves.TryGetValue(ChartCurveLegendNameList[(int)ChartCurveType.ReadingsBalanced], out DataPoints balancedReadings);
+            Curves.TryGetValue(ChartCurveLegendNameList[(int)ChartCurveType.Balanced], out DataPoints balancedReadings);
             if (balancedReadings != null)
             {
                 return true;
@@ -1516,15 +1517,15 @@ namespace WelmeTia.MSChart
             // The balanced curve is computed from the readings with a window of 50.
             if (originalReadings != null &&
                 BalanceReadingsFilter.CalcBalanceReadings(
-                    originalReadings, ref balancedReadings,
+                    originalReadings, out balancedReadings,
                     50,
-                    ChartCurveType.ReadingsBalanced))
+                    ChartCurveType.Balanced))
             {
                 try
                 {
                     // Add throws if the key already exists. That is caught and reported, and the
                     // balanced statistics are still refreshed.
-                    Curves.Add(ChartCurveLegendNameList[(int)ChartCurveType.ReadingsBalanced], balancedReadings);
+                    Curves.Add(ChartCurveLegendNameList[(int)ChartCurveType.Balanced], balancedReadings);
                 }
                 catch (Exception e)
                 {
@@ -1593,7 +1594,7 @@ namespace WelmeTia.MSChart
         protected void CalcOfflineSimpleMovingAverageThread(int numberOfPoints)
         {
             var readingsPoints = Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]];
-            var maPoints = Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings_MA]];
+            var maPoints = Curves[ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage]];
 
             try
             {
@@ -1743,7 +1744,7 @@ namespace WelmeTia.MSChart
                     // points up to the end, and must not move before the start of its retention
                     // area.
                     if (samplePeak.EndingPosCustomized - newPointIndex >= DetectPeak.DefaultMinimumPointsForDetectingPeak - 1
-                        && newPointIndex >= retentionArea.PeakIndexBegin)
+                        && newPointIndex >= retentionArea.PeakStartIndex)
                     {
                         samplePeak.BeginningPosCustomized = newPointIndex;
 
@@ -1762,7 +1763,7 @@ namespace WelmeTia.MSChart
                     // The new end must leave at least DefaultMinimumPointsForDetectingPeak points
                     // from the start, and must not pass the end of its retention area.
                     if (newPointIndex - samplePeak.BeginningPosCustomized >= DetectPeak.DefaultMinimumPointsForDetectingPeak - 1
-                        && newPointIndex <= retentionArea.PeakIndexEnd)
+                        && newPointIndex <= retentionArea.PeakEndIndex)
                     {
                         #region Baseline changed
 
@@ -1828,8 +1829,8 @@ namespace WelmeTia.MSChart
             {
                 // The range check includes both ends. The first matching area wins when areas
                 // overlap.
-                if (pointIndex >= points.RetentionPeakAreas[i].PeakIndexBegin &&
-                    pointIndex <= points.RetentionPeakAreas[i].PeakIndexEnd)
+                if (pointIndex >= points.RetentionPeakAreas[i].PeakStartIndex &&
+                    pointIndex <= points.RetentionPeakAreas[i].PeakEndIndex)
                 {
                     return points.RetentionPeakAreas[i];
                 }
@@ -2197,7 +2198,7 @@ namespace WelmeTia.MSChart
                             Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].AddXY(chartXValue, newY);
 
                             var maY = CalcLiveSimpleMovingAverage(newY, numberOfPointsForMA, isANewCalc); //Live simple moving average
-                            Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings_MA]].AddXY(chartXValue, maY);
+                            Curves[ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage]].AddXY(chartXValue, maY);
                         }
                         else
                         {
@@ -2226,7 +2227,7 @@ namespace WelmeTia.MSChart
         public bool BrowseAndLoadHistoricalDataToDataPoints(
             out string currentRAWFileName, out string currentRawPathName,
             out DataPoints rawOutput, out DataPoints smoothedOutput,
-            ParametersForSmoothing smoothingParameters = null
+            ParametersSmoothing smoothingParameters = null
             )
         {
             var result = false;
@@ -2256,7 +2257,7 @@ namespace WelmeTia.MSChart
             return result;
         }
 
-        private bool LoadHistoricalDataFromFileToDataPoints(string rawFileName, out DataPoints rawOutput, out DataPoints smoothedOutput, ParametersForSmoothing smoothingParameters = null)
+        private bool LoadHistoricalDataFromFileToDataPoints(string rawFileName, out DataPoints rawOutput, out DataPoints smoothedOutput, ParametersSmoothing smoothingParameters = null)
         {
             var result = false;
 
@@ -2302,7 +2303,7 @@ namespace WelmeTia.MSChart
                                 #region Smoothing filter
                                 // A moving-average window of 1 or less passes the raw value
                                 // through.
-                                if (smoothingParameters?.SmoothingMethod == SmoothingMethod.SimpleMovingAverage)
+                                if (smoothingParameters?.SmoothingMethod == SmoothingMethod.MovingAverage)
                                 {
                                     if (smoothingParameters.NumberOfPointsForMA > 1)
                                     {
@@ -2418,7 +2419,7 @@ namespace WelmeTia.MSChart
                     Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].AddXY(chartXValue, input[i].Y);
 
                     var yMA = CalcLiveSimpleMovingAverage(input[i].Y, numberOfPointsForMA, isANewCalc); //Live simple moving average
-                    Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings_MA]].AddXY(chartXValue, yMA);
+                    Curves[ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage]].AddXY(chartXValue, yMA);
                     isANewCalc = false;
                 }
             }
@@ -2432,7 +2433,7 @@ namespace WelmeTia.MSChart
             out List<string> fileNames,
             out List<DataPoints> rawOutputs,
             out List<DataPoints> smoothOutput,
-            ParametersForSmoothing smoothingParameters = null)
+            ParametersSmoothing smoothingParameters = null)
         {
             fileNames = new List<string>();
             rawOutputs = new List<DataPoints>();
@@ -2508,7 +2509,7 @@ namespace WelmeTia.MSChart
             {
                 // The page size is picked from the total point count, and the first page is then
                 // shown.
-                ChangeChartPageSize(GetTheBestFitPageSizeIndex(ReadingCurvePoints.Count), false);
+                ChangeChartPageSize(GetTheBestFitPageIndex(ReadingCurvePoints.Count), false);
             }
 
             ShowPeakMarkerWhenHover = showPeakMarkerWhenHover;
@@ -2547,7 +2548,7 @@ namespace WelmeTia.MSChart
                             inputItem[i].Y);
 
                         // Here the MA curve receives raw values with no averaging.
-                        Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings_MA]].AddXY(chartXValue,
+                        Curves[ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage]].AddXY(chartXValue,
                             inputItem[i].Y);
                     }
 
@@ -2571,16 +2572,16 @@ namespace WelmeTia.MSChart
                             var theMaxReadingsIndex = inputItem.Count - 1;
 
                             if (retentionAreaPos != null && stripLineOfCurveStyle != null
-                                                         && retentionAreaPos.PeakIndexBegin < theMaxReadingsIndex)
+                                                         && retentionAreaPos.PeakStartIndex < theMaxReadingsIndex)
                             {
-                                var truePeakIndexBegin = countOfPointsIndex + retentionAreaPos.PeakIndexBegin;
+                                var truePeakIndexBegin = countOfPointsIndex + retentionAreaPos.PeakStartIndex;
 
                                 // The width is clamped to what remains of the file. Example: a
                                 // start of 900 in a 1000-point file gives at most 100 points.
-                                var length =  inputItem.Count - retentionAreaPos.PeakIndexBegin;
+                                var length =  inputItem.Count - retentionAreaPos.PeakStartIndex;
                                 // The end is clamped to the file's last index.
-                                var trueEndingPos = retentionAreaPos.PeakIndexEnd > theMaxReadingsIndex ? theMaxReadingsIndex : retentionAreaPos.PeakIndexEnd;
-                                var widthOfPeak = retentionAreaPos.PeakWidth() > length ? length : retentionAreaPos.PeakWidth();
+                                var trueEndingPos = retentionAreaPos.PeakEndIndex > theMaxReadingsIndex ? theMaxReadingsIndex : retentionAreaPos.PeakEndIndex;
+                                var widthOfPeak = retentionAreaPos.PeakWidth > length ? length : retentionAreaPos.PeakWidth;
                                 // The strip offset and width are in seconds from ChartStartTime,
                                 // because the offset type is Seconds.
                                 double interval = truePeakIndexBegin / NumberOfPointsPerSecondFor26002700;
@@ -2588,7 +2589,7 @@ namespace WelmeTia.MSChart
 
                                 var item = new StripLineOfCurve
                                 {
-                                    BeginPosAsDataPointIndex = countOfPointsIndex + retentionAreaPos.PeakIndexBegin,
+                                    BeginPosAsDataPointIndex = countOfPointsIndex + retentionAreaPos.PeakStartIndex,
                                     EndPosAsDataPointIndex = countOfPointsIndex + trueEndingPos,
 
                                     Interval = 1,
@@ -2847,24 +2848,24 @@ namespace WelmeTia.MSChart
                 Curves.Add(ChartCurveLegendNameList[(int)ChartCurveType.Readings], rawPoints);
             }
 
-            if (!Curves.TryGetValue(ChartCurveLegendNameList[(int)ChartCurveType.Readings_MA], out dataPoints))
+            if (!Curves.TryGetValue(ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage], out dataPoints))
             {
                 var filteredPoints = new DataPoints(MiniatureLevelsDefinition)
                 {
-                    Name = ChartCurveLegendNameList[(int)ChartCurveType.Readings_MA],
+                    Name = ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage],
                     Color = TheMovingAverageCurveColor
                 };
-                Curves.Add(ChartCurveLegendNameList[(int)ChartCurveType.Readings_MA], filteredPoints);
+                Curves.Add(ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage], filteredPoints);
             }
 
-            if (!Curves.TryGetValue(ChartCurveLegendNameList[(int)ChartCurveType.BackgroundDetection], out dataPoints))
+            if (!Curves.TryGetValue(ChartCurveLegendNameList[(int)ChartCurveType.Filtered], out dataPoints))
             {
                 var filteredPoints = new DataPoints(MiniatureLevelsDefinition)
                 {
-                    Name = ChartCurveLegendNameList[(int)ChartCurveType.BackgroundDetection],
-                    Color = TheFilteredCurveColor
+                    Name = ChartCurveLegendNameList[(int)ChartCurveType.Filtered],
+                    Color = TheFilterdCurveColor
                 };
-                Curves.Add(ChartCurveLegendNameList[(int)ChartCurveType.BackgroundDetection], filteredPoints);
+                Curves.Add(ChartCurveLegendNameList[(int)ChartCurveType.Filtered], filteredPoints);
             }
             return result;
         }
@@ -2896,8 +2897,8 @@ namespace WelmeTia.MSChart
 
             // The MA series is added before Readings, so Readings is drawn on top. If MA fails,
             // none of the series are added.
-            if (InitACurve(ChartCurveLegendNameList[(int)ChartCurveType.Readings_MA],
-                    TheMovingAverageCurveColor, ChartCurveLegendNameList[(int)ChartCurveType.Readings_MA],
+            if (InitACurve(ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage],
+                    TheMovingAverageCurveColor, ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage],
                     usingFastline, ChartDashStyle.Solid))
             {
                 result = InitACurve(ChartCurveLegendNameList[(int)ChartCurveType.Readings],
@@ -2905,12 +2906,12 @@ namespace WelmeTia.MSChart
                     _customizedReadingsLegend,
                     usingFastline, ChartDashStyle.Solid);
 
-                InitACurve(ChartCurveLegendNameList[(int)ChartCurveType.ReadingsBalanced],
-                    TheBalancedCurveColor, ChartCurveLegendNameList[(int)ChartCurveType.ReadingsBalanced],
+                InitACurve(ChartCurveLegendNameList[(int)ChartCurveType.Balanced],
+                    TheBalancedCurveColor, ChartCurveLegendNameList[(int)ChartCurveType.Balanced],
                     usingFastline);
 
-                InitACurve(ChartCurveLegendNameList[(int)ChartCurveType.BackgroundDetection],
-                    TheFilteredCurveColor, ChartCurveLegendNameList[(int)ChartCurveType.BackgroundDetection],
+                InitACurve(ChartCurveLegendNameList[(int)ChartCurveType.Filtered],
+                    TheFilterdCurveColor, ChartCurveLegendNameList[(int)ChartCurveType.Filtered],
                     usingFastline);
             }
             return result;
@@ -3019,13 +3020,13 @@ namespace WelmeTia.MSChart
                 Curves.TryGetValue(ChartCurveLegendNameList[(int)ChartCurveType.Readings], out var readingsCurve);
                 var theReadingsData = readingsCurve ?? new DataPoints();
 
-                Curves.TryGetValue(ChartCurveLegendNameList[(int)ChartCurveType.Readings_MA], out var maCurve);
+                Curves.TryGetValue(ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage], out var maCurve);
                 var theMaData = maCurve ?? new DataPoints();
 
-                Curves.TryGetValue(ChartCurveLegendNameList[(int)ChartCurveType.BackgroundDetection], out var filterCurve);
+                Curves.TryGetValue(ChartCurveLegendNameList[(int)ChartCurveType.Filtered], out var filterCurve);
                 var theFilteredData = filterCurve ?? new DataPoints();
 
-                Curves.TryGetValue(ChartCurveLegendNameList[(int)ChartCurveType.ReadingsBalanced], out var balancedCurve);
+                Curves.TryGetValue(ChartCurveLegendNameList[(int)ChartCurveType.Balanced], out var balancedCurve);
 
                 if (!isLivingData)
                 {
@@ -3119,58 +3120,59 @@ namespace WelmeTia.MSChart
                         tailOfTheThisPageInReadings = theReadingsData.MiniatureDataPointsList[ActualMiniatureLevelIndex].Count;
                     }
 
-                    iReadings = GenericTools.SubList(theReadingsData.MiniatureDataPointsList[ActualMiniatureLevelIndex],
+                    iReadings = GenericTools.Sublist(theReadingsData.MiniatureDataPointsList[ActualMiniatureLevelIndex],
                         offsetPointOfTheThisPageInReadings, tailOfTheThisPageInReadings);
-                    iMa = GenericTools.SubList(theMaData.MiniatureDataPointsList[ActualMiniatureLevelIndex],
+                    iMa = GenericTools.Sublist(theMaData.MiniatureDataPointsList[ActualMiniatureLevelIndex],
                             offsetPointOfTheThisPageInReadings, tailOfTheThisPageInReadings).Where(item => !double.IsNaN(item.Y));
 
 
                     // The background curve is drawn only when it lines up one-to-one with the
                     // readings.
                     if (theFilteredData.MiniatureDataPointsList[ActualMiniatureLevelIndex].Count == theReadingsData.MiniatureDataPointsList[ActualMiniatureLevelIndex].Count)
-                        iFiltered = GenericTools.SubList(theFilteredData.MiniatureDataPointsList[ActualMiniatureLevelIndex],
+                        iFiltered = GenericTools.Sublist(theFilteredData.MiniatureDataPointsList[ActualMiniatureLevelIndex],
                                 offsetPointOfTheThisPageInReadings, tailOfTheThisPageInReadings);
                     if (balancedCurve != null)
-                        iBalanced = GenericTools.SubList(balancedCurve.MiniatureDataPointsList[ActualMiniatureLevelIndex],
+                        iBalanced = GenericTools.Sublist(balancedCurve.MiniatureDataPointsList[ActualMiniatureLevelIndex],
                                 offsetPointOfTheThisPageInReadings, tailOfTheThisPageInReadings);
 
                     var miniDps = theReadingsData.MiniatureDataPointsList[ActualMiniatureLevelIndex];
-                    if(miniDps != null)
-                        UtilitiesForDataPoints.GetMaxAndMin(miniDps, offsetPointOfTheThisPageInReadings, tailOfTheThisPageInReadings-offsetPointOfTheThisPageInReadings,
-                            ref CurrentPageMinValue,
-                            ref CurrentPageMaxValue,
-                            ref dummyIndex1,
-                            ref dummyIndex2);
+                    if(miniDps != null && UtilitiesForDataPoints.GetMaxAndMin(miniDps, offsetPointOfTheThisPageInReadings, tailOfTheThisPageInReadings-offsetPointOfTheThisPageInReadings,
+                            out var pageMin,
+                            out var pageMax,
+                            out dummyIndex1,
+                            out dummyIndex2))
+                        (CurrentPageMinValue, CurrentPageMaxValue) = (pageMin, pageMax);
                 }
                 else
                 {
-                    iReadings = GenericTools.SubList(theReadingsData.Points, offsetPointOfTheThisPageInReadings, tailOfTheThisPageInReadings);
+                    iReadings = GenericTools.Sublist(theReadingsData.Points, offsetPointOfTheThisPageInReadings, tailOfTheThisPageInReadings);
                     // NaN MA values are filtered out, so the MA series can be shorter than the
                     // readings series.
-                    iMa = GenericTools.SubList(theMaData.Points, offsetPointOfTheThisPageInReadings, tailOfTheThisPageInReadings).Where(item => !double.IsNaN(item.Y));
+                    iMa = GenericTools.Sublist(theMaData.Points, offsetPointOfTheThisPageInReadings, tailOfTheThisPageInReadings).Where(item => !double.IsNaN(item.Y));
                     if (theFilteredData.Count == theReadingsData.Count)
-                        iFiltered = GenericTools.SubList(theFilteredData.Points, offsetPointOfTheThisPageInReadings, tailOfTheThisPageInReadings);
+                        iFiltered = GenericTools.Sublist(theFilteredData.Points, offsetPointOfTheThisPageInReadings, tailOfTheThisPageInReadings);
 
                     if (balancedCurve != null)
-                        iBalanced = GenericTools.SubList(balancedCurve.Points, offsetPointOfTheThisPageInReadings, tailOfTheThisPageInReadings);
-                    UtilitiesForDataPoints.GetMaxAndMin(theReadingsData.Points
+                        iBalanced = GenericTools.Sublist(balancedCurve.Points, offsetPointOfTheThisPageInReadings, tailOfTheThisPageInReadings);
+                    if (UtilitiesForDataPoints.GetMaxAndMin(theReadingsData.Points
                         , offsetPointOfTheThisPageInReadings
                         , tailOfTheThisPageInReadings - offsetPointOfTheThisPageInReadings
-                        , ref CurrentPageMinValue
-                        , ref CurrentPageMaxValue
-                        , ref dummyIndex2
-                        , ref dummyIndex1);
+                        , out var pageMin
+                        , out var pageMax
+                        , out dummyIndex2
+                        , out dummyIndex1))
+                        (CurrentPageMinValue, CurrentPageMaxValue) = (pageMin, pageMax);
                 }                
 
                 MSChartTools.DataBindForChartSerie(chart1, ChartCurveLegendNameList[(int)ChartCurveType.Readings], iReadings);
-                MSChartTools.DataBindForChartSerie(chart1, ChartCurveLegendNameList[(int)ChartCurveType.Readings_MA], iMa);
+                MSChartTools.DataBindForChartSerie(chart1, ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage], iMa);
                 if (iFiltered != null)
                 {
-                    MSChartTools.DataBindForChartSerie(chart1, ChartCurveLegendNameList[(int)ChartCurveType.BackgroundDetection], iFiltered);
+                    MSChartTools.DataBindForChartSerie(chart1, ChartCurveLegendNameList[(int)ChartCurveType.Filtered], iFiltered);
                 }
                 if (iBalanced != null)
                 {
-                    MSChartTools.DataBindForChartSerie(chart1, ChartCurveLegendNameList[(int)ChartCurveType.ReadingsBalanced], iBalanced);
+                    MSChartTools.DataBindForChartSerie(chart1, ChartCurveLegendNameList[(int)ChartCurveType.Balanced], iBalanced);
                 }
 
                 AutoSetChartXScale();
