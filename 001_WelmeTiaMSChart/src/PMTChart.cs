@@ -322,6 +322,7 @@ namespace WelmeTia.MSChart
             chart1.MouseUp += Chart1MouseUp;
             hScrollBarChartX.Scroll += HScrollBarChartX_Scroll;
             chart1.MouseClick += Chart1_MouseClick;
+            chart1.AxisViewChanged += CustomizedMSChartAxisViewChanged;
         }
 
         #region Chart serie group
@@ -366,7 +367,7 @@ namespace WelmeTia.MSChart
 
         private void ChartFor26002700_Load(object sender, EventArgs e)
         {
-            Init(_calcSD, _customizedReadingsLegend);
+            if (Curves.Count == 0) Init(_calcSD, _customizedReadingsLegend);
         }
 
         public void SetChartYScale(double vMin = 0, double vMax = 5, double vInterval = 0.5)
@@ -782,6 +783,7 @@ namespace WelmeTia.MSChart
             ref double chartYMax, ref double chartYMin)
         {
             var result = false;
+            this.ChartStartTime = ChartStartTime;
 
             if (CurveReadingsName != null && Curves.TryGetValue(CurveReadingsName, out var readingsPoints) && readingsPoints != null)
             {
@@ -1196,7 +1198,7 @@ namespace WelmeTia.MSChart
                         }
 
                         if (i < baselinePoints + countOfNaN)
-                            baselineValueFromFront += data[i + countOfNaN].Y;
+                            baselineValueFromFront += data[i].Y;
 
                         // Only the last 10 indices feed the back baseline.
                         if (totalPointCount - i - 1 - baselinePoints < 0)
@@ -1601,7 +1603,9 @@ namespace WelmeTia.MSChart
                 // Fewer readings than the window leaves the existing MA curve untouched.
                 if (readingsPoints.Count >= numberOfPoints)
                 {
-                    maPoints.Clear();
+                    // A fresh curve keeps the overview levels that Clear would drop.
+                    maPoints = new DataPoints(MiniatureLevelsDefinition) { Name = maPoints.Name, Color = maPoints.Color };
+                    Curves[ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage]] = maPoints;
 
                     var isANewCalc = true;
 
@@ -1678,7 +1682,7 @@ namespace WelmeTia.MSChart
             AddPeakEndMarkers(dataPoints, peaks);
         }
 
-        private static void AddPeakEndMarkers(DataPointCollection dataPoints, List<SamplePeak> peaks)
+        private void AddPeakEndMarkers(DataPointCollection dataPoints, List<SamplePeak> peaks)
         {
             // All markers are cleared first, so peaks that were removed leave no markers behind.
             foreach (var p in dataPoints)
@@ -1691,12 +1695,12 @@ namespace WelmeTia.MSChart
                 for (var i = 0; i < peaks.Count; i++)
                 {
                     // A peak is marked only when both of its ends are within the displayed points.
-                    // The indices are used directly against the chart series.
-                    if (dataPoints.Count > peaks[i].BeginningPosCustomized &&
-                        dataPoints.Count > peaks[i].EndingPosCustomized)
+                    var begin = ToChartPointIndex(peaks[i].BeginningPosCustomized);
+                    var end = ToChartPointIndex(peaks[i].EndingPosCustomized);
+                    if (begin > -1 && dataPoints.Count > begin && dataPoints.Count > end)
                     {
-                        AddAPeakEndUnHoverMarker(dataPoints[peaks[i].BeginningPosCustomized], true);
-                        AddAPeakEndUnHoverMarker(dataPoints[peaks[i].EndingPosCustomized], false);
+                        AddAPeakEndUnHoverMarker(dataPoints[begin], true);
+                        AddAPeakEndUnHoverMarker(dataPoints[end], false);
                     }
                 }
             }
@@ -1733,7 +1737,7 @@ namespace WelmeTia.MSChart
             var retentionAreas = points.RetentionPeakAreas;
 
             // A hit that is not on a data point (-1) is treated as index 0.
-            var newPointIndex = hitTestResult.PointIndex > -1 ? hitTestResult.PointIndex : 0;
+            var newPointIndex = ToRawPointIndex(hitTestResult.PointIndex > -1 ? hitTestResult.PointIndex : 0);
 
             // Peaks outside every retention area cannot be edited.
             if (retentionArea != null)
@@ -2046,7 +2050,7 @@ namespace WelmeTia.MSChart
             CurrentDraggingSamplePeakEndPoint.Init();
         }
 
-        private static bool CheckIfHitsEndOfPeaks(DataPoints points, List<SamplePeak> peaks, HitTestResult hitTestResult,
+        private bool CheckIfHitsEndOfPeaks(DataPoints points, List<SamplePeak> peaks, HitTestResult hitTestResult,
             out int samplePeakIndex, out bool isPeakBeginning)
         {
             // A miss (-1) becomes index 0, and an index past the end is clamped to the last point.
@@ -2059,8 +2063,8 @@ namespace WelmeTia.MSChart
 
             for (var i = 0; i < peaks.Count; i++)
             {
-                var begin = peaks[i].BeginningPosCustomized;
-                var end = peaks[i].EndingPosCustomized;
+                var begin = ToChartPointIndex(peaks[i].BeginningPosCustomized);
+                var end = ToChartPointIndex(peaks[i].EndingPosCustomized);
 
                 // A start at index 0 sits on the Y axis, so a hit on the axis counts as grabbing
                 // that start.
@@ -2317,9 +2321,9 @@ namespace WelmeTia.MSChart
                                 }
                                 else if (smoothingParameters?.SmoothingMethod == SmoothingMethod.ExponentialMovingAverage)
                                 {
-                                    // The previous argument is the prior raw sample held in
-                                    // yEMAsurface, not the prior smoothed output. It starts as
-                                    // NaN, so the first value passes through.
+                                    // The previous argument is the prior smoothed output held
+                                    // in yEMAsurface. It starts as NaN, so the first value
+                                    // passes through.
                                     yMAsurface =
                                         CalcLiveExponentialMovingAverage(yEMAsurface, originalY, smoothingParameters.FactorOfEMA);
                                 }
@@ -2327,7 +2331,7 @@ namespace WelmeTia.MSChart
                                 {
                                     yMAsurface = originalY;
                                 }
-                                yEMAsurface = originalY;
+                                yEMAsurface = yMAsurface;
                                 #endregion
 
                                 rawOutput.AddXY(chartXValue, originalY);
@@ -2422,6 +2426,8 @@ namespace WelmeTia.MSChart
                     Curves[ChartCurveLegendNameList[(int)ChartCurveType.MovingAverage]].AddXY(chartXValue, yMA);
                     isANewCalc = false;
                 }
+                Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Peaks.AddRange(input.Peaks);
+                Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].SetRetentionPeakAreas(input.RetentionPeakAreas);
             }
             catch (ArgumentOutOfRangeException e)
             {
@@ -2511,6 +2517,7 @@ namespace WelmeTia.MSChart
                 // shown.
                 ChangeChartPageSize(GetTheBestFitPageIndex(ReadingCurvePoints.Count), false);
             }
+            else PagingChart(0);
 
             ShowPeakMarkerWhenHover = showPeakMarkerWhenHover;
             ShowHitTestHintToolTip = showHitTestHintToolTip;
@@ -2995,6 +3002,15 @@ namespace WelmeTia.MSChart
         }
 
         /// <summary>
+        /// The page shown: its first chart point in the bound list, and raw points per chart point.
+        /// </summary>
+        private int ChartPointsOffset, RawPointsPerChartPoint = 1;
+
+        private int ToChartPointIndex(int rawIndex) => rawIndex / RawPointsPerChartPoint - ChartPointsOffset;
+
+        private int ToRawPointIndex(int chartIndex) => (chartIndex + ChartPointsOffset) * RawPointsPerChartPoint;
+
+        /// <summary>
         /// Paging runs inside the busy-form helper. _PagingChart does the work.
         /// </summary>
         public void PagingChart(int pageNumber, bool isLivingData = false)
@@ -3112,6 +3128,7 @@ namespace WelmeTia.MSChart
                     // each group holds two points. Example: level 10 and offset 2400 give 480.
                     offsetPointOfTheThisPageInReadings /= theReadingsData.MiniatureLevels[ActualMiniatureLevelIndex] / 2;
                     tailOfTheThisPageInReadings /= theReadingsData.MiniatureLevels[ActualMiniatureLevelIndex] / 2;
+                    (ChartPointsOffset, RawPointsPerChartPoint) = (offsetPointOfTheThisPageInReadings, theReadingsData.MiniatureLevels[ActualMiniatureLevelIndex] / 2);
                     // One extra miniature point is taken so the page reaches its right edge.
                     tailOfTheThisPageInReadings++;
 
@@ -3145,6 +3162,7 @@ namespace WelmeTia.MSChart
                 }
                 else
                 {
+                    (ChartPointsOffset, RawPointsPerChartPoint) = (offsetPointOfTheThisPageInReadings, 1);
                     iReadings = GenericTools.Sublist(theReadingsData.Points, offsetPointOfTheThisPageInReadings, tailOfTheThisPageInReadings);
                     // NaN MA values are filtered out, so the MA series can be shorter than the
                     // readings series.
@@ -3322,7 +3340,10 @@ namespace WelmeTia.MSChart
             {
                 // An index outside the series is ignored.
                 if (chart1.Series[nameOfChartSeries].Points.Count > dpIndex && dpIndex > -1)
-                    AddAPeakEndHoverMarker(chart1.Series[nameOfChartSeries].Points[dpIndex]);
+                {
+                    var point = chart1.Series[nameOfChartSeries].Points[dpIndex];
+                    (point.MarkerStyle, point.MarkerColor, point.MarkerSize) = (markerStyle, markerColor, markerSize);
+                }
             }
         }
 
