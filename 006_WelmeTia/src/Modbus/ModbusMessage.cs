@@ -288,10 +288,10 @@ namespace WelmeTia.Modbus
                                     startOffset = 10;
                                     break;
                                 case 0x0f:
-                                    startOffset = 12;
+                                    startOffset = 13;
                                     break;
                                 case 0x10:
-                                    startOffset = 12;
+                                    startOffset = 13;
                                     break;
                             }
                         }

@@ -195,12 +195,25 @@ namespace WelmeTia.Modbus
             w_TCPOutgoingConnection?.Close();
             if (w_TCPOutgoingConnection != null)
             {
-                TCPMasterListForClient.TryRemove(w_TCPOutgoingConnection.DeviceID, out _);
+                RemoveSlaveLink(w_TCPOutgoingConnection);
             }
             w_TCPOutgoingConnection = null;
             // Outgoing-link events pass the connection as sender, while server events pass this
             // object.
             OnConnectToTCPIncomingFailed?.Invoke(sender, new EventArgs());
+        }
+
+        /// <summary>
+        /// Drops a slave link from both maps: TCPMasterListForClient is keyed by the paired
+        /// master's DeviceID, so the entry is found by its value.
+        /// </summary>
+        private void RemoveSlaveLink(TCPOutgoingConnection link)
+        {
+            foreach (var w_pair in TCPMasterListForClient.Where(p => p.Value == link))
+            {
+                TCPMasterListForClient.TryRemove(w_pair.Key, out _);
+            }
+            TCPClientListForTCPMaster.TryRemove(link.DeviceID, out _);
         }
 
         /// <summary>
@@ -243,7 +256,7 @@ namespace WelmeTia.Modbus
             w_TCPOutgoingConnection?.Close();
             if (w_TCPOutgoingConnection != null)
             {
-                TCPMasterListForClient.TryRemove(w_TCPOutgoingConnection.DeviceID, out _);
+                RemoveSlaveLink(w_TCPOutgoingConnection);
             }
             w_TCPOutgoingConnection = null;
             OnConnectToTCPIncomingFailed?.Invoke(sender, new EventArgs());
@@ -520,6 +533,9 @@ namespace WelmeTia.Modbus
             if (TCPServer == null)
             {
                 TCPServer = new TCPServer(TCPServerLocalIP, TCPServerPort, TCPClientBufferSize, TCPMaxConnections);
+                TCPServer.OnBeginAcceptFailed += OnTCPServerStartFailed;
+                TCPServer.OnNewConnection += OnTCPServerNewConnectionComing;
+                TCPServer.OnStartServerSuccessful += OnTCPServerOnStartServerSuccessful;
                 status = TCPServer.Open();
             }
             else

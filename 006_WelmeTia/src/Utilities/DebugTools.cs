@@ -26,11 +26,8 @@ namespace WelmeTia.Utilities
         {
             Debug.WriteLine(msg);
 			
-            // With a non-null exception, HandleException already calls ReportException, so the
-            // following ReportException call appends the same exception to the file a second time.
             if( ex != null ) {
 				HandleException(ex);
-				ReportException(ex);
 			}
 		}
 		

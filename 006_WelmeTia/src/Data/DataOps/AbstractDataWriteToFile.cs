@@ -82,7 +82,7 @@ namespace WelmeTia.Data.DataOps
         /// <summary>
         /// 线程会用的CancellationTokenSource
         /// </summary>
-        protected readonly CancellationTokenSource cancellationTokenSource = new CancellationTokenSource();
+        protected CancellationTokenSource cancellationTokenSource = new CancellationTokenSource();
 
         #endregion
 
@@ -192,8 +192,7 @@ namespace WelmeTia.Data.DataOps
             IsRunning = false;
             try
             {
-                // Cancelling the token stays in effect, so a later Start reuses a cancelled token
-                // and its loop exits at once.
+                // Start makes a fresh token for the next worker.
                 cancellationTokenSource?.Cancel();
             }
             catch (Exception ex)
@@ -217,6 +216,7 @@ namespace WelmeTia.Data.DataOps
             try
             {
                 IsRunning = true;
+                if (cancellationTokenSource.IsCancellationRequested) cancellationTokenSource = new CancellationTokenSource();
                 // The worker runs on the thread pool; the call only starts it and does not wait.
                 Task.Run(() => ThreadWorkFunction(cancellationTokenSource.Token));
             }

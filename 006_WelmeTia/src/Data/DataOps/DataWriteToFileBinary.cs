@@ -6,8 +6,7 @@ using System.IO;
 namespace WelmeTia.Data.DataOps
 {
     /// <summary>
-    /// Writes byte arrays to file paths. The buffered path, WriteBufferToFile, throws
-    /// NotSupportedException, and the worker reports it through the error event.
+    /// Writes byte arrays to file paths; the worker appends each path's queued bodies in order.
     /// </summary>
     public class DataWriteToFileBinary : AbstractDataWriteToFile<WriteItemBinaryToFile, string, byte[]>
     {
@@ -53,17 +52,37 @@ namespace WelmeTia.Data.DataOps
 
         protected override bool WriteToTarget(IEnumerable<WriteItemBinaryToFile> items)
         {
-            throw new NotSupportedException();
+            var allDone = true;
+            foreach (var item in items)
+            {
+                if (!WriteToTarget(item)) allDone = false;
+            }
+            return allDone;
         }
 
         public override void CleanAll()
         {
-            throw new NotSupportedException();
+            while (_ConcurrentQueue.TryDequeue(out _)) { }
         }
 
         public override bool WriteBufferToFile(string uri, List<WriteItemBinaryToFile> items)
         {
-            throw new NotSupportedException();
+            try
+            {
+                var dir = Path.GetDirectoryName(uri);
+                if (items is not { Count: > 0 } || dir == null) return false;
+                if (dir.Length > 0) Directory.CreateDirectory(dir);
+                using (var fs = new FileStream(uri, FileMode.Append, FileAccess.Write))
+                {
+                    foreach (var item in items) fs.Write(item.Body, 0, item.Body.Length);
+                }
+                return true;
+            }
+            catch (Exception ex)
+            {
+                RaiseOnErrorEvent(ex, $"Failed to save data to \"{uri}\".");
+            }
+            return false;
         }
     }
 }

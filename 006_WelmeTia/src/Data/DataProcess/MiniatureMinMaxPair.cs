@@ -26,11 +26,11 @@ public class MiniatureMinMaxPair
     public DataPoint FirstPoint {
         get
         {
-            if (!_minDP.Equals(double.NaN) && !_maxDP.Equals(double.NaN))
+            if (!double.IsNaN(_minDP.X) && !double.IsNaN(_maxDP.X))
                 return _minDP.X < _maxDP.X ? _minDP : _maxDP;
 
-            if (!_minDP.Equals(double.NaN)) return _minDP;
-            if (!_maxDP.Equals(double.NaN)) return _maxDP;
+            if (!double.IsNaN(_minDP.X)) return _minDP;
+            if (!double.IsNaN(_maxDP.X)) return _maxDP;
             return new DataPoint(double.NaN, double.NaN);
         }
     }
@@ -39,11 +39,11 @@ public class MiniatureMinMaxPair
     {
         get
         {
-            if (!_minDP.Equals(double.NaN) && !_maxDP.Equals(double.NaN))
+            if (!double.IsNaN(_minDP.X) && !double.IsNaN(_maxDP.X))
                 return _minDP.X < _maxDP.X ? _maxDP : _minDP;
 
-            if (!_minDP.Equals(double.NaN)) return _minDP;
-            if (!_maxDP.Equals(double.NaN)) return _maxDP;
+            if (!double.IsNaN(_minDP.X)) return _minDP;
+            if (!double.IsNaN(_maxDP.X)) return _maxDP;
             return new DataPoint(double.NaN, double.NaN);
         }
     }

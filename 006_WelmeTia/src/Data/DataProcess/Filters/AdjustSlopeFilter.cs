@@ -17,9 +17,8 @@ namespace WelmeTia.Data.DataProcess.Filters
                 double slopeStart = 0.0;
                 double slopeEnd = 0.0;
                 int listCount = readings.Count;
-                // Indices 0..minimumPoints/2 are summed from each end. With the default of 10,
-                // that is six points per end.
-                for (int i = 0; i <= minimumPoints / 2; i++)
+                // minimumPoints/2 points are averaged at each end: five with the default of 10.
+                for (int i = 0; i < minimumPoints / 2; i++)
                 {
                     slopeStart += readings[i].Y;
                     slopeEnd += readings[listCount - 1 - i].Y;

@@ -26,7 +26,7 @@ namespace WelmeTia.Data.DataProcess.Filters
                     Color = TheBalancedCurveColor
                 };
 
-                for (int i = 0; i <= calcPoint / 2; i++)
+                for (int i = 0; i < calcPoint / 2; i++)
                 {
                     slopeStart += readings[i].Y;
                     slopeEnd += readings[listCount - 1 - i].Y;

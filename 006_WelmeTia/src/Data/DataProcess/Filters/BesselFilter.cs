@@ -7,7 +7,7 @@ namespace WelmeTia.Data.DataProcess.Filters
         /// </summary>
         public static bool Calc2rd(DataPoints input, out DataPoints output)
         {
-            bool calculated = false;
+            bool calculated = true;
             // These are the gain and feedback terms for the sample interval and cutoff stated
             // above. They are only valid together.
             Calc2rdBesselLowPass(input, out output, 3.077726984e+02, -0.812369282787572, 1.799372678352057);

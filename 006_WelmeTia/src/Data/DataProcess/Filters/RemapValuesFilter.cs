@@ -10,7 +10,7 @@ namespace WelmeTia.Data.DataProcess.Filters
     public static class RemapValuesFilter
     {
         /// <summary>
-        /// Maps Y values linearly into [remapMin, remapMax]. The return value is never set to true.
+        /// Maps Y values linearly into [remapMin, remapMax]; true when it did.
         /// </summary>
         public static bool RemapValues(in DataPoints inDPs, out DataPoints outDPs, double remapMin, double remapMax)
         {
@@ -21,17 +21,19 @@ namespace WelmeTia.Data.DataProcess.Filters
                 outDPs = new DataPoints(inDPs.MiniatureLevels);
 
                 UtilitiesForDataPoints.GetMaxAndMin(inDPs, 0, inDPs.Count, out var max, out var min, out _, out _);
-                // oldRange is negative, so the input maximum maps to remapMin and the minimum to
-                // remapMax; flat input gives a division by zero.
+                // GetMaxAndMin gives the minimum first, so `max` holds the minimum and oldRange is
+                // positive: the input minimum maps to remapMin and the maximum to remapMax; flat
+                // input gives a division by zero.
                 var oldRange = min - max;
                 var newRange = remapMax - remapMin;
 
                 for (var i = 0; i < inDPs.Count; i++)
                 {
-                    // For example, with min 0 and max 10, a Y of 10 gives remapMin and a Y of 0
+                    // For example, with min 0 and max 10, a Y of 0 gives remapMin and a Y of 10
                     // gives remapMax.
                     outDPs.AddXY(inDPs[i].X, (inDPs[i].Y - max) / oldRange * newRange + remapMin);
                 }
+                b = true;
             }
             else
             {

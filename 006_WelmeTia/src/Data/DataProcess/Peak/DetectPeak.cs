@@ -67,8 +67,8 @@ namespace WelmeTia.Data.DataProcess.Peak
         /// </summary>
         internal static IList<PresetPeakAreaPosition> PreProcessPeakDetectting(this DataPoints input, IList<PresetPeakAreaPosition> positions, ParametersDetectPeak parametersDetectPeak, out List<double> standardBaselines)
         {
-            // Per-window baselines are computed only when ParametersStandardBaseline is set and
-            // UniqueBaselinePerPeak is true. Otherwise every window gets a baseline of 0.
+            // With ParametersStandardBaseline set, each window gets its own standard baseline when
+            // UniqueBaselinePerPeak is true, else the one of the whole curve. Without it, 0.
             bool isNeedStandardBaseline = parametersDetectPeak.ParametersStandardBaseline is not null && parametersDetectPeak.ParametersStandardBaseline.UniqueBaselinePerPeak;
             double tmpMinimumPeakHeight = parametersDetectPeak.MinimumPeakHeight;
 
@@ -87,6 +87,7 @@ namespace WelmeTia.Data.DataProcess.Peak
             }
 
             double commonLineY = 0;
+            if (parametersDetectPeak.ParametersStandardBaseline is not null && !isNeedStandardBaseline) CalculateStandardBaseline(input, tmpMinimumPeakHeight, out commonLineY);
 
             for (int i = 0; i < positions.Count; i++)
             {
@@ -131,7 +132,7 @@ namespace WelmeTia.Data.DataProcess.Peak
                 int tmpStartIdx = tmpMonitorAreaPositions[i].PeakStartIndex;
                 int tmpEndIdx = tmpMonitorAreaPositions[i].PeakEndIndex;
 
-                if (!UtilitiesForDataPoints.GetMaxAndMin(input, tmpStartIdx, tmpEndIdx, out double tmpMinY, out double tmpMaxY, out int tmpMinIndex, out int tmpMaxIndex))
+                if (!UtilitiesForDataPoints.GetMaxAndMin(input, tmpStartIdx, tmpEndIdx - tmpStartIdx + 1, out double tmpMinY, out double tmpMaxY, out int tmpMinIndex, out int tmpMaxIndex))
                 {
                     continue;
                 }
