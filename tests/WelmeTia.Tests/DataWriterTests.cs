@@ -1,0 +1,46 @@
+using System.IO;
+using WelmeTia.Data.DataOps;
+using Xunit;
+
+namespace WelmeTia.Tests;
+
+public sealed class DataWriterTests : IDisposable
+{
+    private readonly string _dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName;
+
+    public void Dispose() => Directory.Delete(_dir, true);
+
+    [Fact]
+    public void QueuedTextAndBinaryItemsReachTheirFilesInOrder()
+    {
+        string text = Path.Combine(_dir, "a.txt"), binary = Path.Combine(_dir, "a.bin");
+        var textWriter = new DataWriteToFileText();
+        var binaryWriter = new DataWriteToFileBinary();
+        WelmeTia.Data.DataOps.ErrorEventArgs? error = null;
+        binaryWriter.OnError += (s, e) => error = e;
+
+        textWriter.Write("1.5", ";", text);
+        textWriter.Write("2.5", ";", text);
+        binaryWriter.Write(new byte[] { 1, 2 }, binary);
+        binaryWriter.Write(new byte[] { 3 }, binary);
+
+        Assert.True(ModbusRelayTests.WaitFor(() => File.Exists(text) && File.Exists(binary)));
+        Assert.True(textWriter.Stop() & binaryWriter.Stop());
+        Assert.Equal("1.5;2.5;", File.ReadAllText(text));
+        Assert.Equal(new byte[] { 1, 2, 3 }, File.ReadAllBytes(binary));
+        Assert.Null(error);
+    }
+
+    [Fact]
+    public void AWriterStartedAgainAfterStopWritesAgain()
+    {
+        var file = Path.Combine(_dir, "b.txt");
+        var writer = new DataWriteToFileText();
+        writer.ForceStop();
+
+        Assert.True(writer.Start());
+        writer.Write("x", "", file);
+
+        Assert.True(ModbusRelayTests.WaitFor(() => File.Exists(file)));
+    }
+}
