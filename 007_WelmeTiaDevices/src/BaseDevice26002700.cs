@@ -158,7 +158,11 @@ namespace WelmeTia.Devices
             // Only the data body is checked. A null or empty response is still passed through when
             // the body has data.
             if (dataBody != null && dataBody.Length != 0)
-                OnReceivedStatus?.Invoke(this, new ReceivedStatusReturnEventArgs { DataBody = dataBody, Response = response, ParameterNumber = parameterNumber, FlagOfFirstReading = flagOfFirstReadings, InstrumentType = instrumentType });
+            {
+                var args = new ReceivedStatusReturnEventArgs { DataBody = dataBody, Response = response, ParameterNumber = parameterNumber, FlagOfFirstReading = flagOfFirstReadings, InstrumentType = instrumentType };
+                OnReceivedStatus?.Invoke(this, args);
+                OnReceivedStatusReturn?.Invoke(this, args);
+            }
 
         }
 

@@ -417,6 +417,8 @@ namespace WelmeTia.Devices
             if (Port == null)
             {
                 Port = new SerialPort();
+                Port.OnCOMPortGeneralError += COMPortGeneralErrorHandler;
+                Port.OnCOMPortCommunicating += Port_OnCOMPortCommunicating;
             }
 
             // The result of the open call is ignored, and success is judged by IsConnected()
@@ -568,7 +570,7 @@ namespace WelmeTia.Devices
                 }
                 else
                 {
-                    for (int i = 0; i < ReadingsOf2700BoardQueue.Count; i++)
+                    while (!ReadingsOf2700BoardQueue.IsEmpty)
                     {
                         byte b;
                         ReadingsOf2700BoardQueue.TryDequeue(out b);
@@ -607,7 +609,8 @@ namespace WelmeTia.Devices
                 {
                     Port.CloseCOMPort();
                     // Port is set to null only when CloseCOMPort did not throw. IsConnected()
-                    // returns false afterwards, and OpenCOMPort creates a new port object.
+                    // returns false afterwards, and OpenCOMPort creates a new port object with the
+                    // same event handlers.
                     Port = null;
                 }
                 catch (Exception ex)
@@ -671,7 +674,7 @@ namespace WelmeTia.Devices
                             if (SendDoneCommand(CurrentDevId, CurrentInstrumentType))
                             {
                                 var ParaNumberStr
-                                    = Types.ParameterNumberStr(Types.ParameterListFor2700.GeneralDeviceCharacteristics);
+                                    = Types.ParameterNumberStr(Types.ParameterListFor2700.HeaterTemperatureLimit);
 
                                 hasGood = SendStatusReturnCommand(CurrentDevId, out var resCommCodeAndName, out var response, out var resBody, ParaNumberStr, CurrentInstrumentType);
                                 if (hasGood)
@@ -872,8 +875,12 @@ namespace WelmeTia.Devices
                                         result[0] = item;
                                         FlagOfReadingsOf2700Board = 1;
 
+                                        // The header stays queued, so the next call finds it again.
                                         if (ReadingsOf2700BoardQueue.Count < 52)
+                                        {
+                                            FlagOfReadingsOf2700Board = 0;
                                             break;
+                                        }
                                     }
                                     else
                                     {
@@ -1066,8 +1073,12 @@ namespace WelmeTia.Devices
             response = null;
             if (AutoSamplerDevice != null)
             {
-                // A move is only sent once a wash station position is known. Without one, a
-                // specific failure is reported, followed by the general failure message.
+                // A move is only sent once a wash station position is known: the first move reads
+                // it at the wash station. Without one, a specific failure is reported, followed by
+                // the general failure message.
+                if (AutoSamplerDevice.WashstationPosition == null && SendASMoveToWashStationCommand(out _)
+                    && SendASReadPositionCommand(out _, out NeedlePosition washPos))
+                    AutoSamplerDevice.SetWashstationPosition(washPos);
                 if (AutoSamplerDevice.WashstationPosition != null)
                 {
                     if (SendAutoSamplerCommand(AutoSamplerDevice.GetCommandMoveToSample(pos).StringCommand, Types.CommandTypeOf26002700.AS_MoveCommand, out response))
@@ -1195,7 +1206,7 @@ namespace WelmeTia.Devices
 
                         // The return value reflects the mat command and whether both lists are
                         // present. doOk only decides whether further rack commands are sent.
-                        RaiseInfoEvent("Succeeded to set mat for Auto Sampler.", Types.CommandTypeOf26002700.AS_SetMatRackCommands, true);
+                        RaiseInfoEvent("Succeeded to set mat for Auto Sampler.", Types.CommandTypeOf26002700.AS_SetMatRackCommands, false);
 
                         return true;
                     }
@@ -1215,7 +1226,7 @@ namespace WelmeTia.Devices
             {
                 if (SendAutoSamplerCommand(AutoSamplerDevice.GetCommandSetRack(rackIndex, waysOfRack).StringCommand, Types.CommandTypeOf26002700.AS_SetMatRackCommands, out response))
                 {
-                    RaiseInfoEvent($"Succeeded to set rack ({rackIndex}, {waysOfRack}) for Auto Sampler.", Types.CommandTypeOf26002700.AS_SetMatRackCommands, true);
+                    RaiseInfoEvent($"Succeeded to set rack ({rackIndex}, {waysOfRack}) for Auto Sampler.", Types.CommandTypeOf26002700.AS_SetMatRackCommands, false);
 
                     return true;
                 }
@@ -2947,9 +2958,9 @@ namespace WelmeTia.Devices
         public bool GetEEPROMSettings2600(out EEPROMSettings2600 settings2600)
         {
             // A section that could not be read leaves result unchanged and keeps its default in
-            // settings2600. Only a section that was read and reports invalid makes the result
-            // false.
-            bool result = true;
+            // settings2600. The result is true only when the general section was read and every
+            // section read reports valid.
+            bool result = false;
 
             settings2600 = new EEPROMSettings2600();
 
@@ -3036,7 +3047,7 @@ namespace WelmeTia.Devices
         /// <returns>Return true if read the class settings successfully.</returns>
         public bool GetEEPROMSettings2700(out EEPROMSettings2700 settings2700)
         {
-            bool result = true;
+            bool result = false;
             settings2700 = new EEPROMSettings2700();
 
             if (GetStatusReturn2700_01_GeneralDevice(CurrentDevId, out var eeprom2700GeneralDevice)
@@ -3430,9 +3441,7 @@ namespace WelmeTia.Devices
 (WelmeTia.Devices.
             Types.ParameterListFor2700.ReturnAllCurrentProcessValue);
 
-            // No type is passed here either, so this 2700 reply is parsed with the 2600 defaults,
-            // as the other AD12 read is.
-            if (!SendStatusReturnCommand(DevId, out var ResCommCodeAndName, out var response, out var ResBody, ParaNumberStr)
+            if (!SendStatusReturnCommand(DevId, out var ResCommCodeAndName, out var response, out var ResBody, ParaNumberStr, Types.InstrumentTypeOf26002700.Instrument2700)
                 )
                 return false;
 

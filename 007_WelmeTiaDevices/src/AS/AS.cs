@@ -119,7 +119,7 @@ namespace WelmeTia.Devices.AS
             SetStandardRackTypes(standardsRackSettings);
             if (sampleRackSettings != null && sampleRackSettings.Count > 0)
                 SetSampleRackTypes(sampleRackSettings);
-            MatSettings = MatFactory.Create(model, StandardRacks, SampleRacks, washStationRacks: null);
+            MatSettings = MatFactory.Create(model, StandardRacks, SampleRacks, washStationRacks: new List<Rack> { WashStationRack });
         }
 
         /// <summary>

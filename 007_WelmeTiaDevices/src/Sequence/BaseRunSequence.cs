@@ -11,9 +11,9 @@ namespace WelmeTia.Devices.Sequence
     {
         internal List<Command> SequenceList { get; } = new List<Command>();
         /// <summary>
-        /// NaN until a stop time is set, so any comparison against it stays false until then.
+        /// 0 until a command raises it to its end time.
         /// </summary>
-        internal double SequenceStopTime { get; set; } = Double.NaN;
+        internal double SequenceStopTime { get; set; } = 0;
         public string SequenceName { get; set; } = "";
         public Types.MFCType CurrentlyUsing2600MFCType { get; set; } = Types.MFCType.MFC500;
         protected DateTime StartTimeOfSequence { get; set; } = DateTime.Now;

@@ -611,7 +611,7 @@ namespace WelmeTia.Devices.Sequence
                 answerString = Definitions.Sequence2600CommandNames[Convert.ToInt32(index) - 1];
             }
             // 辅助用的命令
-            else if (index >= Types.Sequence2600CommandType.BeginFlag
+            else if (index >= Types.Sequence2600CommandType.Done
                     && index < Types.Sequence2600CommandType.ScreenStringOut)
             {
                 answerString = Definitions.Sequence2600CommandNames[Convert.ToInt32(index) - 4];

@@ -30,7 +30,10 @@ namespace WelmeTia.Devices.Sequence
         protected bool NeedToBeReset { get; set; } = false;
         protected System.Windows.Forms.Timer SequenceTimer { get; set; } = null;
         public Device26002700? Comm26002700Device { get; protected set; } = null;
-        public AutoSampler? AutoSamplerDevice { get; protected set; } = null;
+        /// <summary>
+        /// The device's autosampler, so the run and the device's autosampler commands use one.
+        /// </summary>
+        public AutoSampler? AutoSamplerDevice => Comm26002700Device?.AutoSamplerDevice;
         public SamplePosition? SequenceSamplePosition { get; protected set; } = null;
         bool _ResetAD24InEverySequenceRun = false;
         bool _ChangeDataFileNameInEverySequenceRun = false;
@@ -42,7 +45,8 @@ namespace WelmeTia.Devices.Sequence
             };
 
             Comm26002700Device = device;
-            AutoSamplerDevice = autoSampler;
+            if (autoSampler is not null)
+                device?.SetAutoSampler(autoSampler);
             SequenceSamplePosition = samplePosition;
             SequenceTimer.Tick += new System.EventHandler(this.TimerTick);
 
@@ -415,7 +419,7 @@ namespace WelmeTia.Devices.Sequence
                                     result = AutoSamplerDevice is null;
                                     if (IsConnectedToAutoSampler && SequenceSamplePosition is not null && AutoSamplerDevice is not null)
                                     {
-                                        if (Comm26002700Device.SendASMoveCommand(SequenceSamplePosition, out string responseC5RD))
+                                        if (SendASMoveCommand(item, out string responseC5RD))
                                         {
                                             // The out arguments are passed in a different order
                                             // than in the AS_UP case. They are discarded here, so
@@ -547,7 +551,7 @@ namespace WelmeTia.Devices.Sequence
 
                                 case Types.Sequence2700CommandType.ProcessValueScan:
                                     string parametersToFilter = Types.ParameterNumberStr(Types.ParameterListFor2700.ReturnAllCurrentProcessValue);
-                                    result = Comm26002700Device.SendStatusReturnCommand(Comm26002700Device.CurrentDevId, out response86R1, out response, out resBody, parametersToFilter, item.InstrumentType);
+                                    result = Comm26002700Device.CheckAD12StatusFor2700_20(Comm26002700Device.CurrentDevId, out StatusReturn2700_20_AD12ReturnAllProcessValue aD12Data2700);
                                     break;
 
                                 case Types.Sequence2700CommandType.AutoSamplerUp:
@@ -564,7 +568,7 @@ namespace WelmeTia.Devices.Sequence
                                     result = AutoSamplerDevice is null;
                                     if (IsConnectedToAutoSampler && SequenceSamplePosition is not null && AutoSamplerDevice is not null)
                                     {
-                                        if (Comm26002700Device.SendASMoveCommand(SequenceSamplePosition, out string response85MV))
+                                        if (SendASMoveCommand(item, out string response85MV))
                                         {
                                             result = AutoSamplerDevice.ParseResponse(response85MV, out description, out IsValidDevice, out samplePosition, out deviceName);
                                         }
@@ -655,6 +659,19 @@ namespace WelmeTia.Devices.Sequence
             }
             return result;
 
+        }
+        /// <summary>
+        /// A move goes to the wash station when its ETF move value is 0 (2700) or when its rank
+        /// among the moves makes it a wash station move (2600); any other move goes to the
+        /// sequence's sample position.
+        /// </summary>
+        private bool SendASMoveCommand(Command item, out string response)
+        {
+            bool toWashStation = item.InstrumentType == Types.InstrumentTypeOf26002700.Instrument2700
+                ? item.CommandETFValue.Trim() == "0"
+                : GetAutosampleMoveBehavior(SequenceList.IndexOf(item)) == Types.AutosampleMoveBehavior.ToWashstation;
+            return toWashStation ? Comm26002700Device!.SendASMoveToWashStationCommand(out response)
+                : Comm26002700Device!.SendASMoveCommand(SequenceSamplePosition!, out response);
         }
         /// <summary>
         /// Returns false when no device is attached.
@@ -1251,10 +1268,10 @@ namespace WelmeTia.Devices.Sequence
                                 value = " Value " + (int.Parse(SequenceList[i].CommandETFValue) / (double)MaxSettingDACValue).ToString("P1");
                                 break;
                             case (int)Types.Sequence2600CommandType.MFC:
-                                // MFC values are scaled from the DAC range to the flow range. For
-                                // example, 4095 becomes 500.0 and 2048 becomes about 250.1,
-                                // followed by "ml/m".
-                                value = " Value " + ((int.Parse(SequenceList[i].CommandETFValue) / (double)MaxSettingDACValue) * MaxSettingMFCRealValue).ToString("F1") + "ml/m";
+                                // MFC values are written on the ETF flow scale of DeviceTools, which
+                                // import reads back. For example, 4095 becomes 200.0 and 2048 becomes
+                                // about 100.0, followed by "ml/m".
+                                value = " Value " + DeviceTools.ETF_MFC_Value_To_FriendlyValue(int.Parse(SequenceList[i].CommandETFValue)).ToString("F1") + "ml/m";
                                 break;
                             case (int)Types.Sequence2600CommandType.AD24Start:
                                 value = "";
@@ -1470,11 +1487,9 @@ namespace WelmeTia.Devices.Sequence
                                 }
                                 else
                                 {
-                                    // The number is searched in the whole file content, not the
-                                    // current line, and the pattern requires a leading apostrophe.
-                                    // Every numeric line therefore gets the first such match in
-                                    // the file.
-                                    MatchCollection numbers = Regex.Matches(fileContent, @"'\d*[\.\d]\d*");
+                                    // The number is read from this value token, so "50.0%" or
+                                    // "150℃" give 50.0 and 150.
+                                    MatchCollection numbers = Regex.Matches(txtContent, @"\d*[\.\d]\d*");
                                     double num;
 
                                     if (numbers.Count > 0)
