@@ -1,0 +1,65 @@
+using WelmeTia.Devices;
+using WelmeTia.Devices.DataFrame;
+using Xunit;
+
+namespace WelmeTiaDevices.Tests
+{
+    public class FrameTests
+    {
+        // A 52-byte detector frame: header 68, length 47, signal in bytes 7-9, checksum in byte 50.
+        internal static byte[] DetectorFrame(byte signalHigh)
+        {
+            var frame = new byte[52];
+            frame[0] = 68;
+            frame[1] = 47;
+            frame[9] = signalHigh;
+            for (int i = 0; i < 50; i++) frame[50] += frame[i];
+            return frame;
+        }
+
+        [Fact]
+        public void BoardFramesBuildAndParseTheirLayouts()
+        {
+            var write = new WriteFrameOf2700Board(Types.BoardADCType.Old) { SetPmtGainInt = 1000 };
+            Assert.Equal(new byte[] { 0x43, 0x04, 0x00, 0x01, 0xE8, 0x03, 0x00, 0x33, 0x45 }, write.Output);
+
+            var read = new ReadFrameOf2700Board(Types.BoardADCType.Old);
+            Assert.True(read.InputRawData(DetectorFrame(0x78)));
+            Assert.Equal(7864320u, read.DetectorSignalUInteger);
+            Assert.Equal(4.096, read.DetectorSignalDouble, 6);
+            var bad = DetectorFrame(0x78);
+            bad[50]++;
+            Assert.False(read.InputRawData(bad));
+        }
+
+        [Fact]
+        public void StatusReturnsParseTheReplyFields()
+        {
+            var general = new StatusReturn2700_01_GeneralDevice("1234,1.05,27,0,A,B,3,2");
+            Assert.True(general.IsValid());
+            Assert.Equal("1234", general.HardwareSerialNumber);
+            Assert.Equal("2", general.ProtocolVersion);
+            Assert.False(new StatusReturn2700_01_GeneralDevice("1234,1.05").IsValid());
+
+            var values = "150.5,200,300,45,01,1,1200,900,0,0,1.25,OK,12.5,1.1,40.5,100,1.01,1.02,1.03,0,2.5,230.1,22.5,0.1,00.0";
+            var ad12 = new StatusReturn2700_20_AD12ReturnAllProcessValue(values);
+            Assert.True(ad12.IsValid());
+            Assert.Equal(150.5, ad12.TrapHeatrerTemperature);
+            Assert.Equal(1200, ad12.CoolingFanSpeed);
+            Assert.Equal(1.25, ad12.PMTSignal);
+            Assert.Equal("OK", ad12.DetectorLampStatus);
+        }
+
+        [Fact]
+        public void EepromSettingsRoundTripThroughParameterValues()
+        {
+            var limits = new StatusReturn2600_05_PWMHeaterMaxLimits("100,200,60,70");
+            limits.MaxHeaterATime_Display = 5000;
+            var back = new StatusReturn2600_05_PWMHeaterMaxLimits(string.Join(",", limits.GetParameterValues()));
+            Assert.True(back.IsValid());
+            Assert.Equal(3000, back.MaxHeaterATime_Display);
+            Assert.Equal(200, back.MaxHeaterBTime_Display);
+            Assert.Equal(70, back.HeaterB_ActiveTriggerLevel_Display);
+        }
+    }
+}
