@@ -15,6 +15,7 @@ if [ ${#need[@]} -gt 0 ]; then
 fi
 
 dotnet build HgLoggerPlus.sln -c Debug -nologo -v q
+stubs/build.sh
 
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 export MONO_IOMAP=all
