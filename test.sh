@@ -21,9 +21,13 @@ runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tool
 export MONO_IOMAP=all
 export PATH="$PWD/stubs/bin:$PATH"
 status=0
+log=$(mktemp)
 for dll in tests/*/bin/Debug/net48/*.Tests.dll; do
   [ -e "$dll" ] || continue
   echo "== $dll"
-  (cd "$(dirname "$dll")" && xvfb-run -a mono "$runner" "$(basename "$dll")" -noshadow -parallel none) || status=1
+  (cd "$(dirname "$dll")" && xvfb-run -a mono "$runner" "$(basename "$dll")" -noshadow -parallel none) 2>&1 | tee -a "$log" || status=1
 done
+# One closing line for all the assemblies.
+awk -F'[:,] *' '/Total: [0-9]+, Errors/ { t += $2; e += $4; f += $6 } END { print "tests: " t - f - e " passed, " f + e " failed" }' "$log"
+rm -f "$log"
 exit $status
