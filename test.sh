@@ -14,8 +14,15 @@ if [ ${#need[@]} -gt 0 ]; then
   DEBIAN_FRONTEND=noninteractive apt-get install -y "${need[@]}"
 fi
 
-dotnet build HgLoggerPlus.sln -c Debug -nologo -v q
-stubs/build.sh
+if [ -z "${TEST_SH_BUILT:-}" ]; then
+  dotnet build HgLoggerPlus.sln -c Debug -nologo -v q
+  stubs/build.sh
+fi
+
+# One X server for every test assembly.
+if [ -z "${DISPLAY:-}" ]; then
+  exec env TEST_SH_BUILT=1 xvfb-run -a -s "-screen 0 1280x1024x24" "$0" "$@"
+fi
 
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 export MONO_IOMAP=all
@@ -25,7 +32,7 @@ log=$(mktemp)
 for dll in tests/*/bin/Debug/net48/*.Tests.dll; do
   [ -e "$dll" ] || continue
   echo "== $dll"
-  (cd "$(dirname "$dll")" && xvfb-run -a mono "$runner" "$(basename "$dll")" -noshadow -parallel none) 2>&1 | tee -a "$log" || status=1
+  (cd "$(dirname "$dll")" && mono "$runner" "$(basename "$dll")" -noshadow -parallel none) 2>&1 | tee -a "$log" || status=1
 done
 # One closing line for all the assemblies.
 awk -F'[:,] *' '/Total: [0-9]+, Errors/ { t += $2; e += $4; f += $6 } END { print "tests: " t - f - e " passed, " f + e " failed" }' "$log"
