@@ -1,5 +1,4 @@
 using System.Data.SQLite;
-using HgLoggerPlusUtilities.DatabaseFields;
 using HgLoggerPlusUtilities.Forms;
 using WelmeTia.Utilities;
 
@@ -303,7 +302,7 @@ namespace HgLoggerPlusUtilities
 
                     if (await fileParser.ParseAsync(fname))
                     {
-                        if (fileParser.CurrentFileType == DefinitionsAndTypes.RecordFileType.Readings)
+                        if (fileParser.CurrentFileType == DefinitionsAndTypes.RecordFileType.TransmissionLine)
                         {
                             // Create new importer for this data file.
                             RecordsImporter importer = new RecordsImporter(DataConnectionString!);

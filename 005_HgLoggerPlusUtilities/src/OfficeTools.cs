@@ -75,7 +75,7 @@ namespace HgLoggerPlusUtilities
 
             reVal = new Cell()
             {
-                CellValue = new CellValue(StringTools.DoubleToString(input, digital: 2, emptyString: "", decimalSeparator: StringTools.GetPeriodDecimalSeparatorCulture()))
+                CellValue = new CellValue(StringTools.DoubleToString(input, precision: 2, errorOutput: "", cultureInfo: StringTools.GetPeriodDecimalSeparatorCulture()))
             };
 
             reVal.DataType = (!double.IsNaN(input)) ? CellValues.Number : CellValues.String;

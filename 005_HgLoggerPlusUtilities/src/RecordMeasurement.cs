@@ -51,7 +51,7 @@ namespace HgLoggerPlusUtilities
         /// an interpolated string renders as nothing, so callers that wrap the result in quotes
         /// write ''.
         /// </summary>
-        private static string EscapeSql(string value) => value?.Replace("'", "''");
+        private static string EscapeSql(string value) => Utilities.SQLSingleQuotationFilter(value);
 
         private long _DateTimeTicks;
 
@@ -281,7 +281,7 @@ namespace HgLoggerPlusUtilities
         /// count must match the cells from GenerateExcelRowOfLine and the widths from
         /// GenerateExcelColumnsFormat.
         /// </summary>
-        public virtual DocumentFormat.OpenXml.Spreadsheet.Row GenerateExcelMeasurementRowOfHeader(System.Collections.Generic.IList<bool> eventStatusFilter, System.Collections.Generic.IList<bool> cartridgeSelection)
+        public virtual DocumentFormat.OpenXml.Spreadsheet.Row GenerateExcelMeasurementRowOfHeader(System.Collections.Generic.IList<bool> eventStatusFilter = null, System.Collections.Generic.IList<bool> cartridgeSelection = null)
         {
             System.Collections.Generic.List<string> HeaderColumns = new System.Collections.Generic.List<string>((MagnitudeHeaderSelection == DefinitionsAndTypes.MagnitudeHeader.Area ? "Date Time,Activity,Cartridge,Zero Subtraction,Desorption,Event,AB Cycle,Sample Volume,Baseline Voltage,Baseline Std. Dev.,Peak Max. Voltage,Peak Magnitude,Concentration ng/m3" :
                                                                                                                   "Date Time,Activity,Cartridge,Zero Subtraction,Desorption,Event,AB Cycle,Sample Volume,Baseline Voltage,Baseline Std. Dev.,Peak Max. Voltage,Peak Area,Concentration ng/m3").Split(new char[] { ',' }, System.StringSplitOptions.RemoveEmptyEntries));
@@ -299,7 +299,7 @@ namespace HgLoggerPlusUtilities
             return OfficeTools.GenerateRowOfHeader(HeaderColumns);
         }
 
-        public virtual DocumentFormat.OpenXml.Spreadsheet.Row GenerateExcelRowOfLine(System.Collections.Generic.IList<bool> eventStatusFilter, System.Collections.Generic.IList<bool> cartridgeSelection)
+        public virtual DocumentFormat.OpenXml.Spreadsheet.Row GenerateExcelRowOfLine(System.Collections.Generic.IList<bool> eventStatusFilter = null, System.Collections.Generic.IList<bool> cartridgeSelection = null)
         {
             DocumentFormat.OpenXml.Spreadsheet.Row row = new DocumentFormat.OpenXml.Spreadsheet.Row();
             // The date is written as text in the current culture's DateTime format, not as a

@@ -111,7 +111,7 @@ namespace HgLoggerPlusUtilities
                     rawDumpLineEndFlag = true;
                     continue;
                 }
-                else if (rawDumpLineEndFlag && ReadingsParser.CheckTransmissionLine(rawDumpReadings[i], ConnectionName, out RecordMeasurement recordMeasurement, out RecordReading recordReading, out DefinitionsAndTypes.RecordFileType recordFileType) && recordFileType == DefinitionsAndTypes.RecordFileType.MEASUREMENT)
+                else if (rawDumpLineEndFlag && ReadingsParser.CheckTransmissionLine(rawDumpReadings[i], ConnectionName, out RecordMeasurement recordMeasurement, out RecordReading recordReading, out DefinitionsAndTypes.RecordFileType recordFileType) && recordFileType == DefinitionsAndTypes.RecordFileType.TransmissionLine)
                 {
                     /// 测量数据记录
                     MeasurementRecord = recordMeasurement;
@@ -138,13 +138,13 @@ namespace HgLoggerPlusUtilities
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)]
         static double RawDumpPointToVolt(int rawInput, DefinitionsAndTypes.AnalyserModel analyserModel)
         {
-            // M5_0 counts are scaled by 5 before conversion.
-            if (analyserModel == DefinitionsAndTypes.AnalyserModel.M5_0)
+            // 2537 X/Xi counts are scaled by 5 before conversion.
+            if (analyserModel == DefinitionsAndTypes.AnalyserModel.Analyser2537X)
             {
                 rawInput *= 5;
             }
             // The divisor is a double, so this divides in floating point. For example, 1234
-            // becomes 0.001234 V, and on M5_0 it becomes 0.00617 V.
+            // becomes 0.001234 V, and on a 2537 X/Xi it becomes 0.00617 V.
             return rawInput / (1000 * 1000.00);
         }
 
@@ -166,8 +166,8 @@ namespace HgLoggerPlusUtilities
             resultString.AppendLine(PeakTableHeader);
             resultString.AppendLine(PeakTableLine == null? "No Peak Detected" : PeakTableLine);
 
-            // The M5_0 magnitude header puts an Area column where the other models have Mag.
-            resultString.AppendLine(_CurrentMagnitudeHeader == DefinitionsAndTypes.MagnitudeHeader.M5_0 ? "  Date     Time   Typ  C Stat  AdTim     Vol    Bl  BlDev  MaxV    Area    ng/m3" : "  Date     Time   Typ  C Stat  AdTim     Vol    Bl  BlDev  MaxV     Mag    ng/m3");
+            // The Area magnitude header puts an Area column where the Mag header has Mag.
+            resultString.AppendLine(_CurrentMagnitudeHeader == DefinitionsAndTypes.MagnitudeHeader.Area ? "  Date     Time   Typ  C Stat  AdTim     Vol    Bl  BlDev  MaxV    Area    ng/m3" : "  Date     Time   Typ  C Stat  AdTim     Vol    Bl  BlDev  MaxV     Mag    ng/m3");
             resultString.AppendLine(MeasurementLine == null? "" : MeasurementLine);
             resultString.AppendLine();
 

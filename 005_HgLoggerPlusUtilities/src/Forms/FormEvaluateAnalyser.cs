@@ -4,7 +4,6 @@ using System.Threading;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 using WelmeTia.Utilities;
-using WelmeTiaLib;
 
 namespace HgLoggerPlusUtilities.Forms
 {

@@ -851,7 +851,7 @@ namespace HgLoggerPlusUtilities.Forms
                                             outputTypeSelection[(int)DefinitionsAndTypes.OutputTypeSelection.NatureGasQC]
                                         )
                                         {
-                                            if (recordFileType == DefinitionsAndTypes.RecordFileType.TypedDataRecord)
+                                            if (recordFileType == DefinitionsAndTypes.RecordFileType.TransmissionLine)
                                             {
                                                 // Measurement records are kept whenever Data or
                                                 // natural gas QC is selected, because the QC pairing
@@ -1477,7 +1477,7 @@ namespace HgLoggerPlusUtilities.Forms
                                 // single sheet, without paging.
                                 if (needCreatingExcelFile)
                                 {
-                                    OfficeTools.OpenSpreadDocument(out spreadsheetDocument, saveFileNameExcel, autoSave: true);
+                                    OfficeTools.OpenSpreadDocument(out spreadsheetDocument, saveFileNameExcel, isEditable: true);
                                     spreadSheetData = OfficeTools.AddANewSheet(
                                                         spreadsheetDocument,
                                                         listOfCalibrationOutput[0].GenerateExcelColumnsFormat(eventStatusFilter, cartridgeSelection),
@@ -1611,7 +1611,7 @@ namespace HgLoggerPlusUtilities.Forms
                             {
                                 if (needCreatingExcelFile)
                                 {
-                                    OfficeTools.OpenSpreadDocument(out spreadsheetDocument, saveFileNameExcel, autoSave: true);
+                                    OfficeTools.OpenSpreadDocument(out spreadsheetDocument, saveFileNameExcel, isEditable: true);
                                     spreadSheetData = OfficeTools.AddANewSheet(
                                                             spreadsheetDocument,
                                                             listOfRawDumpOutput[0].GenerateExcelColumnsFormat(),
@@ -1681,7 +1681,7 @@ namespace HgLoggerPlusUtilities.Forms
                             {
                                 if (needCreatingExcelFile)
                                 {
-                                    OfficeTools.OpenSpreadDocument(out spreadsheetDocument, saveFileNameExcel, autoSave: true);
+                                    OfficeTools.OpenSpreadDocument(out spreadsheetDocument, saveFileNameExcel, isEditable: true);
                                     spreadSheetData = OfficeTools.AddANewSheet(
                                                             spreadsheetDocument,
                                                             listOfNaturalGasQC[0].GenerateExcelColumnsFormat(eventStatusFilter, cartridgeSelection),
@@ -1946,29 +1946,29 @@ namespace HgLoggerPlusUtilities.Forms
             // The designer's texts are replaced by labels from DefinitionsAndTypes, so they stay
             // in step with the export headers.
             checkBoxCartridgeA.Checked = true;
-            checkBoxCartridgeA.Text = DefinitionsAndTypes.CartridgeSelectionExcelHeader[(int)DefinitionsAndTypes.CartridgeSelection.CartridgeA];
+            checkBoxCartridgeA.Text = DefinitionsAndTypes.CartridgeSelectionExcelHeader[(int)DefinitionsAndTypes.CartridgeSelection.Cartridge_A];
             checkBoxCartridgeB.Checked = true;
-            checkBoxCartridgeB.Text = DefinitionsAndTypes.CartridgeSelectionExcelHeader[(int)DefinitionsAndTypes.CartridgeSelection.CartridgeB];
+            checkBoxCartridgeB.Text = DefinitionsAndTypes.CartridgeSelectionExcelHeader[(int)DefinitionsAndTypes.CartridgeSelection.Cartridge_B];
         }
 
         private void InitEventStatusFilterCheckBoxes()
         {
             checkBoxEventStatus0.Checked = DefaultStatusOfEventStatusFilter;
-            checkBoxEventStatus0.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.NoEvents];
+            checkBoxEventStatus0.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.Events0];
             checkBoxEventStatus1.Checked = true;
-            checkBoxEventStatus1.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.Event1];
+            checkBoxEventStatus1.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.Events1];
             checkBoxEventStatus2.Checked = true;
-            checkBoxEventStatus2.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.Event2];
+            checkBoxEventStatus2.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.Events2];
             checkBoxEventStatus3.Checked = true;
-            checkBoxEventStatus3.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.Events1And2];
+            checkBoxEventStatus3.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.Events3];
             checkBoxEventStatus4.Checked = true;
-            checkBoxEventStatus4.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.Event3];
+            checkBoxEventStatus4.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.Events4];
             checkBoxEventStatus5.Checked = true;
-            checkBoxEventStatus5.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.Events1And3];
+            checkBoxEventStatus5.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.Events5];
             checkBoxEventStatus6.Checked = true;
-            checkBoxEventStatus6.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.Events2And3];
+            checkBoxEventStatus6.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.Events6];
             checkBoxEventStatus7.Checked = true;
-            checkBoxEventStatus7.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.Events1And2And3];
+            checkBoxEventStatus7.Text = DefinitionsAndTypes.EventStatusExcelHeader[(int)DefinitionsAndTypes.EventStatus.Events7];
         }
 
         private void InitOutputTypeCheckBoxes()

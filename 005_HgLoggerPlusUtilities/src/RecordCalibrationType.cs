@@ -1,0 +1,8 @@
+namespace HgLoggerPlusUtilities
+{
+    public enum RecordCalibrationType
+    {
+        Zero,
+        Span
+    }
+}
