@@ -638,7 +638,7 @@ namespace HgLoggerPlusUtilities
                         TaskPreInit();
                         AppendLog($"Purging data from table {TransmissionLinesTableName} (Transmission Lines)...", 2);
 
-                        _ = Task.Run(() => PurgeDataTableObject!.PurgeAsync(TransmissionLinesTableName, ConnectionName!, $" ComputerRxTimeLocal >= {beginDT.Ticks} AND ComputerRxTimeLocal <= {endDT.Ticks}",
+                        _ = Task.Run(() => PurgeDataTableObject!.PurgeAsync(TransmissionLinesTableName, ConnectionName!, $" InstrumentRxTimeLocal >= {beginDT.Ticks} AND InstrumentRxTimeLocal <= {endDT.Ticks}",
                             TokenSource!.Token));
                     }
                 }
@@ -694,7 +694,7 @@ namespace HgLoggerPlusUtilities
                 // MinValue..MaxValue, so the value is checked before constructing it.
                 if (firstTicks > DateTime.MinValue.Ticks)
                 {
-                    firstDT = new DateTime(firstTicks - TimeSpan.TicksPerSecond);
+                    firstDT = new DateTime(firstTicks);
 
                     using SQLiteCommand lastCommand = new SQLiteCommand(lastDTSQL, connection);
                     lastCommand.Parameters.AddWithValue("@name", ConnectionName);

@@ -154,7 +154,7 @@ namespace HgLoggerPlusUtilities
         {
             System.Text.StringBuilder SBuilder = new System.Text.StringBuilder();
 
-            SBuilder.Append("INSERT INTO Measurements (ID, Name, Label, InstrumentTime, InstrumentRxTimeLocal, InstrumentRxTimeUnixUTC, ");
+            SBuilder.Append("INSERT INTO Measurements (ID, Name, Label, InstrumentTime, InstrumentRxTimeLocal, InstrumentRxTimeUTC, ");
             SBuilder.Append("InstrumentTimeUnix, InstrumentRxTimeUnixLocal, InstrumentRxTimeUnixUTC, ");
             SBuilder.Append("InstrumentActivity, InstrumentCartridge, InstrumentZeroSubtraction, InstrumentDesorbtionFlag, ");
             SBuilder.Append("InstrumentEventFlag, InstrumentABCycle, ");
@@ -166,7 +166,7 @@ namespace HgLoggerPlusUtilities
 
             SBuilder.Append('(');
 
-            SBuilder.Append($"'{ID:N}', '{EscapeSql(ConnectionName)}', {Label}, {InstrumentTime}, {InstrumentRxTimeLocal}, {InstrumentRxTimeUnixUTC}, ");
+            SBuilder.Append($"'{ID:N}', '{EscapeSql(ConnectionName)}', {Label}, {InstrumentTime}, {InstrumentRxTimeLocal}, {InstrumentRxTimeUTC}, ");
             SBuilder.Append($"{InstrumentTimeUnix}, {InstrumentRxTimeUnixLocal}, {InstrumentRxTimeUnixUTC}, ");
             SBuilder.Append($"'{EscapeSql(InstrumentMeasurementsOnlyActivity)}', '{EscapeSql(InstrumentCartridge)}', {InstrumentZeroSubtraction}, '{EscapeSql(InstrumentDesorbtionFlag)}',");
             SBuilder.Append($"{InstrumentEventFlag}, {InstrumentABCycle}, ");
@@ -283,7 +283,7 @@ namespace HgLoggerPlusUtilities
         /// </summary>
         public virtual DocumentFormat.OpenXml.Spreadsheet.Row GenerateExcelMeasurementRowOfHeader(System.Collections.Generic.IList<bool> eventStatusFilter = null, System.Collections.Generic.IList<bool> cartridgeSelection = null)
         {
-            System.Collections.Generic.List<string> HeaderColumns = new System.Collections.Generic.List<string>((MagnitudeHeaderSelection == DefinitionsAndTypes.MagnitudeHeader.Area ? "Date Time,Activity,Cartridge,Zero Subtraction,Desorption,Event,AB Cycle,Sample Volume,Baseline Voltage,Baseline Std. Dev.,Peak Max. Voltage,Peak Magnitude,Concentration ng/m3" :
+            System.Collections.Generic.List<string> HeaderColumns = new System.Collections.Generic.List<string>((MagnitudeHeaderSelection == DefinitionsAndTypes.MagnitudeHeader.Mag ? "Date Time,Activity,Cartridge,Zero Subtraction,Desorption,Event,AB Cycle,Sample Volume,Baseline Voltage,Baseline Std. Dev.,Peak Max. Voltage,Peak Magnitude,Concentration ng/m3" :
                                                                                                                   "Date Time,Activity,Cartridge,Zero Subtraction,Desorption,Event,AB Cycle,Sample Volume,Baseline Voltage,Baseline Std. Dev.,Peak Max. Voltage,Peak Area,Concentration ng/m3").Split(new char[] { ',' }, System.StringSplitOptions.RemoveEmptyEntries));
 
             if (eventStatusFilter != null)

@@ -59,7 +59,7 @@ namespace HgLoggerPlusUtilities
             {
                 // Marker lines are tested first, so a marker is never read as data. A line ending
                 // in -9999 closes the raw block, and its own values are dropped.
-                if (rawDumpReadings[i] == "RAWDUMP:")
+                if (rawDumpReadings[i].StartsWith("RAWDUMP:"))
                 {
                     rawDumpFlag = true;
                     continue;

@@ -863,6 +863,7 @@ namespace HgLoggerPlusUtilities.Forms
                                                 {
                                                     if (outputLine.IsMeasurementData)
                                                     {
+                                                        outputLine.MagnitudeHeaderSelection = magnitudeHeaderSelection;
                                                         listOfDataOutput.Add(outputLine);
                                                     }
                                                 }
