@@ -493,8 +493,7 @@ Public Module Db
             .ForeignKeys = True,
             .DateTimeKind = DateTimeKind.Local,
             .JournalMode = SQLiteJournalModeEnum.Wal,  'Write ahead logging: don't block data in and query out
-            .LegacyFormat = False,
-            .DateTimeFormat = SQLiteDateFormats.Ticks
+            .LegacyFormat = False
         }
 
         ' BinaryGUID off stores GUIDs as text, which is what GuidToSQLite writes and DBGuidDef

@@ -1812,7 +1812,7 @@ Public Module uConnections
             Sender.Update()
         End Sub
 
-        Public Sub Load(AReader As SQLiteDataReader)
+        Public Overloads Sub Load(AReader As SQLiteDataReader)
             If Proxy Then
                 Return
             End If
@@ -2199,7 +2199,7 @@ Public Module uConnections
             End Try
         End Sub
 
-        Public Sub Load(AReader As SQLiteDataReader)
+        Public Overloads Sub Load(AReader As SQLiteDataReader)
             If Proxy Then
                 Return
             End If

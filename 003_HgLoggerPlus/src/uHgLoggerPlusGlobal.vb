@@ -1571,7 +1571,7 @@ Public Module uHgLoggerPlusGlobal
     ''' Trimmed parts are joined with dots and blank parts are skipped without adding dots. {" ",
     ''' "a", "", "b"} gives "a.b". No element may be Nothing.
     ''' </summary>
-    Public Function MakeObjectName(ByVal Strings() As String) As String
+    Public Function MakeObjectName(ByVal ParamArray Strings() As String) As String
 
         Dim i As Integer
         Dim s As String
