@@ -63,6 +63,22 @@ Public Class MainForm
         Return Form
     End Function
 
+    ''' <summary>
+    ''' The serial or TCP connection of the reader's SerialConnections row, loaded and opened.
+    ''' </summary>
+    Public Shared Function LoadConnection(AReader As SQLiteDataReader) As Connection
+        If Db.DBInt32Def(AReader, 1, 0) = eHardware.hw2537TCP Then
+            Dim T As New TCPConnection()
+            T.Load(AReader)
+            ' The TCP Load does not open the connection.
+            T.Update()
+            Return T
+        End If
+        Dim S As New SerialConnection()
+        S.Load(AReader)
+        Return S
+    End Function
+
     Private Sub MainFormLoad(sender As Object, e As EventArgs)
         AppStart = Now
         InitializeAppGlobals()
@@ -81,18 +97,7 @@ Public Class MainForm
         Dim Reader As SQLiteDataReader = Db.QueryConfig(Nothing, "SELECT * FROM " & Db.tblSerialConnections)
         If Reader IsNot Nothing Then
             While Reader.Read()
-                Dim C As Connection
-                If Db.DBInt32Def(Reader, 1, 0) = eHardware.hw2537TCP Then
-                    Dim T As New TCPConnection()
-                    T.Load(Reader)
-                    ' The TCP Load does not open the connection.
-                    T.Update()
-                    C = T
-                Else
-                    Dim S As New SerialConnection()
-                    S.Load(Reader)
-                    C = S
-                End If
+                Dim C As Connection = LoadConnection(Reader)
                 Connections.Add(C)
                 MakeConnectionForm(C)
             End While
@@ -145,11 +150,17 @@ Public Class MainForm
     End Sub
 
     ''' <summary>
-    ''' Shows the edit dialog prepared by BeginEdit. OK hands the proxy's values to the connection,
-    ''' which a new connection joins the list with; Abort deletes it.
+    ''' Shows the edit dialog prepared by BeginEdit.
     ''' </summary>
     Private Sub ShowEditConnection()
-        Dim Result As DialogResult = frmEditConnection.ShowDialog(Me)
+        ApplyConnectionEdit(frmEditConnection.ShowDialog(Me))
+    End Sub
+
+    ''' <summary>
+    ''' OK hands the proxy's values to the connection, which a new connection joins the list with;
+    ''' Abort deletes it.
+    ''' </summary>
+    Public Sub ApplyConnectionEdit(Result As DialogResult)
         Dim C As Connection = frmEditConnection.EditedConnection
         Dim OldName As String = C.Name
 
