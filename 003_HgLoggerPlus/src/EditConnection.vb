@@ -61,7 +61,7 @@ Public Class EditConnection
         Else
             EditedConnection = EditedTCPConnection
             If NewConnection Then
-                uHgLoggerPlusGlobal.frmEditConnection.EditedTCPConnection.Assign(ProxyTCPConnection)
+                ProxyTCPConnection.Assign(uHgLoggerPlusGlobal.frmEditConnection.EditedTCPConnection)
             Else
                 ProxyTCPConnection.Assign(uHgLoggerPlusGlobal.frmEditConnection.EditedTCPConnection)
             End If

@@ -604,6 +604,12 @@ Public Module Servers
 
 
         Private Sub OnConnected(ByVal ar As IAsyncResult)
+            ' A refused or failed connect throws here and raises nothing.
+            Try
+                DirectCast(ar.AsyncState, Socket).EndConnect(ar)
+            Catch ex As Exception
+                Return
+            End Try
             ' Handlers run before _OpenConnected is updated, so inside this event
             ' OpenConnected still shows its previous value.
             RaiseEvent OnConnectSuccessful(Me, New EventArgs)

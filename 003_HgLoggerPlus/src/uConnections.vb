@@ -1498,10 +1498,8 @@ Public Module uConnections
             FileStreamWriteASCIILine(ExportFile(HgLoggerFileType.Data, AnAnalyzerTime), ALine, True)
             FileStreamWriteASCIILine(ExportFile(HgLoggerFileType.InternalData, AnAnalyzerTime), ALine, True)
 
-            ' Doubled quotes are first collapsed and then every quote is doubled. Both "it's" and
-            ' "it''s" become "it''s", so text that was already escaped is not escaped twice.
-            Smp = ALine.Replace("''", "'")
-            Smp = Smp.Replace("'", "''")
+            ' PostData quotes the text itself.
+            Smp = ALine
 
             ' This ID is reused as the Measurement ID below, which ties a measurement to its
             ' Readings row.
@@ -1609,7 +1607,7 @@ Public Module uConnections
                 ' A parse failure is ignored. The Measurement is still posted with its ID and
                 ' label, plus whatever fields were filled before the failure.
                 Try
-                    M.LoadFromASCIITransmission(Name, ItemProps, ALine, AComputerTime)
+                    M.LoadFromASCIITransmission(Name, M.Label, ALine, AComputerTime)
                 Catch
 
                 End Try
