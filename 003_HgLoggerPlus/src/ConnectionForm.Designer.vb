@@ -52,5 +52,5 @@ Partial Class ConnectionForm
         CType(grdConnection2537, System.ComponentModel.ISupportInitialize).EndInit()
         ResumeLayout(False)
     End Sub
-    Friend grdConnection2537 As DataGridView
+    Public grdConnection2537 As DataGridView
 End Class

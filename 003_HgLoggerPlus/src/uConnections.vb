@@ -1878,7 +1878,11 @@ Public Module uConnections
             End If
 
             Port = New SerialPort()
-            Port.ReceivedBytesThreshold = 1
+            Try
+                Port.ReceivedBytesThreshold = 1
+            Catch ex As NotImplementedException
+                ' Mono has no setter for it; 1 is the default.
+            End Try
             Port.DataBits = 8
             Port.Parity = Parity.None
             Port.StopBits = StopBits.One
