@@ -1,0 +1,45 @@
+''' <summary>
+''' Faults mended in the first commit's code.
+''' </summary>
+<Collection("Program")>
+Public Class SlipTests
+
+    Private ReadOnly F As ProgramFixture
+
+    Public Sub New(AFixture As ProgramFixture)
+        F = AFixture
+    End Sub
+
+    <Fact>
+    Public Sub RefusedTcpConnectReportsNoSuccess()
+        Dim Master As New Servers.TCPMaster("127.0.0.1", CUShort(ProgramFixture.FreePort()))
+        Dim Reported As Boolean = False
+        AddHandler Master.OnConnectSuccessful, Sub(Sender, E) Reported = True
+        Master.Reconnect()
+        Thread.Sleep(1000)
+        Assert.False(Reported)
+    End Sub
+
+    <Fact>
+    Public Sub NewTcpConnectionAfterAnEditStartsFromItsOwnValues()
+        Dim Edited As Connection = F.AddConnection("Edited TCP", ProgramFixture.FreePort())
+        Dim ProxyName As String = F.Ui(Function()
+                                           frmEditConnection.BeginEdit(Edited)
+                                           frmEditConnection.BeginEdit(Nothing, False)
+                                           Return frmEditConnection.ProxyTCPConnection.Name
+                                       End Function)
+        Assert.Equal(frmEditConnection.EditedTCPConnection.Name, ProxyName)
+    End Sub
+
+    <Fact>
+    Public Sub SavedLinesKeepTheirQuotesAndMeasurementsTheConnectionsLabel()
+        Dim C As Connection = F.AddConnection("Quotes", ProgramFixture.FreePort())
+        F.Ui(Sub()
+                 C.Description = "Site 'A'"
+                 C.SaveTransmissionLine("Operator's note", Now, Now, Nothing, False)
+                 C.SaveTransmissionLine(File.ReadAllLines(Path.Combine(ProgramFixture.Stubs, "Analyzer2537", "sample.txt")).Last(), Now, Now, Nothing, False)
+             End Sub)
+        Assert.Equal(1, ProgramFixture.DataScalar("SELECT COUNT(*) FROM Readings WHERE Name=@Name AND TransmissionLine='Operator''s note'", "Quotes"))
+        Assert.Equal("Site 'A'", ProgramFixture.DataScalar("SELECT Label FROM Measurements WHERE Name=@Name", "Quotes"))
+    End Sub
+End Class
