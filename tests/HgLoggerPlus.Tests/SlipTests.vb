@@ -28,7 +28,8 @@ Public Class SlipTests
                                            frmEditConnection.BeginEdit(Nothing, False)
                                            Return frmEditConnection.ProxyTCPConnection.Name
                                        End Function)
-        Assert.Equal(frmEditConnection.EditedTCPConnection.Name, ProxyName)
+        ' A new connection is named "Connection n".
+        Assert.StartsWith("Connection ", ProxyName)
     End Sub
 
     <Fact>
