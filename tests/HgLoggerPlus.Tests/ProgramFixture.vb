@@ -78,8 +78,8 @@ Public Class ProgramFixture
                   End Function)
     End Function
 
-    Public Shared Function DataScalar(ASQL As String, AName As String) As Object
-        Using Connection As New SQLiteConnection("Data Source=" & DataPath)
+    Public Shared Function DataScalar(ASQL As String, AName As String, Optional ADatabase As String = Nothing) As Object
+        Using Connection As New SQLiteConnection("Data Source=" & If(ADatabase, DataPath))
             Connection.Open()
             Using Command As New SQLiteCommand(ASQL, Connection)
                 Command.Parameters.AddWithValue("@Name", AName)

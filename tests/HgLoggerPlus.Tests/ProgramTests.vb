@@ -48,6 +48,24 @@ Public Class ProgramTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub RenamedConnectionKeepsOneRowAndADeletedOneLeaves()
+        Dim C As Connection = F.AddConnection("Before", ProgramFixture.FreePort())
+        F.Ui(Sub()
+                 frmEditConnection.BeginEdit(C)
+                 frmEditConnection.ProxyTCPConnection.Name = "After"
+                 F.Main.ApplyConnectionEdit(DialogResult.OK)
+             End Sub)
+        Dim Rows As Func(Of Object) = Function() ProgramFixture.DataScalar("SELECT group_concat(Name) FROM SerialConnections WHERE Name IN ('Before', @Name)", "After", ConfigPath)
+        Assert.Equal("After", Rows())
+        F.Ui(Sub()
+                 frmEditConnection.BeginEdit(C)
+                 F.Main.ApplyConnectionEdit(DialogResult.Abort)
+             End Sub)
+        Assert.Equal(DBNull.Value, Rows())
+        Assert.DoesNotContain(C, Connections)
+    End Sub
+
     ''' <summary>
     ''' Mono never raises DataReceived: the lines go to the serial connection's own line handling.
     ''' </summary>
