@@ -42,7 +42,6 @@ Public Class MainForm
         Item.Text = AConnection.FullName()
         Item.SubItems(1).Text = AConnection.ShortPath()
         If AConnection.FForm IsNot Nothing Then AConnection.FForm.Text = AConnection.FullName()
-        RefreshSystemProperties()
     End Sub
 
     Public Sub RefreshSystemProperties()
@@ -188,8 +187,8 @@ Public Class MainForm
             Connections.Remove(C)
             lvConnections.Items.Remove(ItemByConnection(C))
             C.FForm.Dispose()
-            RefreshSystemProperties()
         End If
+        RefreshSystemProperties()
     End Sub
 
     Private Sub MainFormFormClosing(sender As Object, e As FormClosingEventArgs)
