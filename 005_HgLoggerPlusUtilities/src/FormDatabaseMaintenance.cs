@@ -1,5 +1,4 @@
 using System.Data.SQLite;
-using HgLoggerPlusUtilities.DatabaseFields;
 using HgLoggerPlusUtilities.Forms;
 using WelmeTia.Utilities;
 
@@ -303,7 +302,7 @@ namespace HgLoggerPlusUtilities
 
                     if (await fileParser.ParseAsync(fname))
                     {
-                        if (fileParser.CurrentFileType == DefinitionsAndTypes.RecordFileType.Readings)
+                        if (fileParser.CurrentFileType == DefinitionsAndTypes.RecordFileType.TransmissionLine)
                         {
                             // Create new importer for this data file.
                             RecordsImporter importer = new RecordsImporter(DataConnectionString!);
@@ -639,7 +638,7 @@ namespace HgLoggerPlusUtilities
                         TaskPreInit();
                         AppendLog($"Purging data from table {TransmissionLinesTableName} (Transmission Lines)...", 2);
 
-                        _ = Task.Run(() => PurgeDataTableObject!.PurgeAsync(TransmissionLinesTableName, ConnectionName!, $" ComputerRxTimeLocal >= {beginDT.Ticks} AND ComputerRxTimeLocal <= {endDT.Ticks}",
+                        _ = Task.Run(() => PurgeDataTableObject!.PurgeAsync(TransmissionLinesTableName, ConnectionName!, $" InstrumentRxTimeLocal >= {beginDT.Ticks} AND InstrumentRxTimeLocal <= {endDT.Ticks}",
                             TokenSource!.Token));
                     }
                 }
@@ -695,7 +694,7 @@ namespace HgLoggerPlusUtilities
                 // MinValue..MaxValue, so the value is checked before constructing it.
                 if (firstTicks > DateTime.MinValue.Ticks)
                 {
-                    firstDT = new DateTime(firstTicks - TimeSpan.TicksPerSecond);
+                    firstDT = new DateTime(firstTicks);
 
                     using SQLiteCommand lastCommand = new SQLiteCommand(lastDTSQL, connection);
                     lastCommand.Parameters.AddWithValue("@name", ConnectionName);
