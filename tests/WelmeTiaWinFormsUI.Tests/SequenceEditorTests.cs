@@ -95,8 +95,6 @@ public class SequenceEditorTests
         Show(ref sequence, "", out var changed, out var saved,
             () => Type(1, 0, "25"),
             () => Tool("toolStripButtonCancel"),
-            () => Ui.Press("Yes"),
-            // Mono asks again: hiding a modal form raises FormClosing there.
             () => Ui.Press("Yes"));
 
         Assert.Same(original, sequence);
@@ -118,7 +116,6 @@ public class SequenceEditorTests
                 Assert.Equal("100.0", Grid[1, 0].Value);
             },
             () => Tool("toolStripButtonCancel"),
-            () => Ui.Press("Yes"),
             () => Ui.Press("Yes"));
     }
 

@@ -1523,11 +1523,10 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
 
         private void ToolStripButtonCancelClick(object? sender, EventArgs e)
         {
-            if (ConfirmQuit())
-            {
-                // Cancel hides the form, which ends ShowDialog and lets InitAndShowDialog return.
-                Hide();
-            }
+            // Closing asks ConfirmQuit once, in FormClosing, and ends ShowDialog so that
+            // InitAndShowDialog returns; a hidden modal form leaves the caller's window disabled
+            // under Mono and asks twice there.
+            Close();
         }
 
         private void ToolStripButtonClearAllClick(object? sender, EventArgs e)
