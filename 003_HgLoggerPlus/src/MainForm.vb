@@ -104,6 +104,7 @@ Public Class MainForm
         End If
 
         tmrEngine.Start()
+        uModbus.StartPolling()
     End Sub
 
     ''' <summary>
@@ -194,6 +195,7 @@ Public Class MainForm
     Private Sub MainFormFormClosing(sender As Object, e As FormClosingEventArgs)
         AppClosing = True
         tmrEngine.Stop()
+        uModbus.StopPolling()
         Db.WriteForm(Me)
         For Each C As Connection In Connections
             Db.WriteForm(C.FForm)

@@ -153,6 +153,88 @@ Public Module uModbus
         Public Sub New(AConnection As uConnections.TCPConnection)
             MyBase.New(AConnection)
             FMaster = New uModbusTCP.ModbusTCPMaster(Me)
+
+            ' The analyser's ancillary holding registers (unit 1), in the order of the Analyzer
+            ' file's header; temperatures and powers are stored *10.
+            Datapoints.Add(New uModbus_11301135_Sensors.Datapoint(1, 40001, "Internal temperature", False, 10))
+            Datapoints.Add(New uModbus_11301135_Sensors.Datapoint(1, 40002, "Perm source temperature", False, 10))
+            Datapoints.Add(New uModbus_11301135_Sensors.Datapoint(1, 40003, "Heater A power", False, 10))
+            Datapoints.Add(New uModbus_11301135_Sensors.Datapoint(1, 40004, "Heater B power", False, 10))
+            Datapoints.Add(New uModbus_11301135_Sensors.Datapoint(1, 40005, "Lamp DOut", False, 1))
+            Datapoints.Add(New uModbus_11301135_Sensors.Datapoint(1, 40006, "Lamp current", False, 10))
+            Datapoints.Add(New uModbus_11301135_Sensors.Datapoint(1, 40007, "Lamp voltage", False, 10))
+            Datapoints.Add(New uModbus_11301135_Sensors.Datapoint(1, 40008, "Lamp temperature", False, 10))
+        End Sub
+
+        ''' <summary>
+        ''' A slow poll reads the eight values and, when the connection saves ancillary data and
+        ''' one read succeeded, adds a line "Time,8 values" to the Analyzer file.
+        ''' </summary>
+        Public Overrides Sub Poll(AnInterval As PollIntervals)
+            If AnInterval = PollIntervals.Quick Then Exit Sub
+            Dim AReadValue() As UShort = Nothing
+            Dim Received As Boolean = False
+            For Each dtp As uModbus_11301135_Sensors.Datapoint In Datapoints
+                If FMaster.ReadHoldingRegisters(dtp.FSlaveID, dtp.FAddress, 1, AReadValue) = ModbusMaster.Reply.OK Then
+                    FLastRx = Date.Now
+                    dtp.LastRxTime = Date.Now
+                    dtp.FInternalValue = AReadValue(0)
+                    Received = True
+                End If
+            Next
+            If Not (Received AndAlso CType(FConnection, uConnections.TCPConnection).SaveAncillaryData) Then Exit Sub
+            Dim CurrentTime As Date = Date.Now
+            Dim Line As String = CurrentTime.ToString("yyyy-MM-dd HH:mm:ss") & "," & String.Join(",",
+                Datapoints.Select(Function(dtp) CurrentDataValue(dtp.Name).ToString("F2", WelmeTia.Utilities.StringTools.GetPeriodDecimalSeparatorCulture())))
+            FileStreamWriteASCIILine(FConnection.ExportFile(uConnections.HgLoggerFileType.Analyzer, CurrentTime), Line, True)
         End Sub
     End Class
+
+    Public Const SlowPollSeconds As Integer = 5
+    Private PollThread As Threading.Thread
+    Private PollStop As Boolean
+
+    ''' <summary>
+    ''' Starts the background poll of every connection's Modbus devices: reads block up to 500 ms
+    ''' and a save waits on the UI thread, so they run on their own thread.
+    ''' </summary>
+    Public Sub StartPolling()
+        PollStop = False
+        PollThread = New Threading.Thread(AddressOf PollLoop) With {.IsBackground = True, .Name = "Modbus poll"}
+        PollThread.Start()
+    End Sub
+
+    Public Sub StopPolling()
+        PollStop = True
+        ' A save that waits on the closing UI thread cannot finish, so the wait is short.
+        If PollThread IsNot Nothing Then PollThread.Join(1000)
+    End Sub
+
+    ''' <summary>
+    ''' Quick polls, and every SlowPollSeconds a slow poll that reads and saves; a device whose
+    ''' master is not connected is opened again on the slow poll instead.
+    ''' </summary>
+    Private Sub PollLoop()
+        Dim NextSlow As Date = Date.MinValue
+        While Not PollStop
+            Dim Interval As PollIntervals = If(Date.Now >= NextSlow, PollIntervals.Slow, PollIntervals.Quick)
+            If Interval = PollIntervals.Slow Then NextSlow = Date.Now.AddSeconds(SlowPollSeconds)
+            For Each C As uConnections.Connection In uConnections.Connections.ToArray()
+                Dim T As uConnections.TCPConnection = TryCast(C, uConnections.TCPConnection)
+                For Each Device As uModbus_11301135_Sensors.HardwareDevice In {C.FSensorDevice, If(T Is Nothing, Nothing, T.FAnalyzerDevice)}
+                    If Device Is Nothing OrElse PollStop Then Continue For
+                    Try
+                        If Device.FMaster.IsConnected() Then
+                            Device.Poll(Interval)
+                        ElseIf Interval = PollIntervals.Slow AndAlso Device.CanBeActive() Then
+                            Device.FMaster.Reopen()
+                        End If
+                    Catch ex As Exception
+                        Trace("uModbus.PollLoop " & ex.Message)
+                    End Try
+                Next
+            Next
+            Threading.Thread.Sleep(100)
+        End While
+    End Sub
 End Module
