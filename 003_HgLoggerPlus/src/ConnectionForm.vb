@@ -23,6 +23,7 @@ Public Class ConnectionForm
         Text = AConnection.FullName()
         Cache2537 = New Db.VirtualDbCache(AConnection.Name, grdConnection2537, Db.tblGridPreset, 500)
         UpdateDataInGrid(grdConnection2537)
+        InitSensorViews()
     End Sub
 
     ''' <summary>
@@ -39,15 +40,6 @@ Public Class ConnectionForm
     ''' A single measurement line was stored; the grid is refreshed by UpdateDataInGrid.
     ''' </summary>
     Public Sub NewLineOf_Measurements_Coming()
-    End Sub
-
-    Public Sub NewLineOf_1130_1135_Coming()
-    End Sub
-
-    Public Sub UpdateSensorView(i As Integer, Changed As Boolean)
-    End Sub
-
-    Public Sub SensorDataReceivedHandler(Sender As Connection, sensorDevice As uModbus_11301135_Sensors.SensorDevice)
     End Sub
 
     Private Sub GrdConnection2537CellValueNeeded(sender As Object, e As DataGridViewCellValueEventArgs)
