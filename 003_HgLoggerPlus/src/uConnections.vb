@@ -90,10 +90,15 @@ Public Module uConnections
     ''' either already belongs to AConnection or can be opened now.
     ''' </summary>
     Public Function IsCOMPortValid(ACOMPort As String, Optional AConnection As SerialConnection = Nothing) As Boolean
-        ' The name must match GetPortNames exactly, including case.
+        ' The name must match GetPortNames exactly, including case. Off Windows that list does
+        ' not hold the COMn links, so there the test open decides.
+#If LINUX Then
+        If IsComportUsed(ACOMPort, AConnection) Then
+#Else
         If Array.IndexOf(SerialPort.GetPortNames(), ACOMPort) = -1 Then
             Return False
         ElseIf IsComportUsed(ACOMPort, AConnection) Then
+#End If
             Return False
         ElseIf AConnection IsNot Nothing AndAlso Not String.IsNullOrEmpty(AConnection.COMPort) AndAlso AConnection.COMPort.Equals(ACOMPort) Then
             Return True
@@ -102,7 +107,11 @@ Public Module uConnections
             ' opened.
             Dim TestPort As New SerialPort()
             Try
-                TestPort.ReceivedBytesThreshold = 1
+                Try
+                    TestPort.ReceivedBytesThreshold = 1
+                Catch ex As NotImplementedException
+                    ' Mono has no setter for it; 1 is the default.
+                End Try
                 TestPort.DataBits = 8
                 TestPort.Parity = Parity.None
                 TestPort.StopBits = StopBits.One
@@ -722,7 +731,7 @@ Public Module uConnections
 
 
         Public Function Faulted() As Boolean
-            Faulted = FFaulted
+            Faulted = FFaulted OrElse (FSensorDevice IsNot Nothing AndAlso FSensorDevice.FFailed)
         End Function
 
 

@@ -49,7 +49,14 @@ Public Module uModbus_11301135_Sensors
         Public FSlaveID As Integer = -1
         Public FAddress As Integer = -1
         Public FInternalValue As Double = Double.NaN
-        Public FValue As Double = Double.NaN
+        ''' <summary>
+        ''' The user value: the internal (register) value divided by Factor.
+        ''' </summary>
+        Public ReadOnly Property FValue As Double
+            Get
+                Return FInternalValue / Factor
+            End Get
+        End Property
         ''' <summary>
         ''' NaN means no setpoint is waiting; Poll writes any other value to the controller.
         ''' </summary>
@@ -97,6 +104,7 @@ Public Module uModbus_11301135_Sensors
         Public Property Setpoint1 As Double
             Set(value As Double)
                 FSP1 = value
+                If FSPDtp1 IsNot Nothing Then FSPDtp1.FUserValue = value
             End Set
             Get
                 Return FSP1
@@ -106,6 +114,7 @@ Public Module uModbus_11301135_Sensors
         Public Property Setpoint2 As Double
             Set(value As Double)
                 FSP2 = value
+                If FSPDtp2 IsNot Nothing Then FSPDtp2.FUserValue = value
             End Set
             Get
                 Return FSP2
@@ -175,6 +184,10 @@ Public Module uModbus_11301135_Sensors
         Public FMaster As uModbus.ModbusMaster
         Public FConnection As uConnections.Connection
         Public FLastRx As Date
+        ''' <summary>
+        ''' Set while the master's port cannot be opened; the connection shows it as a fault.
+        ''' </summary>
+        Public FFailed As Boolean
 
         Public Sub New(AConnection As uConnections.Connection)
             FConnection = AConnection
@@ -240,11 +253,11 @@ Public Module uModbus_11301135_Sensors
             Return FConnection.FForm
         End Function 'OwnerForm
         Public Sub SetFail()
-
+            FFailed = True
         End Sub
 
         Public Sub ClearFail()
-
+            FFailed = False
         End Sub
 
         Public Delegate Sub Modbus2537DataReceived(Sender As uConnections.TCPConnection)
@@ -373,9 +386,9 @@ Public Module uModbus_11301135_Sensors
             RemoveDatapoint("1135 Case temp")
             RemoveDatapoint("1135 Case temp sp. 1")
             RemoveDatapoint("1135 Case temp sp. 2")
-            RemoveSensorItem("1135 Particulate temp")
-            RemoveSensorItem("1135 Pyrolizer temp")
-            RemoveSensorItem("1135 Case temp")
+            RemoveSensorItem("1135 Particulate temp C°")
+            RemoveSensorItem("1135 Pyrolizer temp C°")
+            RemoveSensorItem("1135 Case temp C°")
 
         End Sub 'Remove1135
 
@@ -468,6 +481,7 @@ Public Module uModbus_11301135_Sensors
                         ' and nothing is written; e.g. 120 with Factor 10 is written as 1200.
                         If dtp.FUserValue.Equals(Double.NaN) = False Then
                             SetTempSetpoint(dtp.FSlaveID, dtp.FAddress, dtp.FUserValue * dtp.Factor)
+                            dtp.FUserValue = Double.NaN
                         End If 'if
                     End If 'if
                 Next
@@ -534,7 +548,7 @@ Public Module uModbus_11301135_Sensors
                 If AConnectionForm Is Nothing Then AConnectionForm = MainForm.FormByConnection(frmHgLoggerPlus, FConnection)
                 ' Invoke blocks this thread until the form has handled the data; the view updates
                 ' below use BeginInvoke and do not wait.
-                AConnectionForm.Invoke(New ModbusDataReceived(AddressOf ConnectionForm.SensorDataReceivedHandler), FConnection, Me)
+                AConnectionForm.Invoke(New ModbusDataReceived(AddressOf AConnectionForm.SensorDataReceivedHandler), FConnection, Me)
                 Result = AddDataLineToFile(currentTime, denuderTemp, denuderTempSp1, denuderTempSp2,
                           sampleLineTemp, sampleLineTempSp1, sampleLineTempSp2,
                           externalHeaterTemp, externalHeaterTempSp1, externalHeaterTempSp2,
