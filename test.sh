@@ -32,7 +32,10 @@ log=$(mktemp)
 for dll in tests/*/bin/Debug/net48/*.Tests.dll; do
   [ -e "$dll" ] || continue
   echo "== $dll"
-  (cd "$(dirname "$dll")" && mono "$runner" "$(basename "$dll")" -noshadow -parallel none) 2>&1 | tee -a "$log" || status=1
+  # The program's tests open the 1130 stand-in's pty, which Mono's SerialPort does only with the ioctl shim.
+  preload=""
+  [[ $dll == */HgLoggerPlus.Tests.dll ]] && preload="$PWD/stubs/Sensors1130/bin/libptyioctl.so"
+  (cd "$(dirname "$dll")" && LD_PRELOAD="$preload" mono "$runner" "$(basename "$dll")" -noshadow -parallel none) 2>&1 | tee -a "$log" || status=1
 done
 # One closing line for all the assemblies.
 awk -F'[:,] *' '/Total: [0-9]+, Errors/ { t += $2; e += $4; f += $6 } END { print "tests: " t - f - e " passed, " f + e " failed" }' "$log"

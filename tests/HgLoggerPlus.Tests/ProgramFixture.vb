@@ -51,9 +51,9 @@ Public Class ProgramFixture
         Listener.Stop()
     End Function
 
-    Public Shared Function StartAnalyzer(APort As Integer) As Process
-        Return Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" ""{1}"" --port {2} --delay 20 --modbus-port {3}",
-            Path.Combine(Stubs, "Analyzer2537", "bin", "Debug", "net48", "Analyzer2537.exe"), Path.Combine(Stubs, "Analyzer2537", "sample.txt"), APort, FreePort())) With {
+    Public Shared Function StartAnalyzer(APort As Integer, Optional AModbusPort As Integer = 0, Optional AnArgs As String = "") As Process
+        Return Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" ""{1}"" --port {2} --delay 20 --modbus-port {3} {4}",
+            Path.Combine(Stubs, "Analyzer2537", "bin", "Debug", "net48", "Analyzer2537.exe"), Path.Combine(Stubs, "Analyzer2537", "sample.txt"), APort, If(AModbusPort = 0, FreePort(), AModbusPort), AnArgs)) With {
             .UseShellExecute = False, .RedirectStandardOutput = True})
     End Function
 

@@ -43,4 +43,21 @@ Public Class SlipTests
         Assert.Equal(1, ProgramFixture.DataScalar("SELECT COUNT(*) FROM Readings WHERE Name=@Name AND TransmissionLine='Operator''s note'", "Quotes"))
         Assert.Equal("Site 'A'", ProgramFixture.DataScalar("SELECT Label FROM Measurements WHERE Name=@Name", "Quotes"))
     End Sub
+
+    <Fact>
+    Public Sub Remove1135RemovesThe1135SensorItems()
+        Dim Device As New uModbus_11301135_Sensors.SensorDevice(Nothing)
+        Device.Add1135()
+        Device.Remove1135()
+        Assert.Equal(5, Device.SensorList.Count)
+    End Sub
+
+    <Fact>
+    Public Sub A1130PortThatCannotOpenShowsAsTheConnectionsFault()
+        Dim C As New SerialConnection() With {.FCOMPort1130 = "COM99"}
+        C.FSensorDevice = New uModbus_11301135_Sensors.SensorDevice(C)
+        Dim Before As String = C.GetImageKey()
+        C.OpenDevice()
+        Assert.Equal({"Ok", "Warning"}, {Before, C.GetImageKey()})
+    End Sub
 End Class
