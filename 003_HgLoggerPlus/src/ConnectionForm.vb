@@ -21,9 +21,9 @@ Public Class ConnectionForm
         ' The window's saved position is kept under this name.
         Name = MakeObjectName(Name, AConnection.Name)
         Text = AConnection.FullName()
+        InitSensorViews()
         Cache2537 = New Db.VirtualDbCache(AConnection.Name, grdConnection2537, Db.tblGridPreset, 500)
         UpdateDataInGrid(grdConnection2537)
-        InitSensorViews()
     End Sub
 
     ''' <summary>

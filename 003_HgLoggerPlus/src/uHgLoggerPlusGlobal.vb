@@ -397,6 +397,10 @@ Public Module uHgLoggerPlusGlobal
         Dim result As List(Of String)
 
         coms = SerialPort.GetPortNames()
+#If LINUX Then
+        ' WMI is Windows-only: off Windows the ports are listed by their names alone.
+        Return coms.ToList()
+#End If
         searcher = New System.Management.ManagementObjectSearcher("root\cimv2", "SELECT * FROM Win32_SerialPort")
         coll = searcher.Get
 
