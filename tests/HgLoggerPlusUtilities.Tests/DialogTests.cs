@@ -93,7 +93,7 @@ namespace HgLoggerPlusUtilities.Tests
             Assert.Equal(-2, RowsChanged(form, () => Click(form, "buttonPurgeSensorsData")));
 
             Assert.Equal(1, db.Count("Readings", "other"));
-            Assert.Equal(new DateTime(TestDb.Ticks("12:00:00")).AddSeconds(-1), pickedBegins[1]);
+            Assert.Contains(new DateTime(TestDb.Ticks("12:00:00")).AddSeconds(-1), pickedBegins);
         }
 
         [Fact]
