@@ -64,6 +64,8 @@ Public Class ModbusTests
         Finally
             If Sensors IsNot Nothing Then Sensors.Kill()
             Socat.Kill()
+            File.Delete("COM91")
+            File.Delete("SENSORS91")
         End Try
     End Sub
 
