@@ -26,12 +26,10 @@ Public Class ConditionEditor
             Me.DialogResult = System.Windows.Forms.DialogResult.None
         Else
             Proxy.FValue = Proxy.FValue.Trim
-            ' A value naming a column is a column reference and gets EnsureQuote. Literals are
+            ' A value naming a column is a column reference and stays unquoted. Literals are
             ' checked against the column's type below.
-            If (Not (My.Forms.PresetEdit.ColumnByName(Proxy.Value) Is Nothing)) Then
-                Proxy.Value = uHgLoggerPlusGlobal.EnsureQuote(Proxy.Value)
-            Else
-                Select Case My.Forms.PresetEdit.ColumnByName(Proxy.Column).DataType
+            If (frmPresetEdit.ColumnByName(Proxy.Value) Is Nothing) Then
+                Select Case frmPresetEdit.ColumnByName(Proxy.Column).DataType
                     Case PresetEdit.ColType.Int
                         Dim i As Int32
                         If (Not Int32.TryParse(Proxy.Value, i)) Then

@@ -69,13 +69,13 @@ Public Module Db
     ''' Only the file path is set here. WAL mode is stored in the database file, so plain
     ''' connections opened from this string still use it.
     ''' </summary>
-    Private ReadOnly Property DataConnectionString As String
+    Public ReadOnly Property DataConnectionString As String
         Get
             Return String.Format("Data Source={0}", DataPath)
         End Get
     End Property
 
-    Private ReadOnly Property ConfigConnectionString As String
+    Public ReadOnly Property ConfigConnectionString As String
         Get
             Return String.Format("Data Source={0}", ConfigPath)
         End Get
@@ -363,7 +363,7 @@ Public Module Db
                     "ORDER BY Sensors.ComputerRxTimeLocal")
             PostConfig(connection, tbl, {"Name", "SQL"},
                 "1135",
-                "SELECT Sensors.ComputerRxTimeLocal,Sensors.Particulate, Sensors.Pyrolizer " &
+                "SELECT Sensors.ComputerRxTimeLocal,Sensors.Particulate,Sensors.Pyrolizer " &
                 "FROM Sensors " &
                 "WHERE Sensors.Name=[HgLoggerPlusConnectionName] " &
                     "ORDER BY Sensors.ComputerRxTimeLocal")
@@ -520,11 +520,11 @@ Public Module Db
     End Sub
 
     ''' <summary>
-    ''' Example: "1130" gives "_1130Reduced". The prefix keeps names that begin with a digit usable
-    ''' as unquoted identifiers.
+    ''' Example: "1130" gives "_1130Reduced", "2537 Stability" "_2537_StabilityReduced". The prefix
+    ''' and the underscores keep the name usable as an unquoted identifier.
     ''' </summary>
     Public Function ReductionTableName(APreset As String) As String
-        Return "_" & APreset & "Reduced"
+        Return "_" & APreset.Replace(" ", "_") & "Reduced"
     End Function
 
     ''' <summary> Automatically creates a reduction table based on an existing SQL preset. </summary>
@@ -1859,20 +1859,20 @@ Public Module Db
         Inherits StringConverter
         Public Overrides Function GetStandardValuesSupported(context As ITypeDescriptorContext) As Boolean
             ' A value list is offered only when the selected column is known to PresetEdit.
-            Return My.Forms.PresetEdit.ColumnByName(frmConditionEditor.Proxy.Column) IsNot Nothing
+            Return frmPresetEdit.ColumnByName(frmConditionEditor.Proxy.Column) IsNot Nothing
         End Function
         Public Overrides Function GetStandardValuesExclusive(context As ITypeDescriptorContext) As Boolean
-            Dim PC As PresetEdit.PresetColumn = My.Forms.PresetEdit.ColumnByName(frmConditionEditor.Proxy.Column)
+            Dim PC As PresetEdit.PresetColumn = frmPresetEdit.ColumnByName(frmConditionEditor.Proxy.Column)
             ' Without an Allowed list the dropdown is not exclusive, so a free value can be typed
             ' while compatible column names are still suggested.
             Return PC IsNot Nothing AndAlso PC.Allowed.Count > 0
         End Function
         Public Overrides Function GetStandardValues(context As ITypeDescriptorContext) As StandardValuesCollection
-            Dim PC As PresetEdit.PresetColumn = My.Forms.PresetEdit.ColumnByName(frmConditionEditor.Proxy.Column)
+            Dim PC As PresetEdit.PresetColumn = frmPresetEdit.ColumnByName(frmConditionEditor.Proxy.Column)
             If PC Is Nothing Then
                 Return Nothing
             ElseIf PC.Allowed.Count = 0 Then
-                Dim AllowedColumns As List(Of String) = My.Forms.PresetEdit.GetCompatibleColumnNames(PC)
+                Dim AllowedColumns As List(Of String) = frmPresetEdit.GetCompatibleColumnNames(PC)
                 Return New StandardValuesCollection(AllowedColumns)
             Else
                 Return New StandardValuesCollection(PC.Allowed)
@@ -1935,7 +1935,7 @@ Public Module Db
             Dim Cond As String() = ALine.Split({Space(1)}, StringSplitOptions.RemoveEmptyEntries)
             FColumn = Cond(0)
             FCondition = Cond(1)
-            FValue = RemoveQuotes(Cond(2))
+            FValue = Cond(2)
         End Sub
 
         Public Function IsSilent() As Boolean

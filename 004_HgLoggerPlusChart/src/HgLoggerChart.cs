@@ -726,6 +726,9 @@ namespace HgLoggerPlusChart {
             // live look historic.
             bool isLiveDisplaying = isShowingLiveData;
             if (currentChartType == ChartType.Sensors) {
+                // Both ends are read again, so a chart opened on an empty table and the page count of
+                // a page the user is viewing follow the new rows.
+                FindDateTimeTicksForTheFirstAndLastRecord(this.currentChartType, instrumentConnectionName, dbDataConnectionString, out _dateTimeTicksForTheFirstRecord, out _dateTimeTicksForTheLastRecord);
                 if (isLiveDisplaying) {
                     System.Text.StringBuilder sb = new System.Text.StringBuilder();
                     sb.Append(this.GetGeneralSQLByChartPreset(currentChartPreset, instrumentConnectionName));
@@ -739,7 +742,7 @@ namespace HgLoggerPlusChart {
                             using (SQLiteDataReader reader = new SQLiteCommand(sb.ToString(), sqliteConn).ExecuteReader()) {
                                 if (reader.Read()) {
                                     _dateTimeTicksForTheLastRecord = reader.GetInt64(0);
-                                    if (_dateTimeTicksForTheLastRecord > DateTime.MinValue.Ticks || _dateTimeTicksForTheLastRecord < DateTime.MaxValue.Ticks) {
+                                    if (_dateTimeTicksForTheLastRecord > DateTime.MinValue.Ticks && _dateTimeTicksForTheLastRecord < DateTime.MaxValue.Ticks) {
                                         int totalPages = GetTotalPages(dateTimeTicksForTheFirstRecord, dateTimeTicksForTheLastRecord, currentTimeRange);
                                         // The scrollbar is moved to the new last page, then the
                                         // new values are appended rather than the page being
@@ -791,10 +794,8 @@ namespace HgLoggerPlusChart {
                 TotalMeasurementsTableRows = GetRowsOfMeasurementsTable(instrumentConnectionName);
                 // Read before Maximum can grow, for the same reason as in ANewSensorsLineComing.
                 bool isLiveDisplaying = isShowingLiveData;
-                long firstRecTicks;
-                // Only the last record is refreshed; the stored first record is kept and
-                // firstRecTicks is not used.
-                FindDateTimeTicksForTheFirstAndLastRecord(this.currentChartType, instrumentConnectionName, dbDataConnectionString, out firstRecTicks, out _dateTimeTicksForTheLastRecord, true);
+                // Both ends are read again: a chart opened on an empty table has no first record yet.
+                FindDateTimeTicksForTheFirstAndLastRecord(this.currentChartType, instrumentConnectionName, dbDataConnectionString, out _dateTimeTicksForTheFirstRecord, out _dateTimeTicksForTheLastRecord);
                 int totalPages = GetTotalPages(dateTimeTicksForTheFirstRecord, dateTimeTicksForTheLastRecord, currentTimeRange);
 
                 if (totalPages > hScrollBarChartX.Maximum) {
