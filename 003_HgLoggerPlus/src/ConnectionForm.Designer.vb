@@ -49,7 +49,7 @@ Partial Class ConnectionForm
         grdConnection2537.Name = "grdConnection2537"
         grdConnection2537.ReadOnly = True
         grdConnection2537.RowHeadersVisible = False
-        grdConnection2537.Size = New Size(884, 280)
+        grdConnection2537.Size = New Size(1000, 280)
         grdConnection2537.TabIndex = 0
         grdConnection2537.VirtualMode = True
         AddHandler grdConnection2537.CellValueNeeded, AddressOf GrdConnection2537CellValueNeeded
@@ -60,14 +60,14 @@ Partial Class ConnectionForm
         tsConnection.Items.AddRange(New ToolStripItem() {cbbPreset2537, btnPresetNew, btnPresetEdit, New ToolStripSeparator(), cbbChartPreset, cbbTimeRange, btnChartPresetEdit, New ToolStripSeparator(), btnExportData, btnDatabaseMaintenance, btnEvaluateAnalyser})
         tsConnection.Location = New Point(0, 0)
         tsConnection.Name = "tsConnection"
-        tsConnection.Size = New Size(884, 25)
+        tsConnection.Size = New Size(1000, 25)
         tsConnection.TabIndex = 1
         ' 
         ' cbbPreset2537
         ' 
         cbbPreset2537.DropDownStyle = ComboBoxStyle.DropDownList
         cbbPreset2537.Name = "cbbPreset2537"
-        cbbPreset2537.Size = New Size(160, 25)
+        cbbPreset2537.Size = New Size(140, 25)
         cbbPreset2537.ToolTipText = "Grid preset"
         AddHandler cbbPreset2537.SelectedIndexChanged, AddressOf CbbPreset2537SelectedIndexChanged
         ' 
@@ -87,7 +87,7 @@ Partial Class ConnectionForm
         ' 
         cbbChartPreset.DropDownStyle = ComboBoxStyle.DropDownList
         cbbChartPreset.Name = "cbbChartPreset"
-        cbbChartPreset.Size = New Size(160, 25)
+        cbbChartPreset.Size = New Size(140, 25)
         cbbChartPreset.ToolTipText = "Chart preset"
         AddHandler cbbChartPreset.SelectedIndexChanged, AddressOf CbbChartSelectedIndexChanged
         ' 
@@ -95,7 +95,7 @@ Partial Class ConnectionForm
         ' 
         cbbTimeRange.DropDownStyle = ComboBoxStyle.DropDownList
         cbbTimeRange.Name = "cbbTimeRange"
-        cbbTimeRange.Size = New Size(80, 25)
+        cbbTimeRange.Size = New Size(70, 25)
         cbbTimeRange.ToolTipText = "Chart time range"
         AddHandler cbbTimeRange.SelectedIndexChanged, AddressOf CbbChartSelectedIndexChanged
         ' 
@@ -131,7 +131,7 @@ Partial Class ConnectionForm
         splConnection.Orientation = Orientation.Horizontal
         splConnection.Panel1.Controls.Add(grdConnection2537)
         splConnection.Panel2.Controls.Add(chart)
-        splConnection.Size = New Size(884, 576)
+        splConnection.Size = New Size(1000, 615)
         splConnection.SplitterDistance = 280
         splConnection.TabIndex = 2
         ' 
@@ -140,13 +140,13 @@ Partial Class ConnectionForm
         chart.Dock = DockStyle.Fill
         chart.Location = New Point(0, 0)
         chart.Name = "chart"
-        chart.Size = New Size(884, 292)
+        chart.Size = New Size(1000, 331)
         chart.TabIndex = 0
         ' 
         ' ConnectionForm
         ' 
         AutoScaleMode = AutoScaleMode.None
-        ClientSize = New Size(884, 601)
+        ClientSize = New Size(1000, 640)
         Controls.Add(splConnection)
         Controls.Add(tsConnection)
         Font = New System.Drawing.Font("Segoe UI", 9.0F, FontStyle.Regular, GraphicsUnit.Point, CByte(0))

@@ -2824,7 +2824,7 @@ Public Module Db
                 ' ARow Mod FRowsPerPage is the offset within the page. Example: row 1234 is offset
                 ' 234. The row-count test covers a last page that is shorter than FRowsPerPage.
                 If IsRowCachedInPage(i, ARow) AndAlso ARow Mod FRowsPerPage < FPages(i).FTable.Rows.Count Then
-                    Element = FPages(i).FTable.Rows(ARow Mod FRowsPerPage)(ACol)
+                    Element = FormatField(FPages(i).FTable, ACol, ARow Mod FRowsPerPage)
                     Return True
                 End If
             Next
