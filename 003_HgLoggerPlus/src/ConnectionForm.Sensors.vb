@@ -57,6 +57,7 @@ Partial Class ConnectionForm
     ''' A row of the Sensors table was stored: the 1130 grid shows it.
     ''' </summary>
     Public Sub NewLineOf_1130_1135_Coming()
+        chart.ANewSensorsLineComing()
         UpdateDataInGrid(grdConnection1130)
     End Sub
 
