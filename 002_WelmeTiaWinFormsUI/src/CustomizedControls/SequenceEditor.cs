@@ -42,7 +42,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
 
         /// <summary>
         /// Edit mode runs the dialog modally and then writes back the file name, a clone of the
-        /// edited sequence and the changed/saved flags; test mode writes nothing back through the
+        /// saved sequence (when saved) and the changed/saved flags; test mode writes nothing back through the
         /// ref arguments.
         /// </summary>
         public void InitAndShowDialog(string formTitle, ref RunSequence cs, ref string currentSequenceFileName, ref bool isChanged, ref bool isSaved, Color commandNameSelectionBackColor, bool isCmdTestMode = false)
