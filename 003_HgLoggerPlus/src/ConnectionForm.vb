@@ -136,7 +136,8 @@ Public Class ConnectionForm
     End Sub
 
     ''' <summary>
-    ''' A single measurement line was stored; the grid is refreshed by UpdateDataInGrid.
+    ''' Measurement lines were stored (one from the connection, a batch from the engine); the grid
+    ''' is refreshed by UpdateDataInGrid.
     ''' </summary>
     Public Sub NewLineOf_Measurements_Coming()
         chart.ANewMeasurementsLineComing()

@@ -113,7 +113,11 @@ Public Class MainForm
     Private Sub TmrEngineTick(sender As Object, e As EventArgs)
         EngineCounter += 1
         For Each C As Connection In Connections.ToArray()
-            If C.ProcessTransmissionLines() Then C.FForm.UpdateDataInGrid(C.FForm.grdConnection2537)
+            ' A batch of lines is handed on here, to the grid and the chart, as the form does a single line.
+            If C.ProcessTransmissionLines() Then
+                C.FForm.NewLineOf_Measurements_Coming()
+                C.FForm.UpdateDataInGrid(C.FForm.grdConnection2537)
+            End If
             If TypeOf C Is TCPConnection Then
                 Dim WatchDogTriggered, TCPFaulted As Boolean
                 CType(C, TCPConnection).CheckWatchDog(WatchDogTriggered, TCPFaulted)

@@ -19,15 +19,16 @@ Public Class ViewTests
 
     ''' <summary>
     ''' A serial connection with the sample's lines logged (Mono raises no DataReceived), one at a
-    ''' time as an analyser sends them: the window hears of a line stored on its own.
+    ''' time as an analyser sends them: the window hears of a line stored on its own. A burst is
+    ''' stored in one engine tick, which the main window hands on.
     ''' </summary>
-    Private Function Logged(AName As String) As Connection
+    Private Function Logged(AName As String, Optional ABurst As Boolean = False) As Connection
         Dim C As Connection = F.AddConnection(AName)
         Dim Receive As MethodInfo = GetType(Connection).GetMethod("ProcessReceivedData", BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {GetType(String)}, Nothing)
         Dim Lines As String() = File.ReadAllLines(Sample)
         For i As Integer = 0 To Lines.Length - 1
             Receive.Invoke(C, {Lines(i)})
-            ProgramFixture.WaitFor(Function() ProgramFixture.RowCount("Readings", AName) > i)
+            If Not ABurst Then ProgramFixture.WaitFor(Function() ProgramFixture.RowCount("Readings", AName) > i)
         Next
         ProgramFixture.WaitFor(Function() ProgramFixture.RowCount("Measurements", AName) = 6)
         Return C
@@ -131,11 +132,11 @@ Public Class ViewTests
     End Sub
 
     ''' <summary>
-    ''' The chart opens on an empty table; the logged lines reach it through the window.
+    ''' The chart opens on an empty table; the logged lines, one by one or in a burst, reach it.
     ''' </summary>
-    <Fact>
-    Public Sub ChartOpenedOnAnEmptyTableDrawsTheLoggedConcentrationOnOnePage()
-        Dim C As Connection = Logged("Empty chart")
+    <Theory, InlineData(False), InlineData(True)>
+    Public Sub ChartOpenedOnAnEmptyTableDrawsTheLoggedConcentrationOnOnePage(ABurst As Boolean)
+        Dim C As Connection = Logged("Empty chart " & ABurst, ABurst)
         ProgramFixture.WaitFor(Function() F.Ui(Function() Points(C.FForm.chart)) = 6)
         Assert.Equal({6, 0}, F.Ui(Function() {Points(C.FForm.chart), Pages(C.FForm.chart).Maximum}))
     End Sub
