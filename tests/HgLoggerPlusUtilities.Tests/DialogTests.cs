@@ -145,22 +145,42 @@ namespace HgLoggerPlusUtilities.Tests
             }
         }
 
+        /// <summary>
+        ///     Runs the dialog's evaluation of the analyser file as its Evaluate button does.
+        /// </summary>
+        private static bool Evaluate(FormEvaluateAnalyser form, TestDb db)
+        {
+            form.InitAndShow(db.Folder);
+            var evaluation = (Task<bool>)typeof(FormEvaluateAnalyser).GetMethod("ProcessFilesAsync", BindingFlags.NonPublic | BindingFlags.Instance)
+                .Invoke(form, new object[] { new[] { db.AnalyserFile }, db.Folder, CancellationToken.None });
+            TestDb.Wait(() => evaluation.IsCompleted);
+            return evaluation.Result;
+        }
+
         [Fact]
         public void EvaluatesAnAnalyserIntoTkoutFiles()
         {
             var db = new TestDb();
             using var form = new FormEvaluateAnalyser();
-            form.InitAndShow(db.Folder);
-
-            var evaluation = (Task<bool>)typeof(FormEvaluateAnalyser).GetMethod("ProcessFilesAsync", BindingFlags.NonPublic | BindingFlags.Instance)
-                .Invoke(form, new object[] { new[] { db.AnalyserFile }, db.Folder, CancellationToken.None });
-            TestDb.Wait(() => evaluation.IsCompleted);
-
-            Assert.True(evaluation.Result);
+            Assert.True(Evaluate(form, db));
             Assert.Equal("2537X-0042", form.Controls.Find("textBoxAnalyserSerialNumber", true)[0].Text);
             Assert.Equal(new[] { TestDb.Line("12:00:00", "ZERO", "A", 0.002, 0.0), TestDb.Line("12:05:00", "SPAN", "B", 20.1, 12.0) }, File.ReadAllLines(Path.Combine(db.Folder, "TKOUT.CAL")));
             string[] measurements = File.ReadAllLines(Path.Combine(db.Folder, "TKOUT.DAT"));
             Assert.Equal(new[] { "2024-06-01 12:20", "2024-06-01 12:25", TestDb.Line("12:30:00", "CONT", "A", 15.204, 1.530) }, measurements.Skip(2));
+        }
+
+        /// <summary>
+        ///     A file holding its lines twice (the stand-in sends its file again on each reconnect)
+        ///     ends the evaluation with its failure in the log.
+        /// </summary>
+        [Fact]
+        public void EvaluationOfATimeHeldTwiceEndsAndReportsTheFailure()
+        {
+            var db = new TestDb();
+            File.AppendAllLines(db.AnalyserFile, File.ReadAllLines(db.AnalyserFile));
+            using var form = new FormEvaluateAnalyser();
+            Assert.False(Evaluate(form, db));
+            Assert.Contains("Failed to generate evaluation data", form.Controls.Find("textBoxTransactionLog", true)[0].Text);
         }
     }
 }

@@ -430,9 +430,18 @@ namespace HgLoggerPlusUtilities.Forms
                         // still falls through to here.
                         if (!token.IsCancellationRequested)
                         {
-                            AnaylserEvaluator evaluator = new AnaylserEvaluator(measurementData, calibrationReadings);
+                            try
+                            {
+                                AnaylserEvaluator evaluator = new AnaylserEvaluator(measurementData, calibrationReadings);
 
-                            s = await evaluator.GenerateEvaluationAsync(outputFolder, token);
+                                s = await evaluator.GenerateEvaluationAsync(outputFolder, token);
+                            }
+                            catch (ArgumentException ex)
+                            {
+                                // The evaluator refuses an instrument time held twice; the run
+                                // ends as a failure, reported below.
+                                AppendLog(ex.Message, 2);
+                            }
 
                             if (s)
                             {
