@@ -124,6 +124,9 @@ public class SequenceEditorTests
     {
         var sequence = Sequence(InstrumentTypeOf26002700.Instrument2600, ("Heater A", "127", 0, 30));
         var file = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".ETF");
+        // Mono's file dialog opens on the desktop folder first and refuses to save while that
+        // folder is missing, as it is in a fresh home.
+        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Path.GetTempPath());
 
         Show(ref sequence, "", out _, out var saved,
             () =>
