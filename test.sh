@@ -21,7 +21,7 @@ fi
 
 # One X server for every test assembly.
 if [ -z "${DISPLAY:-}" ]; then
-  exec env TEST_SH_BUILT=1 xvfb-run -a -s "-screen 0 1280x1024x24" "$0" "$@"
+  exec env TEST_SH_BUILT=1 xvfb-run -a -s "-screen 0 1280x1024x24 -noreset" "$0" "$@"
 fi
 
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"

@@ -25,8 +25,8 @@ public sealed class DataWriterTests : IDisposable
         binaryWriter.Write(new byte[] { 3 }, binary);
 
         // A file exists as soon as the writer opens it, so the wait is for its whole content.
-        Assert.True(ModbusRelayTests.WaitFor(() => File.Exists(text) && new FileInfo(text).Length == 8
-            && File.Exists(binary) && new FileInfo(binary).Length == 3));
+        Assert.True(ModbusRelayTests.WaitFor(() => File.Exists(text) && File.ReadAllText(text).Length == 8
+            && File.Exists(binary) && File.ReadAllBytes(binary).Length == 3));
         Assert.True(textWriter.Stop() & binaryWriter.Stop());
         Assert.Equal("1.5;2.5;", File.ReadAllText(text));
         Assert.Equal(new byte[] { 1, 2, 3 }, File.ReadAllBytes(binary));
