@@ -1,4 +1,5 @@
 using System;
+using System.Data.SQLite;
 
 namespace HgLoggerPlusUtilities
 {
@@ -37,6 +38,11 @@ namespace HgLoggerPlusUtilities
         ///     A query whose first column is the ID of the row this record joins
         /// </summary>
         public virtual string GenerateJoinRelationCheckSQL() => "";
+
+        /// <summary>
+        ///     Gives the command the values that this record's SQL names as parameters
+        /// </summary>
+        public virtual void SetSQLParameters(SQLiteParameterCollection parameters) => parameters.Clear();
 
         public abstract string GenerateOriginalTextOutputLine();
 

@@ -1,4 +1,5 @@
 using System;
+using System.Data.SQLite;
 using System.Text;
 using DocumentFormat.OpenXml.Spreadsheet;
 using WelmeTia.Utilities;
@@ -73,22 +74,21 @@ namespace HgLoggerPlusUtilities
 
         #region SQLite related methods
 
+        /// <summary>
+        ///     The Sensors table's columns of the 22 values, in the order of <see cref="Values"/>
+        /// </summary>
+        private static readonly string[] ValueColumns =
+        {
+            "Denuder", "DenuderSp1", "DenuderSp2", "SampleLine", "SampleLineSp1", "SampleLineSp2",
+            "ExternalHeater", "ExternalHeaterSp1", "ExternalHeaterSp2", "Case1130", "Case1130Sp1", "Case1130Sp2",
+            "SampleFlow", "Particulate", "ParticulateSp1", "ParticulateSp2", "Pyrolizer", "PyrolizerSp1", "PyrolizerSp2",
+            "Case1135", "Case1135Sp1", "Case1135Sp2"
+        };
+
         public override string GenerateInsertSQL()
         {
-            var stringBuilder = new StringBuilder();
-
-            stringBuilder.Append("INSERT INTO Sensors (ID, Name, ComputerRxTimeLocal, Denuder, DenuderSp1, DenuderSp2, SampleLine, SampleLineSp1, SampleLineSp2, ");
-            stringBuilder.Append("ExternalHeater, ExternalHeaterSp1, ExternalHeaterSp2, Case1130, Case1130Sp1, Case1130Sp2, SampleFlow, ");
-            stringBuilder.Append("Particulate, ParticulateSp1, ParticulateSp2, Pyrolizer, PyrolizerSp1, PyrolizerSp2, Case1135, Case1135Sp1, Case1135Sp2, IDMeasurement) VALUES ");
-            stringBuilder.Append($"('{ID:N}', '{Utilities.SQLSingleQuotationFilter(ConnectionName)}', {ComputerRxTimeLocal}");
-            foreach (double value in Values)
-            {
-                stringBuilder.Append(", ");
-                stringBuilder.Append(Utilities.DoubleToDbSQLString(value));
-            }
-            stringBuilder.Append(IDMeasurement == Guid.Empty ? ", NULL)" : $", '{IDMeasurement:N}')");
-
-            return stringBuilder.ToString();
+            return $"INSERT INTO Sensors (ID, Name, ComputerRxTimeLocal, {string.Join(", ", ValueColumns)}, IDMeasurement) " +
+                   $"VALUES (@ID, @Name, @Time, @{string.Join(", @", ValueColumns)}, @IDMeasurement)";
         }
 
         /// <summary>
@@ -96,7 +96,7 @@ namespace HgLoggerPlusUtilities
         /// </summary>
         public override string GenerateDuplicationCheckSQL()
         {
-            return $"SELECT ComputerRxTimeLocal FROM Sensors WHERE ComputerRxTimeLocal = {ComputerRxTimeLocal} AND Name = '{Utilities.SQLSingleQuotationFilter(ConnectionName)}' LIMIT 1";
+            return "SELECT ComputerRxTimeLocal FROM Sensors WHERE ComputerRxTimeLocal = @Time AND Name = @Name LIMIT 1";
         }
 
         /// <summary>
@@ -104,7 +104,24 @@ namespace HgLoggerPlusUtilities
         /// </summary>
         public override string GenerateJoinRelationCheckSQL()
         {
-            return $"SELECT ID FROM Measurements WHERE Name = '{Utilities.SQLSingleQuotationFilter(ConnectionName)}' AND InstrumentTime <= {ComputerRxTimeLocal} ORDER BY InstrumentTime DESC LIMIT 1";
+            return "SELECT ID FROM Measurements WHERE Name = @Name AND InstrumentTime <= @Time ORDER BY InstrumentTime DESC LIMIT 1";
+        }
+
+        /// <summary>
+        ///     The ID and measurement ID as 32 hex digits, a missing value or measurement as NULL
+        /// </summary>
+        public override void SetSQLParameters(SQLiteParameterCollection parameters)
+        {
+            base.SetSQLParameters(parameters);
+            parameters.AddWithValue("@ID", ID.ToString("N"));
+            parameters.AddWithValue("@Name", ConnectionName);
+            parameters.AddWithValue("@Time", ComputerRxTimeLocal);
+            double[] values = Values;
+            for (int i = 0; i < values.Length; i++)
+            {
+                parameters.AddWithValue("@" + ValueColumns[i], double.IsNaN(values[i]) ? DBNull.Value : values[i]);
+            }
+            parameters.AddWithValue("@IDMeasurement", IDMeasurement == Guid.Empty ? DBNull.Value : IDMeasurement.ToString("N"));
         }
 
         #endregion

@@ -77,6 +77,7 @@ namespace HgLoggerPlusUtilities
                 if (record.NeedsDuplicationCheck)
                 {
                     cmd.CommandText = record.GenerateDuplicationCheckSQL();
+                    record.SetSQLParameters(cmd.Parameters);
 
                     try
                     {
@@ -154,6 +155,7 @@ namespace HgLoggerPlusUtilities
                                 }
 
                                 cmd.CommandText = record.GenerateInsertSQL();
+                                record.SetSQLParameters(cmd.Parameters);
 
                                 try
                                 {
@@ -239,6 +241,7 @@ namespace HgLoggerPlusUtilities
                 else
                 {
                     cmd.CommandText = record.GenerateJoinRelationCheckSQL();
+                    record.SetSQLParameters(cmd.Parameters);
 
                     try
                     {
