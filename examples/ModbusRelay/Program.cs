@@ -8,7 +8,7 @@ using WelmeTia.Utilities;
 
 var slave = new TcpListener(IPAddress.Loopback, 0);
 slave.Start();
-new Thread(() =>
+var slaveThread = new Thread(() =>
 {
     // The slave answers function 3 with each holding register holding 100 + its address.
     using var link = slave.AcceptTcpClient();
@@ -25,7 +25,8 @@ new Thread(() =>
         for (var i = 0; i < count; i++) reply[10 + 2 * i] = (byte)(100 + first + i);
         stream.Write(reply, 0, reply.Length);
     }
-}) { IsBackground = true }.Start();
+}) { IsBackground = true };
+slaveThread.Start();
 
 using var relay = new ModbusViaTCP
 {
@@ -62,4 +63,7 @@ while (relay.ModbusComm.DequeueAMessage(ref message))
     Console.WriteLine($"{body.MessageType,-8} {body.Source} -> {body.Destination}  unit {body.UnitID}, function {body.FuncCode} ({Utilities_Modbus.GetModbusFunctionCodeName(body.FuncCode)}), session {message.IndexKey}");
     Console.WriteLine($"         {StringTools.ByteArrayToHexString(body.RawMessage, " ")}");
 }
+// Closing the relay closes its link to the slave, whose read then ends.
+relay.Dispose();
+slaveThread.Join(5000);
 return 0;
