@@ -149,4 +149,27 @@ public class ModbusFrameTests
 
         Assert.Equal(new byte[] { 4, 0x12, 0x34, 0x56, 0x78 }, request.SendingMessage.Skip(12));
     }
+
+    [Fact]
+    public void LittleEndianSettingsConvertOnlyTheFieldsAFrameHas()
+    {
+        ModbusEndiannessAndAddressOffset Little(ModbusEndiannessAndAddressOffset.ModbusEndianness order) => new() { Endianness = order };
+        var both = Little(ModbusEndiannessAndAddressOffset.ModbusEndianness.BothLittleEndian);
+        var inside = Little(ModbusEndiannessAndAddressOffset.ModbusEndianness.InsideLittleEndian);
+        var response = ModbusMessage.ModbusMessageType.Response;
+
+        var writeEcho = Parse(new byte[] { 0, 1, 0, 0, 0, 6, 1, 0x10, 0, 5, 0, 2 }, response, both, Standard).Message;
+        var oneRegister = Parse(new byte[] { 0, 1, 0, 0, 0, 5, 1, 3, 2, 0x12, 0x34 }, response, both, Standard).Message;
+        var writeOne = new ModbusMessage(new byte[] { 0, 1, 0, 0, 0, 6, 1, 6, 0, 5, 1, 2 }, DateTime.Now, ModbusMessage.ModbusMessageType.Request, Standard, "src", "dest", Standard, inside).Message;
+        var read = new ModbusMessage(new byte[] { 0, 1, 0, 0, 0, 7, 1, 3, 4, 0, 0x68, 0, 0x69 }, DateTime.Now, response, Standard, "src", "dest", Standard, inside).Message;
+        var writeOneEcho = Parse(new byte[] { 0, 1, 0, 0, 0, 6, 1, 6, 0, 3, 1, 0 }, response, inside, Standard).Message;
+        var writeManyEcho = Parse(new byte[] { 0, 1, 0, 0, 0, 6, 1, 0x10, 0, 5, 0, 2 }, response, inside, Standard).Message;
+
+        Assert.Equal((5, 2), (writeEcho.DataAddress, writeEcho.TotalNumberOfResponseData));
+        Assert.Equal(new byte[] { 2, 0x12, 0x34 }, oneRegister.SendingMessage.Skip(8));
+        Assert.Equal(1, writeOne.TotalNumberOfRequestData);
+        Assert.Equal(4, read.TotalNumberOfResponseData);
+        Assert.Equal(new byte[] { 0, 3, 0, 1 }, writeOneEcho.SendingMessage.Skip(8));
+        Assert.Equal(new byte[] { 0, 5, 0, 2 }, writeManyEcho.SendingMessage.Skip(8));
+    }
 }

@@ -295,11 +295,11 @@ namespace WelmeTia.Modbus
                                     break;
                             }
                         }
-                        else if (message.MessageType == ModbusMessageType.Response)
+                        else if (message.MessageType == ModbusMessageType.Response && message.FuncCode != 0x0f && message.FuncCode != 0x10)
                         {
-                            // For responses, startOffset 9 covers the byte after the byte count,
-                            // including echo fields of write responses.
-                            startOffset = 9;
+                            // A read response's data follows its byte count; a single write's echo
+                            // holds its value after the address. Multiple writes echo no data.
+                            startOffset = (message.FuncCode == 0x05 || message.FuncCode == 0x06) ? 10 : 9;
                             dataLength = message.RespondDataBody.Length;
                         }
                         if (startOffset > -1)
@@ -310,9 +310,7 @@ namespace WelmeTia.Modbus
                                 case ModbusEndiannessAndAddressOffset.ModbusEndianness.BothLittleEndian:
                                     if (message.FuncCode == 0x03 || message.FuncCode == 0x04 || message.FuncCode == 0x10)
                                     {
-                                        // Steps by 4 without checking the array end, so the helper
-                                        // has to cope with an offset near the end.
-                                        for (int i = startOffset; i < maxOffset; i += 4)
+                                        for (int i = startOffset; i + 3 < maxOffset; i += 4)
                                         {
                                             // Passes the message's current body setting, not
                                             // sourceEndianness; that setting is only updated after
@@ -333,7 +331,7 @@ namespace WelmeTia.Modbus
                                 case ModbusEndiannessAndAddressOffset.ModbusEndianness.InsideBigEndian:
                                     if (message.FuncCode == 0x03 || message.FuncCode == 0x04 || message.FuncCode == 0x10)
                                     {
-                                        for (int i = startOffset; i < maxOffset; i += 4)
+                                        for (int i = startOffset; i + 3 < maxOffset; i += 4)
                                         {
                                             Utilities_Modbus.ConvertCompatibleModBus4BytesDataToBeIncompatible(ref sendingCompatibleMessage, i, message.DataBodyEndianness);
                                         }
@@ -354,9 +352,8 @@ namespace WelmeTia.Modbus
             }
         }
         /// <summary>
-        /// Only little-endian sources change the count. The count is then re-read from bytes 10–11
-        /// as big-endian, which for requests with function code 5 or 6 is the value field, not a
-        /// swapped count.
+        /// Only little-endian sources change the count, and only where bytes 10–11 hold one: requests
+        /// other than function codes 5 and 6, and responses with function code 15 or 16.
         /// </summary>
         public static void ConvertFromIncompatibleTotalNumber(ref ModbusMessageBody message, ModbusEndiannessAndAddressOffset sourceEndianness)
         {
@@ -388,19 +385,16 @@ namespace WelmeTia.Modbus
                                             // bytes 10–11 there hold a value rather than a
                                             // quantity.
                                             GenericTools.Swap<byte>(ref sendingCompatibleMessage[10], ref sendingCompatibleMessage[11]);
+                                            // Example: wire bytes 0x0A 0x00 from a little-endian device
+                                            // are swapped to 0x00 0x0A, which gives 10.
+                                            TotalNumberOfRequestData = (ushort)(sendingCompatibleMessage[10] * 256 + sendingCompatibleMessage[11]);
                                             break;
                                     }
-                                    // Example: wire bytes 0x0A 0x00 from a little-endian device
-                                    // are swapped to 0x00 0x0A, which gives 10.
-                                    TotalNumberOfRequestData = (ushort)(sendingCompatibleMessage[10] * 256 + sendingCompatibleMessage[11]);
                                     message.TotalNumberOfRequestData = TotalNumberOfRequestData;
                                 }
                             }
                             else if (message.MessageType == ModbusMessageType.Response)
                             {
-                                // Read responses shorter than 12 bytes skip this block; longer
-                                // ones still have TotalNumberOfResponseData overwritten from bytes
-                                // 10–11.
                                 if ((sourceEndianness.Endianness == ModbusEndiannessAndAddressOffset.ModbusEndianness.InsideLittleEndian || sourceEndianness.Endianness == ModbusEndiannessAndAddressOffset.ModbusEndianness.BothLittleEndian)
                                     && sendingCompatibleMessage.Length > 11)
                                 {
@@ -410,9 +404,9 @@ namespace WelmeTia.Modbus
                                         case 0x0f:
                                         case 0x10:
                                             GenericTools.Swap<byte>(ref sendingCompatibleMessage[10], ref sendingCompatibleMessage[11]);
+                                            TotalNumberOfResponseData = (ushort)(sendingCompatibleMessage[10] * 256 + sendingCompatibleMessage[11]);
                                             break;
                                     }
-                                    TotalNumberOfResponseData = (ushort)(sendingCompatibleMessage[10] * 256 + sendingCompatibleMessage[11]);
                                     message.TotalNumberOfResponseData = TotalNumberOfResponseData;
                                 }
                             }
