@@ -962,9 +962,7 @@ namespace WelmeTia.Data.DataProcess.Filters
             // example 100 points use taps 0 to 99.
             if (lineNumber > NZEROS) lineNumber = NZEROS;
 
-            // Runs once per point for only the first lineNumber + 1 readings, so points past index
-            // 434 are not processed.
-            for (int n = 0; n < lineNumber + 1; n++)
+            for (int n = 0; n < readings.Count; n++)
             {
                 for (int j = 0; j < lineNumber; j++)
                 {
