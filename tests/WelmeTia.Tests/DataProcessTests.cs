@@ -78,6 +78,26 @@ public class DataProcessTests
     }
 
     [Fact]
+    public void TheHilbertTransformerFiltersEveryReading()
+    {
+        var sine = new DataPoints();
+        for (var i = 0; i < 500; i++) sine.AddXY(i, Math.Sin(i / 10.0));
+
+        new FiltersForDataPoints().HilbertTransformer(sine, out var filtered);
+
+        Assert.Equal(500, filtered.Count);
+        Assert.Equal(499, filtered[499].X);
+    }
+
+    [Fact]
+    public void HigherOrderFiniteDifferencesFromAStartIndexDifferenceTheLevelBelow()
+    {
+        UtilitiesForDataPoints.HighOrderFiniteDifference(new double[] { 5, 0, 1, 2, 3, 2, 1, 0 }, 2, 1, 7, out _, out _, out var secondOrder);
+
+        Assert.Equal(new double[] { double.NaN, double.NaN, 0, 0, -2, 0, 0 }, secondOrder);
+    }
+
+    [Fact]
     public void SlopeFiltersFlattenALinearDrift()
     {
         var ramp = new DataPoints();

@@ -212,9 +212,9 @@ namespace WelmeTia.Data.DataProcess
                     }
                 }
                 fdList = newFDList;
-                // The next order differences this level; startIndex is still applied, so a
-                // non-zero start misaligns later orders.
+                // The next order differences this level, whose list already starts at startIndex.
                 input = newFDList;
+                startIndex = 0;
             }
             return fdList;
         }
