@@ -75,6 +75,19 @@ namespace WelmeTiaDevices.Tests
         }
 
         [Fact]
+        public void EtfxKeepsItsNameAndRefusesBrokenFiles()
+        {
+            var named = Sequence2700();
+            named.SequenceName = "Hg run 7";
+            var text = named.GenerateETFXFile();
+            var back = Build(I2700);
+            Assert.True(back.ImportETFXFile(text));
+            Assert.Equal("Hg run 7", back.SequenceName);
+            Assert.False(Build(I2700).ImportETFXFile(text.Replace("channel=22", "channel=abc")));
+            Assert.False(Build(I2700).ImportETFXFile(text.Substring(0, text.LastIndexOf("channel="))));
+        }
+
+        [Fact]
         public void CommandNamesAndDescriptions()
         {
             var move = CommandFactory.Create(I2700, (int)T27.AutoSamplerMove, "0", "", 5, 6);

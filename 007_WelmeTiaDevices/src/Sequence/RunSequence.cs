@@ -1121,7 +1121,7 @@ namespace WelmeTia.Devices.Sequence
             {
                 try
                 {
-                    Description = matches[1].Value.ToString().Trim().Replace("DESCRIPTION=", "");
+                    SequenceName = matches[1].Value.ToString().Trim().Replace("DESCRIPTION=", "");
                     ModifiedDate = matches[2].Value.ToString().Trim().Replace("DATE=", "");
                     RevWho = matches[3].Value.ToString().Trim().Replace("REV=", "");
                     LevelNameFor2700ETFX = matches[4].Value.ToString().Trim().Replace("LEVEL=", "");
@@ -1207,6 +1207,7 @@ namespace WelmeTia.Devices.Sequence
                 catch (Exception ex)
                 {
                     DebugTools.HandleException(ex);
+                    result = false;
                 }
             }
 
