@@ -88,6 +88,13 @@ namespace WelmeTiaDevices.Tests
         }
 
         [Fact]
+        public void ScriptKeepsTheEndOfStepsWithoutValue()
+        {
+            AssertScriptRoundTrip(Build(I2600, CommandFactory.Create(I2600, (int)T26.AD24Stop, "", "", 40, 41)), 41);
+            AssertScriptRoundTrip(Build(I2700, CommandFactory.Create(I2700, (int)T27.AutoSamplerUp, "", "", 5, 6)), 6);
+        }
+
+        [Fact]
         public void CommandNamesAndDescriptions()
         {
             var move = CommandFactory.Create(I2700, (int)T27.AutoSamplerMove, "0", "", 5, 6);

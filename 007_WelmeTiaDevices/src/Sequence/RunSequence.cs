@@ -1286,9 +1286,8 @@ namespace WelmeTia.Devices.Sequence
                                 value = "";
                                 break;
                             default:
-                                // Commands that have no special case lose their To time and value,
-                                // so a reimported line gets an end time of 0.
-                                fromTime = "";
+                                // Commands that have no special case keep their To time but lose
+                                // their value.
                                 value = "";
                                 break;
                         }
@@ -1359,7 +1358,6 @@ namespace WelmeTia.Devices.Sequence
                                 value = "";
                                 break;
                             default:
-                                fromTime = "";
                                 value = "";
                                 break;
                         }
