@@ -95,6 +95,14 @@ namespace WelmeTiaDevices.Tests
         }
 
         [Fact]
+        public void AddASequenceTellsItWorked()
+        {
+            var target = Build(I2700);
+            Assert.True(target.AddASequence(Sequence2700()));
+            AssertSame(Sequence2700(), target);
+        }
+
+        [Fact]
         public void CommandNamesAndDescriptions()
         {
             var move = CommandFactory.Create(I2700, (int)T27.AutoSamplerMove, "0", "", 5, 6);

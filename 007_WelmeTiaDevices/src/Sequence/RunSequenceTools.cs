@@ -11,11 +11,10 @@ namespace WelmeTia.Devices.Sequence
         public static bool AddASequence(this BaseRunSequence target,
             BaseRunSequence input)
         {
-            // Both arguments null-checked; the result of AddACommandList is not passed on, so the
-            // return value is always false.
+            // Both arguments null-checked; the result of AddACommandList is passed on.
             if (target != null && input != null)
             {
-                target.AddACommandList(input.SequenceList);
+                return target.AddACommandList(input.SequenceList);
             }
 
             return false;
