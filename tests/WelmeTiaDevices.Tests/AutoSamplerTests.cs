@@ -47,6 +47,14 @@ namespace WelmeTiaDevices.Tests
         }
 
         [Fact]
+        public void Aim3300KeepsOneStandardsRack()
+        {
+            var sampler = AutoSamplerFactory.Create(Model.AIM3300,
+                new[] { RackType.Standards_AIM3300_1_By_6, RackType.Standards_AIM3300_1_By_6 }, new[] { RackType.Original_3_By_7 });
+            Assert.StartsWith("move_sample(1, 7)", sampler.GetCommandMoveToSample(new SamplePosition(1, 1)).StringCommand);
+        }
+
+        [Fact]
         public void RepliesRaiseTheirErrors()
         {
             var sampler = Create(Model.AIM3300, RackType.Original_3_By_7);

@@ -210,7 +210,7 @@ namespace WelmeTia.Devices.AS
 
         protected virtual bool SetStandardRackTypes(IList<Rack.AutoSamplerRackType> rackSettings)
         {
-            return SetRackSettings(ref StandardsRackTypeSettings, ref StandardRacks, rackSettings);
+            return SetRackSettings(ref StandardsRackTypeSettings, ref StandardRacks, rackSettings, GetMaxNumberOfStandardRack(this.CurrentAutoSamplerModel));
         }
 
         protected virtual bool SetStandardRacks(IList<Rack> stdRacks)
@@ -228,7 +228,7 @@ namespace WelmeTia.Devices.AS
 
         public virtual bool SetSampleRackTypes(IList<Rack.AutoSamplerRackType> rackSettings)
         {
-            return SetRackSettings(ref SampleRackTypeSettings, ref SampleRacks, rackSettings);
+            return SetRackSettings(ref SampleRackTypeSettings, ref SampleRacks, rackSettings, this.MaxNumberOfSampleRack);
         }
         protected virtual bool SetSampleRacks(IList<Rack> smpRacks)
         {
@@ -276,10 +276,10 @@ namespace WelmeTia.Devices.AS
 
         /// <summary>
         /// Both target lists are cleared before validation, so rejected input leaves them empty. At
-        /// most MaxNumberOfSampleRack entries are taken for the current model, e.g. 3 on AIM3300,
-        /// and later entries are ignored.
+        /// most maxRacks entries are taken (the current model's limit for the racks set, e.g. 3
+        /// sample racks or 1 standards rack on AIM3300), and later entries are ignored.
         /// </summary>
-        protected bool SetRackSettings(ref List<Rack.AutoSamplerRackType> targetSettings, ref List<Rack> targetPacks, IList<Rack.AutoSamplerRackType> rackSettings)
+        protected bool SetRackSettings(ref List<Rack.AutoSamplerRackType> targetSettings, ref List<Rack> targetPacks, IList<Rack.AutoSamplerRackType> rackSettings, int maxRacks)
         {
             targetSettings.Clear();
             targetPacks.Clear();
@@ -289,7 +289,7 @@ namespace WelmeTia.Devices.AS
             }
             else
             {
-                int rackArraySize = (rackSettings.Count > this.MaxNumberOfSampleRack) ? this.MaxNumberOfSampleRack : rackSettings.Count;
+                int rackArraySize = (rackSettings.Count > maxRacks) ? maxRacks : rackSettings.Count;
                 for (int i = 0; i < rackArraySize; i++)
                 {
                     targetSettings.Add(rackSettings[i]);
