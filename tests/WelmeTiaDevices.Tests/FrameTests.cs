@@ -30,6 +30,8 @@ namespace WelmeTiaDevices.Tests
             var bad = DetectorFrame(0x78);
             bad[50]++;
             Assert.False(read.InputRawData(bad));
+            Assert.False(read.InputHexStringArray(Enumerable.Repeat("1F", 10).ToArray()));
+            Assert.Equal(7864320u, read.DetectorSignalUInteger);
         }
 
         [Fact]

@@ -129,12 +129,11 @@ namespace WelmeTia.Devices.DataFrame
         /// </summary>
         public virtual bool InputHexStringArray(string[] data)
         {
-            bool retVal = true;
+            bool retVal = data != null && data.Length == LengthOfDataFrameOf2700Board;
 
             byte[] newData = new byte[LengthOfDataFrameOf2700Board];
 
-            // A null or wrong-length array skips parsing and passes an all-zero buffer on to
-            // InputRawData.
+            // A null or wrong-length array returns false and leaves the frame as it was.
             if(data != null &&
                 data.Length == LengthOfDataFrameOf2700Board)
             {
