@@ -75,6 +75,34 @@ namespace WelmeTiaDevices.Tests
         }
 
         [Fact]
+        public void EtfxKeepsItsNameAndRefusesBrokenFiles()
+        {
+            var named = Sequence2700();
+            named.SequenceName = "Hg run 7";
+            var text = named.GenerateETFXFile();
+            var back = Build(I2700);
+            Assert.True(back.ImportETFXFile(text));
+            Assert.Equal("Hg run 7", back.SequenceName);
+            Assert.False(Build(I2700).ImportETFXFile(text.Replace("channel=22", "channel=abc")));
+            Assert.False(Build(I2700).ImportETFXFile(text.Substring(0, text.LastIndexOf("channel="))));
+        }
+
+        [Fact]
+        public void ScriptKeepsTheEndOfStepsWithoutValue()
+        {
+            AssertScriptRoundTrip(Build(I2600, CommandFactory.Create(I2600, (int)T26.AD24Stop, "", "", 40, 41)), 41);
+            AssertScriptRoundTrip(Build(I2700, CommandFactory.Create(I2700, (int)T27.AutoSamplerUp, "", "", 5, 6)), 6);
+        }
+
+        [Fact]
+        public void AddASequenceTellsItWorked()
+        {
+            var target = Build(I2700);
+            Assert.True(target.AddASequence(Sequence2700()));
+            AssertSame(Sequence2700(), target);
+        }
+
+        [Fact]
         public void CommandNamesAndDescriptions()
         {
             var move = CommandFactory.Create(I2700, (int)T27.AutoSamplerMove, "0", "", 5, 6);

@@ -1121,7 +1121,7 @@ namespace WelmeTia.Devices.Sequence
             {
                 try
                 {
-                    Description = matches[1].Value.ToString().Trim().Replace("DESCRIPTION=", "");
+                    SequenceName = matches[1].Value.ToString().Trim().Replace("DESCRIPTION=", "");
                     ModifiedDate = matches[2].Value.ToString().Trim().Replace("DATE=", "");
                     RevWho = matches[3].Value.ToString().Trim().Replace("REV=", "");
                     LevelNameFor2700ETFX = matches[4].Value.ToString().Trim().Replace("LEVEL=", "");
@@ -1207,6 +1207,7 @@ namespace WelmeTia.Devices.Sequence
                 catch (Exception ex)
                 {
                     DebugTools.HandleException(ex);
+                    result = false;
                 }
             }
 
@@ -1285,9 +1286,8 @@ namespace WelmeTia.Devices.Sequence
                                 value = "";
                                 break;
                             default:
-                                // Commands that have no special case lose their To time and value,
-                                // so a reimported line gets an end time of 0.
-                                fromTime = "";
+                                // Commands that have no special case keep their To time but lose
+                                // their value.
                                 value = "";
                                 break;
                         }
@@ -1358,7 +1358,6 @@ namespace WelmeTia.Devices.Sequence
                                 value = "";
                                 break;
                             default:
-                                fromTime = "";
                                 value = "";
                                 break;
                         }
