@@ -117,7 +117,14 @@ namespace WelmeTia.IO.Ports
                 // ReceivedBytesThreshold is set and the handler is attached only after Open
                 // succeeds, so a failed open leaves no handler on the discarded port.
                 _port.Open();
-                _port.ReceivedBytesThreshold = dDataReceivedThreshold;
+                try
+                {
+                    _port.ReceivedBytesThreshold = dDataReceivedThreshold;
+                }
+                catch (NotImplementedException)
+                {
+                    // Mono has no setter for it; 1 is the default.
+                }
                 _port.DataReceived += Port_DataReceived;
             }
             catch (Exception ex)
