@@ -557,7 +557,17 @@ namespace WelmeTia.Devices
 
                 PollingTimer.Enabled = false;
 
-                Port?.DiscardInBuffer();
+                if (COMPortAccessMutex.WaitOne(1000))
+                {
+                    try
+                    {
+                        Port?.DiscardInBuffer();
+                    }
+                    finally
+                    {
+                        COMPortAccessMutex.ReleaseMutex();
+                    }
+                }
 
                 // Detector types have no Done command. For them, and when no reset is wanted, the
                 // queued detector bytes are dropped instead so a later start does not resume in
