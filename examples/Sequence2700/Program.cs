@@ -1,18 +1,19 @@
 // Example of 007: builds a 2700 sequence with autosampler moves, writes its ETFX and script
 // files into the folder given (default: the current one), reads both back and prints the steps.
+// Given an instrument port as well (e.g. a pty link to stubs/Instrument26002700), it connects,
+// identifies the instrument (2600 or 2700), checks its status and autosampler, runs the sequence
+// built for it with an AIM 3300 at sample 1-1 and prints what came back, until done.
+using System.Windows.Forms;
 using WelmeTia.Devices;
 using WelmeTia.Devices.AS;
 using WelmeTia.Devices.Sequence;
 using Step = WelmeTia.Devices.Types.Sequence2700CommandType;
+using Step2600 = WelmeTia.Devices.Types.Sequence2600CommandType;
 
 var type = Types.InstrumentTypeOf26002700.Instrument2700;
 var folder = args.Length > 0 ? args[0] : ".";
 var sequence = new RunSequence(type, null, null, null);
-sequence.AddACommand(CommandFactory.Create(type, (int)Step.AutoSamplerMove, "-2", "to the sample", 0, 1));
-sequence.AddACommand(CommandFactory.Create(type, (int)Step.TrapOvenTemp, "150", "", 0, 60));
-sequence.AddACommand(CommandFactory.Create(type, (int)Step.V01, "1", "", 10, 30));
-sequence.AddACommand(CommandFactory.Create(type, (int)Step.AD24Start, "", "", 20, 50));
-sequence.AddACommand(CommandFactory.Create(type, (int)Step.AutoSamplerMove, "0", "to the wash station", 55, 56));
+AddSteps(sequence, type);
 
 var etfx = Path.Combine(folder, "Sequence2700.etfx");
 var script = Path.Combine(folder, "Sequence2700.txt");
@@ -31,3 +32,63 @@ foreach (RunSequence read in new[] { fromEtfx, fromScript })
 var sampler = AutoSamplerFactory.Create(AutoSampler.AutoSamplerModel.AIM3300,
     new[] { Rack.AutoSamplerRackType.Standards_AIM3300_1_By_6 }, new[] { Rack.AutoSamplerRackType.Original_3_By_7 });
 Console.Write("AIM 3300, rack 1 sample 1: " + sampler.GetCommandMoveToSample(new SamplePosition(1, 1)).StringCommand);
+if (args.Length < 2)
+    return 0;
+
+var device = new Device26002700(type);
+if (!device.Connect(type, args[1]))
+{
+    Console.WriteLine($"{args[1]} did not open");
+    return 1;
+}
+type = device.AutoCheckAndSetInstrumentType();
+device.ReadSerialNumber(out var serial);
+Console.WriteLine($"Instrument on {args[1]}: {type}, serial number {serial}");
+var run = new RunSequence(type, device, sampler, new SamplePosition(1, 1));
+AddSteps(run, type);
+Console.WriteLine($"Status: {device.CheckInstrumentStatus(out bool hasSampler, out string samplerModel)}, autosampler: {hasSampler} ({samplerModel})");
+
+var readings = new List<double>();
+device.OnReceivedAD24Data += (s, e) =>
+{
+    lock (readings) readings.AddRange(e.Data);
+    Console.WriteLine($"AD24 line {e.ReadingLineCounter}: " + string.Join(" ", e.Data.Select(v => v.ToString("F4"))) + " V");
+};
+device.OnInformationEvent += (s, e) =>
+{
+    if (e.CommType >= Types.CommandTypeOf26002700.AS_UpCommand && e.CommType <= Types.CommandTypeOf26002700.AS_WashstationCommand
+        || e.CommType == Types.CommandTypeOf26002700.DoneCommand && !e.Info.StartsWith("Initializing") || e.IsErrorMessage)
+        Console.WriteLine(e.Info);
+};
+run.OnSequenceInformation += (s, e) => Console.WriteLine(e.Info);
+run.OnSequenceEnded += (s, e) => Application.Exit();
+if (!run.StartSequence(Types.MFCType.MFC500, false, false))
+{
+    Console.WriteLine("The sequence did not start");
+    return 1;
+}
+Console.WriteLine($"Sequence of {run.Count} steps started");
+Application.Run();
+device.Disconnect();
+Console.WriteLine($"Done: {readings.Count} AD24 readings, {readings.DefaultIfEmpty().Min():F4} to {readings.DefaultIfEmpty().Max():F4} V");
+return 0;
+
+// A move to the sample, the trap heater (heater A), a valve, 30 s of AD24 readings and a move
+// back to the wash station.
+static void AddSteps(RunSequence target, Types.InstrumentTypeOf26002700 type)
+{
+    if (type == Types.InstrumentTypeOf26002700.Instrument2600)
+    {
+        target.AddACommand(CommandFactory.Create(type, (int)Step2600.AS_Move, "", "to the sample", 0, 1));
+        target.AddACommand(CommandFactory.Create(type, (int)Step2600.HeaterA, "150", "", 0, 60));
+        target.AddACommand(CommandFactory.Create(type, (int)Step2600.V1Vent, "1", "", 10, 30));
+        target.AddACommand(CommandFactory.Create(type, (int)Step2600.AD24Start, "", "", 20, 50));
+        target.AddACommand(CommandFactory.Create(type, (int)Step2600.AS_Move, "", "to the wash station", 55, 56));
+        return;
+    }
+    target.AddACommand(CommandFactory.Create(type, (int)Step.AutoSamplerMove, "-2", "to the sample", 0, 1));
+    target.AddACommand(CommandFactory.Create(type, (int)Step.TrapOvenTemp, "150", "", 0, 60));
+    target.AddACommand(CommandFactory.Create(type, (int)Step.V01, "1", "", 10, 30));
+    target.AddACommand(CommandFactory.Create(type, (int)Step.AD24Start, "", "", 20, 50));
+    target.AddACommand(CommandFactory.Create(type, (int)Step.AutoSamplerMove, "0", "to the wash station", 55, 56));
+}
