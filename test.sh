@@ -32,9 +32,9 @@ log=$(mktemp)
 for dll in tests/*/bin/Debug/net48/*.Tests.dll; do
   [ -e "$dll" ] || continue
   echo "== $dll"
-  # The program's tests open the 1130 stand-in's pty, which Mono's SerialPort does only with the ioctl shim.
+  # The program's and 007's tests open their stand-ins' ptys, which Mono's SerialPort does only with the ioctl shim.
   preload=""
-  [[ $dll == */HgLoggerPlus.Tests.dll ]] && preload="$PWD/stubs/Sensors1130/bin/libptyioctl.so"
+  [[ $dll == */HgLoggerPlus.Tests.dll || $dll == */WelmeTiaDevices.Tests.dll ]] && preload="$PWD/stubs/Sensors1130/bin/libptyioctl.so"
   (cd "$(dirname "$dll")" && LD_PRELOAD="$preload" mono "$runner" "$(basename "$dll")" -noshadow -parallel none) 2>&1 | tee -a "$log" || status=1
 done
 # One closing line for all the assemblies.
