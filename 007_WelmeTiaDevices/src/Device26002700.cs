@@ -557,18 +557,6 @@ namespace WelmeTia.Devices
 
                 PollingTimer.Enabled = false;
 
-                if (COMPortAccessMutex.WaitOne(1000))
-                {
-                    try
-                    {
-                        Port?.DiscardInBuffer();
-                    }
-                    finally
-                    {
-                        COMPortAccessMutex.ReleaseMutex();
-                    }
-                }
-
                 // Detector types have no Done command. For them, and when no reset is wanted, the
                 // queued detector bytes are dropped instead so a later start does not resume in
                 // the middle of a frame.

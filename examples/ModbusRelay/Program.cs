@@ -66,4 +66,12 @@ while (relay.ModbusComm.DequeueAMessage(ref message))
 // Closing the relay closes its link to the slave, whose read then ends.
 relay.Dispose();
 slaveThread.Join(5000);
+// The closed links' callbacks end on pool threads, and Mono aborts a pool thread still running at exit.
+ThreadPool.GetMaxThreads(out var maxWorkers, out _);
+for (var i = 0; i < 100; i++)
+{
+    ThreadPool.GetAvailableThreads(out var idleWorkers, out _);
+    if (idleWorkers == maxWorkers) break;
+    Thread.Sleep(10);
+}
 return 0;
