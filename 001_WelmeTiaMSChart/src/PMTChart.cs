@@ -1855,15 +1855,18 @@ namespace WelmeTia.MSChart
         {
             // Paging happens only at the end of a scroll, when the new and old values match. It is
             // skipped if that old value was already handled, so repeated events do not page twice.
-            if (PreviousHScrollOldValue != e.OldValue)
+            // Mono reports no old value (-1); its EndScroll, which ends each click and drag, counts
+            // as the event whose values match.
+            var oldValue = e.OldValue < 0 && e.Type == ScrollEventType.EndScroll ? e.NewValue : e.OldValue;
+            if (PreviousHScrollOldValue != oldValue)
             {
                 //End Scroll
-                if (e.NewValue == e.OldValue)
+                if (e.NewValue == oldValue)
                 {
                     HScrollBarChartXScrollHandler();
                 }
 
-                PreviousHScrollOldValue = e.OldValue;
+                PreviousHScrollOldValue = oldValue;
             }
         }
 

@@ -821,12 +821,14 @@ namespace HgLoggerPlusChart {
 
         private void HScrollBar1_Scroll(object sender, ScrollEventArgs e) {
             // A page loads only on the event whose new value equals its old value, once per new
-            // old value, so one click loads one page.
-            if (PreviousHScrollOldValue != e.OldValue) { // overcome bad SmallChange behavior: fire two scrolls per click, one for click and one for complete
-                if (e.NewValue == e.OldValue) {
+            // old value, so one click loads one page. Mono reports no old value (-1); its
+            // EndScroll, which ends each click and drag, counts as that event.
+            int oldValue = e.OldValue < 0 && e.Type == ScrollEventType.EndScroll ? e.NewValue : e.OldValue;
+            if (PreviousHScrollOldValue != oldValue) { // overcome bad SmallChange behavior: fire two scrolls per click, one for click and one for complete
+                if (e.NewValue == oldValue) {
                     HScrollBarChartXScrollHandler();
                 }
-                PreviousHScrollOldValue = e.OldValue;
+                PreviousHScrollOldValue = oldValue;
             }
         }
 

@@ -153,6 +153,35 @@ Public Class ViewTests
                              End Function))
     End Sub
 
+    ''' <summary>
+    ''' Raises the scroll bar's events as a click or a drag does: Windows reports each event's old
+    ''' value, Mono -1 on every event. Returns the time of the first point shown then.
+    ''' </summary>
+    Private Shared Function Scrolled(AChart As HgLoggerChart, AMono As Boolean, ParamArray AEvents As (Type As ScrollEventType, Value As Integer)()) As Date
+        Dim Bar As HScrollBar = Pages(AChart)
+        For Each E In AEvents
+            Dim Args As New ScrollEventArgs(E.Type, If(AMono, -1, Bar.Value), E.Value)
+            GetType(ScrollBar).GetMethod("OnScroll", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Bar, {Args})
+            Bar.Value = Args.NewValue
+        Next
+        Return Date.FromOADate(AChart.Controls.OfType(Of Chart)().Single().Series(0).Points(0).XValue)
+    End Function
+
+    ''' <summary>
+    ''' Six hours on the Hour range, a row half an hour into each: a click on the arrow shows the hour
+    ''' before, a drag the hour it ends on.
+    ''' </summary>
+    <Fact>
+    Public Sub ScrollBarClickOrDragShowsItsHourUnderWindowsAndMonoEvents()
+        Dim T0 As Date = Now.Date.AddDays(-1)
+        Dim Window As ConnectionForm = SensorChart("Scrolled", T0, T0.AddMinutes(90), T0.AddMinutes(150), T0.AddMinutes(210), T0.AddMinutes(270), T0.AddMinutes(330))
+        Assert.Equal({T0.AddMinutes(270), T0.AddMinutes(210), T0.AddMinutes(90), T0.AddMinutes(150)},
+                     F.Ui(Function() {Scrolled(Window.chart, False, (ScrollEventType.SmallDecrement, 4), (ScrollEventType.EndScroll, 4)),
+                                       Scrolled(Window.chart, True, (ScrollEventType.SmallDecrement, 3), (ScrollEventType.EndScroll, 3)),
+                                       Scrolled(Window.chart, True, (ScrollEventType.ThumbTrack, 2), (ScrollEventType.ThumbTrack, 1), (ScrollEventType.ThumbPosition, 1), (ScrollEventType.EndScroll, 1)),
+                                       Scrolled(Window.chart, False, (ScrollEventType.ThumbTrack, 2), (ScrollEventType.ThumbPosition, 2), (ScrollEventType.EndScroll, 2))}))
+    End Sub
+
     <Fact>
     Public Sub LiveSensorsChartLeavesOutARowAtTheEndOfTime()
         Dim Window As ConnectionForm = SensorChart("Live", Now.AddMinutes(-2), Now)

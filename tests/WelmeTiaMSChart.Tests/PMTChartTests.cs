@@ -60,6 +60,41 @@ public class PMTChartTests : IDisposable
         Assert.Equal(DefaultChartStartTime.AddSeconds(120).ToOADate(), Series("Readings")[0].XValue, 6);
     }
 
+    /// <summary>
+    /// Raises the scroll bar's events as a click or a drag does: Windows reports each event's old
+    /// value, Mono -1 on every event.
+    /// </summary>
+    private double Scrolled(bool mono, params (ScrollEventType type, int value)[] events)
+    {
+        var bar = pmt.Controls.OfType<HScrollBar>().Single();
+        foreach (var (type, value) in events)
+        {
+            var e = new ScrollEventArgs(type, mono ? -1 : bar.Value, value);
+            typeof(ScrollBar).GetMethod("OnScroll", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(bar, new object[] { e });
+            bar.Value = e.NewValue;
+        }
+        return Series("Readings")[0].XValue;
+    }
+
+    [Fact]
+    public void ScrollBarClickOrDragShowsItsPageUnderWindowsAndMonoEvents()
+    {
+        form.Show();
+        var path = Path.GetTempFileName();
+        File.WriteAllText(path, UtilitiesForDataPoints.GetSaveStringToRAWFile(Curve(6000, i => 0.2)));
+        pmt.AddHistoricalDataFromFile(8, path, out _, out _);
+        File.Delete(path);
+
+        var shown = new[]
+        {
+            Scrolled(false, (ScrollEventType.SmallIncrement, 1), (ScrollEventType.EndScroll, 1)),
+            Scrolled(false, (ScrollEventType.ThumbTrack, 2), (ScrollEventType.ThumbTrack, 3), (ScrollEventType.ThumbPosition, 3), (ScrollEventType.EndScroll, 3)),
+            Scrolled(true, (ScrollEventType.SmallDecrement, 2), (ScrollEventType.EndScroll, 2)),
+            Scrolled(true, (ScrollEventType.ThumbTrack, 1), (ScrollEventType.ThumbTrack, 0), (ScrollEventType.ThumbPosition, 0), (ScrollEventType.EndScroll, 0)),
+        };
+        Assert.Equal(new[] { 120, 360, 240, 0 }.Select(s => DefaultChartStartTime.AddSeconds(s).ToOADate()), shown);
+    }
+
     [Fact]
     public void CurveAnalysisMeasuresAGaussianPeak()
     {
