@@ -3266,6 +3266,11 @@ namespace WelmeTia.MSChart
                     if (InitACurve(itemName, BaselineColor, itemName, borderDashStyle: borderDashStyle, borderWitdh: borderWidth))
                     {
                         MSChartTools.DataBindForChartSerie(chart1, itemName, item.Points);
+                        // Beneath the readings: its ends sit on the peak ends, and a hit test finds
+                        // the topmost series there, which must be the readings to grab an end.
+                        var baseline = chart1.Series[itemName];
+                        chart1.Series.Remove(baseline);
+                        chart1.Series.Insert(0, baseline);
                     }
                 }
             }

@@ -153,6 +153,14 @@ public class PMTChartTests : IDisposable
 
         Assert.Equal(120, moved?.BeginningPosCustomized);
         Assert.Equal(MarkerStyle.Cross, Series("Readings")[80].MarkerStyle);
+
+        // The baseline drawn after the first drag ends on the peak ends: the other end is still
+        // grabbed on the readings.
+        Mouse("OnMouseMove", 80);
+        Mouse("OnMouseDown", 80);
+        Mouse("OnMouseMove", 90);
+        Mouse("OnMouseUp", 90);
+        Assert.Equal((120, 190), (moved?.BeginningPosCustomized, moved?.EndingPosCustomized));
     }
 
     private Point Pixel(int chartPointIndex)
