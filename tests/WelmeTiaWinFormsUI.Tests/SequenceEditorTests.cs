@@ -103,6 +103,46 @@ public class SequenceEditorTests
         Assert.False(saved);
     }
 
+    /// <summary>
+    /// As Mono's grid reports them: a value typed into a row fires CellValueChanged alone, and the
+    /// row the user adds fires UserAddedRow, not RowsAdded.
+    /// </summary>
+    [Fact]
+    public void TypedValueAndUserAddedRowAsMonoReportsThemEnableSave()
+    {
+        var sequence = Sequence(InstrumentTypeOf26002700.Instrument2600, ("Heater A", "127", 0, 30));
+        var file = Path.GetTempFileName();
+        var save = editor.Controls.OfType<ToolStrip>().Single().Items["toolStripButtonSave"];
+        var commands = new List<object>();
+
+        Show(ref sequence, file, out _, out _,
+            () =>
+            {
+                var added = Grid.Rows[Grid.NewRowIndex];
+                typeof(DataGridView).GetMethod("OnUserAddedRow", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+                    .Invoke(Grid, [new DataGridViewRowEventArgs(added)]);
+                commands.AddRange(((System.Collections.IEnumerable)((DataGridViewComboBoxCell)added.Cells[0]).DataSource ?? Array.Empty<object>()).Cast<object>());
+                Assert.True(save.Enabled);
+                Tool("toolStripButtonCancel");
+            },
+            () => Ui.Press("Yes"));
+        Assert.Contains("Heater B", commands);
+
+        Show(ref sequence, file, out var changed, out var saved,
+            () =>
+            {
+                Grid.CurrentCell = Grid[1, 0];
+                Grid[1, 0].Value = "25";
+                Assert.True(save.Enabled);
+                Tool("toolStripButtonSave");
+            },
+            () => Ui.Press("Yes"),
+            () => Tool("toolStripButtonCancel"));
+        File.Delete(file);
+        Assert.True(saved);
+        Assert.Equal("64", sequence[0].CommandETFValue);
+    }
+
     [Fact]
     public void RowsSortedByEndTimeEditTheirOwnCommand()
     {

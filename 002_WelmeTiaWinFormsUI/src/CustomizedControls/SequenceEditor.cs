@@ -971,7 +971,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
             toolStripButtonTimeShift.Name = "toolStripButtonTimeShift";
             toolStripButtonTimeShift.Size = new System.Drawing.Size(64, 22);
             toolStripButtonTimeShift.Text = "Shift Time";
-            toolStripButtonTimeShift.ToolTipText = "Delete a selected row";
+            toolStripButtonTimeShift.ToolTipText = "Shift the times of the selected rows";
             // 
             // toolStripSeparator8
             // 
@@ -1113,6 +1113,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
         private void InitEventHandlers()
         {
             dataGridViewEditSequence.RowsAdded += DataGridViewEditSequenceRowsAdded;
+            dataGridViewEditSequence.UserAddedRow += DataGridViewEditSequenceUserAddedRow;
             dataGridViewEditSequence.RowsRemoved += DataGridViewEditSequenceRowsRemoved;
             dataGridViewEditSequence.CellValueChanged += DataGridViewEditSequence_CellValueChanged;
             dataGridViewEditSequence.SortCompare += DataGridViewEditSequenceSortCompare;
@@ -1148,7 +1149,24 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
         /// CellEndEdit can fail while the grid is still finishing the edit.
         /// </summary>
         private void DataGridViewEditSequence_CellEndEdit(object? sender, DataGridViewCellEventArgs e) => _ = BeginInvoke((Action)SortSequence);
-        private void DataGridViewEditSequence_CellValueChanged(object? sender, DataGridViewCellEventArgs e) { }
+        /// <summary>
+        /// A committed edit marks the sequence changed: Mono's grid raises no
+        /// CurrentCellDirtyStateChanged.
+        /// </summary>
+        private void DataGridViewEditSequence_CellValueChanged(object? sender, DataGridViewCellEventArgs e)
+        {
+            if (!IsFillingOutMode)
+            {
+                SequenceHasBeenChanged(true);
+            }
+        }
+
+        /// <summary>
+        /// Mono's grid raises no RowsAdded for the row the user adds, only this, for that row;
+        /// .NET raises both, this one for the new placeholder row that RowsAdded initialised.
+        /// </summary>
+        private void DataGridViewEditSequenceUserAddedRow(object? sender, DataGridViewRowEventArgs e) =>
+            DataGridViewEditSequenceRowsAdded(sender, new DataGridViewRowsAddedEventArgs(e.Row.Index, 1));
         private void DataGridViewEditSequenceRowsAdded(object? sender, DataGridViewRowsAddedEventArgs e)
         {
             // Every added row, including the placeholder and rows filled from the sequence, is
