@@ -397,6 +397,10 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
             // One row of 12+10 px per bar plus the 25 px top band. For example, 4 bars need
             // 4*22+25 = 113 px.
             var bitmapHeight = ProgressBars.Count * (heightOfEveryBar + distanceBetweenTwoBars) + topSpaceOfPregressBars;
+            // With no bars the computed height is just the top band. The control height minus the
+            // 47 px kept in RelayoutUnsafe is used instead, so the empty frame still fills the
+            // panel.
+            if (bitmapHeight <= topSpaceOfPregressBars){ bitmapHeight = this.Height-47; }
             // The bitmap is reused between draws and only rebuilt when more rows are needed. Its
             // width is fixed at _maxWidth, so panels wider than that are not covered.
             if (_bitmap is null || _bitmap.Size.Height < bitmapHeight || _graphics is null)
@@ -404,16 +408,12 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                 // The old bitmap and its Graphics are released before new ones are made so they
                 // are not left undisposed.
                 CustomizedDispose();
-                _bitmap = new Bitmap(_maxWidth, bitmapHeight);
+                _bitmap = new Bitmap(_maxWidth, Math.Max(bitmapHeight, topSpaceOfPregressBars));
                 _graphics = Utilities.SmoothGraphics(Graphics.FromImage(_bitmap));
             }
             if (_graphics is null) { return; }
 
             int margin = 1;
-            // With no bars the computed height is just the top band. The control height minus the
-            // 47 px kept in RelayoutUnsafe is used instead, so the empty frame still fills the
-            // panel.
-            if (bitmapHeight <= topSpaceOfPregressBars){ bitmapHeight = this.Height-47; }
 
             _graphics.Clear(BackColorOfProgressBars);
             _graphics.PageUnit = GraphicsUnit.Pixel;
