@@ -74,9 +74,9 @@ namespace HgLoggerPlusUtilities
         /// </summary>
         public const string MeasurementTextFileHeader_Area_85_Bytes = "  Date     Time   Typ  C Stat  AdTim     Vol    Bl  BlDev  MaxV    Area    ng/m3";
 
-        public const string MeasurementExcelFileHeader_Mag = "Date Time,Activity,Cartridge,Zero Subtraction,Desorption,Event,AB Cycle,Sample Volume,Baseline Voltage,Baseline Std. Dev.,Peak Max. Voltage,Peak Area,Concentration ng/m3";
+        public const string MeasurementExcelFileHeader_Mag = "Date Time,Activity,Cartridge,Zero Subtraction,Desorption,Event,AB Cycle,Sample Volume,Baseline Voltage,Baseline Std. Dev.,Peak Max. Voltage,Peak Magnitude,Concentration ng/m3";
 
-        public const string MeasurementExcelFileHeader_Area = "Date Time,Activity,Cartridge,Zero Subtraction,Desorption,Event,AB Cycle,Sample Volume,Baseline Voltage,Baseline Std. Dev.,Peak Max. Voltage,Peak Magnitude,Concentration ng/m3";
+        public const string MeasurementExcelFileHeader_Area = "Date Time,Activity,Cartridge,Zero Subtraction,Desorption,Event,AB Cycle,Sample Volume,Baseline Voltage,Baseline Std. Dev.,Peak Max. Voltage,Peak Area,Concentration ng/m3";
 
         public const int SampleVolumeTextDigits = 4;
 
