@@ -520,7 +520,7 @@ namespace HgLoggerPlusUtilities.Forms
 
         private void ButtonHide_Click(object sender, EventArgs e)
         {
-            Close();
+            Hide();
         }
 
         private void ButtonCancel_Click(object sender, EventArgs e)
