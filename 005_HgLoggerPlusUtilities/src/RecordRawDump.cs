@@ -211,7 +211,7 @@ namespace HgLoggerPlusUtilities
 
             Row peakTableRow = new Row();
             // The header becomes one cell per space-separated word.
-            string[] peakTableHeaderString = PeakTableHeader.Split(new string[] { " " }, StringSplitOptions.RemoveEmptyEntries);
+            string[] peakTableHeaderString = (PeakTableHeader ?? "").Split(new string[] { " " }, StringSplitOptions.RemoveEmptyEntries);
             for(int i = 0; i < peakTableHeaderString.Length; i++)
             {
                 peakTableRow.InsertAt<Cell>(
