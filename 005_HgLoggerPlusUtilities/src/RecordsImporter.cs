@@ -69,7 +69,7 @@ namespace HgLoggerPlusUtilities
 
             while (true)
             {
-                if (! this.ImportQueue.TryDequeue(out RecordAbstract? record) || token.IsCancellationRequested)
+                if (token.IsCancellationRequested || !this.ImportQueue.TryDequeue(out RecordAbstract? record))
                 {
                     break;
                 }
@@ -95,6 +95,7 @@ namespace HgLoggerPlusUtilities
                     }
                     catch (Exception err)
                     {
+                        newRecords.Enqueue(record);
                     }
                 }
                 else
@@ -106,7 +107,7 @@ namespace HgLoggerPlusUtilities
             }
 
             cmd?.Dispose();
-            this.ImportQueue = newRecords;
+            this.RestoreRecords(newRecords);
             conn?.Close();
             conn?.Dispose();
 
@@ -134,6 +135,7 @@ namespace HgLoggerPlusUtilities
         public override int StartImporting(CancellationToken token)
         {
             int importedCount = 0;
+            List<RecordAbstract> dequeued = new List<RecordAbstract>();
 
             using (SQLiteConnection conn = new SQLiteConnection(this.ConnectionString))
             {
@@ -149,11 +151,12 @@ namespace HgLoggerPlusUtilities
                         {
                             while (true)
                             {
-                                if (!this.ImportQueue.TryDequeue(out RecordAbstract? record) || token.IsCancellationRequested)
+                                if (token.IsCancellationRequested || !this.ImportQueue.TryDequeue(out RecordAbstract? record))
                                 {
                                     break;
                                 }
 
+                                dequeued.Add(record);
                                 cmd.CommandText = record.GenerateInsertSQL();
                                 record.SetSQLParameters(cmd.Parameters);
 
@@ -172,6 +175,7 @@ namespace HgLoggerPlusUtilities
                             {
                                 importedCount = 0;
                                 transaction?.Rollback();
+                                this.RestoreRecords(dequeued);
                             }
                             else
                             {
@@ -183,6 +187,7 @@ namespace HgLoggerPlusUtilities
                             // It will stop all following import opterations.
                             importedCount = 0;
                             transaction?.Rollback();
+                            this.RestoreRecords(dequeued);
                         }
                     }
 
@@ -229,7 +234,7 @@ namespace HgLoggerPlusUtilities
 
             while (true)
             {
-                if (!this.ImportQueue.TryDequeue(out RecordAbstract? record) || token.IsCancellationRequested)
+                if (token.IsCancellationRequested || !this.ImportQueue.TryDequeue(out RecordAbstract? record))
                 {
                     break;
                 }
@@ -271,16 +276,27 @@ namespace HgLoggerPlusUtilities
                     }
                     catch (Exception err)
                     {
+                        newRecords.Enqueue(record);
                     }
                 }
             }
 
             cmd?.Dispose();
-            this.ImportQueue = newRecords;
+            this.RestoreRecords(newRecords);
             conn?.Close();
             conn?.Dispose();
 
             return reVal;
+        }
+
+        private void RestoreRecords(IEnumerable<RecordAbstract> records)
+        {
+            ConcurrentQueue<RecordAbstract> restored = new ConcurrentQueue<RecordAbstract>(records);
+            while (this.ImportQueue.TryDequeue(out RecordAbstract? rest))
+            {
+                restored.Enqueue(rest);
+            }
+            this.ImportQueue = restored;
         }
     }
 }
