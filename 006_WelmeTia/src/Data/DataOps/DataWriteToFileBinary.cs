@@ -28,9 +28,9 @@ namespace WelmeTia.Data.DataOps
                 // A null or empty body writes nothing and returns false.
                 if (item.Body != null && item.Body.Length != 0)
                 {
-                    // OpenWrite does not truncate, so a shorter body leaves the old trailing bytes
-                    // of the file in place.
-                    using (FileStream fs = File.OpenWrite(item.URI))
+                    // FileMode.Create truncates an existing file, so no old trailing bytes
+                    // of the file remain.
+                    using (FileStream fs = new FileStream(item.URI, FileMode.Create, FileAccess.Write, FileShare.None))
                     {
                         fs.Write(item.Body, 0, item.Body.Length);
                     }
