@@ -131,12 +131,20 @@ public class DataPoints : System.Collections.IEnumerable
     /// <param name="dataPoints"></param>
     public void AddRange(IEnumerable<DataPoint> dataPoints)
     {
+        var start = Points.Count;
         Points.AddRange(dataPoints);
+        if (IsUsingMiniature)
+            for (var k = start; k < Points.Count; k++) CalcMiniature(k, Points[k]);
+        NeedsToCalcBalanceTan = true;
     }
 
     public void AddRange(DataPoints dataPoints)
     {
+        var start = Points.Count;
         Points.AddRange(dataPoints.Points);
+        if (IsUsingMiniature)
+            for (var k = start; k < Points.Count; k++) CalcMiniature(k, Points[k]);
+        NeedsToCalcBalanceTan = true;
     }
 
     System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() => (System.Collections.IEnumerator)Points.GetEnumerator();
@@ -171,9 +179,9 @@ public class DataPoints : System.Collections.IEnumerable
     {
         Points.Clear();
         Peaks.Clear();
-        _miniatureLevels.Clear();
-        MiniatureDataPointsList.Clear();
-        _miniatureMinMaxPairsList.Clear();
+        foreach (var list in MiniatureDataPointsList) list.Clear();
+        foreach (var list in _miniatureMinMaxPairsList) list.Clear();
+        for (var k = 0; k < _miniatureAddedNewPointsFlag.Count; k++) _miniatureAddedNewPointsFlag[k] = false;
     }
 
     public DataPoint[] ToArray()
