@@ -7,12 +7,12 @@ namespace WelmeTia.Data.DataProcess.Filters
 
         /// <summary>
         /// The method removes a linear drift estimated from the mean levels at both ends of the
-        /// curve. It needs more than 10 points, whatever minimumPoints is.
+        /// curve. It needs more than 10 points, and more than minimumPoints / 2.
         /// </summary>
         public static bool Calc(DataPoints readings, out DataPoints balancedReadings, int minimumPoints = 10)
         {
             bool calculated = false;
-            if (readings != null && readings.Count > 10)
+            if (readings != null && readings.Count > 10 && minimumPoints / 2 < readings.Count)
             {
                 double slopeStart = 0.0;
                 double slopeEnd = 0.0;
