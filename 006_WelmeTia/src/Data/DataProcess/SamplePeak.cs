@@ -184,11 +184,11 @@ namespace WelmeTia.Data.DataProcess
         public double PeakAreaOfStandardBaseline
             => TotalAccumulation - StandardBaselineNoise * (EndingPos - BeginningPos + 1);
         /// <summary>
-        /// The original total is paired with the interpolation built from the customized ends, so
-        /// it assumes those ends have not been moved.
+        /// The original total is paired with the interpolation built from the original ends and
+        /// values.
         /// </summary>
         public double PeakAreaOfBaselineInterpolation
-            => TotalAccumulation - BaselineNoiseInterpolation;
+            => TotalAccumulation - ((EndingPos - BeginningPos + 1) / 2.0) * (ValueOfPeakBeginning + ValueOfPeakEnding);
 
         public double PeakAreaOfStandardBaselineCustomzied
             => TotalAccumulationCustomized - StandardBaselineNoise * (EndingPosCustomized - BeginningPosCustomized + 1);
