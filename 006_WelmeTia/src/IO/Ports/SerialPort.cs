@@ -334,6 +334,8 @@ namespace WelmeTia.IO.Ports
                 }
                 finally
                 {
+                    if ((dataEndFlag == null || dataEndFlag.Length == 0) && dataQueue.Count > 0)
+                        retVal = dataQueue.ToArray();
                 }
             }
             if (retVal != null)//suppress null value warnings
