@@ -52,6 +52,22 @@ namespace WelmeTia.Modbus
             {
                 if (disposing)
                 {
+                    SlavePort.OnCOMPortDataReceived -= SlavePort_OnCOMPortDataReceived;
+                    SlavePort.OnCOMPortReadingTimeOut -= SlavePort_OnCOMPortReadingTimeOut;
+                    SlavePort.OnCOMPortCommunicating -= SlavePort_OnCOMPortCommunicating;
+                    SlavePort.OnCOMPortGeneralError -= SlavePort_OnCOMPortGeneralError;
+                    SlavePort.OnCOMPortInvalidOperationError -= SlavePort_OnCOMPortInvalidOperationError;
+                    SlavePort.OnCOMPortIOError -= SlavePort_OnCOMPortIOError;
+
+                    ClientPort.OnCOMPortDataReceived -= ClientPort_OnCOMPortDataReceived;
+                    ClientPort.OnCOMPortReadingTimeOut -= ClientPort_OnCOMPortReadingTimeOut;
+                    ClientPort.OnCOMPortCommunicating -= ClientPort_OnCOMPortCommunicating;
+                    ClientPort.OnCOMPortGeneralError -= ClientPort_OnCOMPortGeneralError;
+                    ClientPort.OnCOMPortInvalidOperationError -= ClientPort_OnCOMPortInvalidOperationError;
+                    ClientPort.OnCOMPortIOError -= ClientPort_OnCOMPortIOError;
+
+                    SlavePort.Dispose();
+                    ClientPort.Dispose();
                 }
 
                 disposedValue = true;
