@@ -472,6 +472,9 @@ namespace WelmeTia.Devices.AS
                 else if (position.RackIndex < StandardRacks.Count && position.SampleIndex > 0) // standard
                     return StandardRacks[position.RackIndex]?.GetCommandMoveToSample(position, CurrentAutoSamplerModel, null) ?? new ASCommand();
 
+                else if (position.RackIndex - StandardRacks.Count >= SampleRacks.Count)
+                    return new ASCommand();
+
                 else //sample
                     return SampleRacks[position.RackIndex - StandardRacks.Count]?.GetCommandMoveToSample(position, CurrentAutoSamplerModel, WashstationPosition) ?? new ASCommand();
             }
