@@ -28,8 +28,8 @@ public abstract class Rack
 
 
         /// <summary>
-        /// This value is at or above the standards divider, so IsStandardRackType returns true for
-        /// it and GetRackName returns the standards name.
+        /// This value is at or above the standards divider, so GetRackName returns the standards name
+        /// for it.
         /// </summary>
         Syrelor_3_By_8 = 10000,   // Modern syrelor sample rack - not tested with aim3300, but with a custom script aim3300 might be able to handle it, but this is a custom design
 
@@ -98,7 +98,7 @@ public abstract class Rack
 
     public static bool IsStandardRackType(AutoSamplerRackType rackType)
     {
-        return (rackType >= AutoSamplerRackType.Standards_Rack_Divider);
+        return (rackType >= AutoSamplerRackType.Standards_Rack_Divider && rackType < AutoSamplerRackType.WashStation);
     }
 
     public static bool IsSampleRackType(AutoSamplerRackType rackType)
