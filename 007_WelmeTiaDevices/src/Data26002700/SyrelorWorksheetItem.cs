@@ -82,7 +82,12 @@ namespace WelmeTia.Devices.Data26002700
         public virtual void AddARunLog(string runLog)
         {
             if (!string.IsNullOrWhiteSpace(runLog))
-                RunLog.Add(DateTime.Now, runLog);
+            {
+                DateTime stamp = DateTime.Now;
+                while (RunLog.ContainsKey(stamp))
+                    stamp = stamp.AddTicks(1);
+                RunLog.Add(stamp, runLog);
+            }
         }
 
         /// <summary>
