@@ -1,5 +1,6 @@
 using System;
 using System.ComponentModel.DataAnnotations;
+using System.Globalization;
 using System.IO.Ports;
 using System.Text;
 using static WelmeTia.Devices.Types;
@@ -310,9 +311,9 @@ namespace WelmeTia.Devices.DataFrame
             if (numberOfDecimalDigits < 0)
                 numberOfDecimalDigits = 0;
 
-            // The "F" format uses the current culture. Where the decimal separator is a comma, the
-            // result would split into two fields. For example, 3.14159 with 2 digits gives "3.14".
-            return input.ToString($"F{numberOfDecimalDigits}");
+            // The "F" format uses the invariant culture, so the decimal separator is always a point
+            // and the result stays one field. For example, 3.14159 with 2 digits gives "3.14".
+            return input.ToString($"F{numberOfDecimalDigits}", CultureInfo.InvariantCulture);
         }
 
         /// <summary>
