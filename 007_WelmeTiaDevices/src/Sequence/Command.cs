@@ -125,17 +125,9 @@ namespace WelmeTia.Devices.Sequence
         public int CompareTo(Command other)
         {
             if (other is null) return 1;
-            if ((other.InstrumentType == Types.InstrumentTypeOf26002700.Instrument2600 &&
-                other.SequenceCommandType == (int)Types.Sequence2600CommandType.BeginFlag) ||
-                (other.InstrumentType == Types.InstrumentTypeOf26002700.Instrument2700 &&
-                other.SequenceCommandType == (int)Types.Sequence2700CommandType.BeginFlag))
+            if (IsBeginFlag(other) != IsBeginFlag(this))
             {
-                return -1;
-            }
-            // 1. 时间最小排前
-            else if (other.CommandStartTime < CommandStartTime)
-            {
-                return 1;
+                return IsBeginFlag(other) ? 1 : -1;
             }
             // 当时间一样时
             else if (Convert.ToInt32(Math.Floor(Convert.ToDouble(other.CommandStartTime + 0.5))) == Convert.ToInt32(Math.Floor(Convert.ToDouble(CommandStartTime + 0.5))))
@@ -155,11 +147,24 @@ namespace WelmeTia.Devices.Sequence
                     return 0;
                 }
             }
+            // 1. 时间最小排前
+            else if (other.CommandStartTime < CommandStartTime)
+            {
+                return 1;
+            }
             else
             {
                 // The other command is later by at least one rounded second.
                 return -1;
             }
+        }
+
+        private static bool IsBeginFlag(Command c)
+        {
+            return (c.InstrumentType == Types.InstrumentTypeOf26002700.Instrument2600 &&
+                c.SequenceCommandType == (int)Types.Sequence2600CommandType.BeginFlag) ||
+                (c.InstrumentType == Types.InstrumentTypeOf26002700.Instrument2700 &&
+                c.SequenceCommandType == (int)Types.Sequence2700CommandType.BeginFlag);
         }
 
         /// <summary>
