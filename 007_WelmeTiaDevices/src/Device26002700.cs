@@ -13,6 +13,7 @@ using Regex = System.Text.RegularExpressions.Regex;
 using System.Threading;
 using WelmeTia.Devices.AS;
 using System.Collections.Concurrent;
+using System.Globalization;
 using System.Linq;
 
 namespace WelmeTia.Devices
@@ -2632,7 +2633,7 @@ namespace WelmeTia.Devices
             // string is built before the range check, and each heater has its own upper limit:
             // trap 250, GC oven 300, pyro 990, hot plate 60. A heater index outside these four
             // gives null.
-            string inputValue = value.ToString("F1");
+            string inputValue = value.ToString("F1", CultureInfo.InvariantCulture);
             string durationStr = duration.ToString();
 
             if (heaterIndex == Types.ActivateChannelListOf2700.TrapHeater
@@ -2675,7 +2676,7 @@ namespace WelmeTia.Devices
             byte[] sendingCommand = null;
 
             string channelNumber = Convert.ToInt32(Types.ActivateChannelListOf2700.GCOwenFan).ToString();
-            string inputValue = value.ToString("F1");
+            string inputValue = value.ToString("F1", CultureInfo.InvariantCulture);
             string durationStr = duration.ToString();
 
             // The fan speed magnitude must be 600 to 3600 and the sign may be either way. For
