@@ -95,6 +95,15 @@ namespace WelmeTiaDevices.Tests
         }
 
         [Fact]
+        public void StepsOfOneRoundedSecondSortByTypeWhateverTheirExactTimes()
+        {
+            var sequence = Build(I2700, CommandFactory.Create(I2700, (int)T27.TrapOvenTemp, "150", "", 2.6, 60),
+                CommandFactory.Create(I2700, (int)T27.V01, "1", "", 2.5, 30));
+            Assert.Equal((int)T27.TrapOvenTemp, sequence[0].SequenceCommandType);
+            Assert.Equal((int)T27.V01, sequence[1].SequenceCommandType);
+        }
+
+        [Fact]
         public void AddASequenceTellsItWorked()
         {
             var target = Build(I2700);
