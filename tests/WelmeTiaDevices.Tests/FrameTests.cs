@@ -1,3 +1,5 @@
+using System.Globalization;
+using System.Text;
 using WelmeTia.Devices;
 using WelmeTia.Devices.DataFrame;
 using Xunit;
@@ -50,6 +52,25 @@ namespace WelmeTiaDevices.Tests
             Assert.Equal(1200, ad12.CoolingFanSpeed);
             Assert.Equal(1.25, ad12.PMTSignal);
             Assert.Equal("OK", ad12.DetectorLampStatus);
+        }
+
+        [Fact]
+        public void SetpointsAndWriteBackValuesKeepTheirPointUnderACommaCulture()
+        {
+            var culture = CultureInfo.CurrentCulture;
+            CultureInfo.CurrentCulture = new CultureInfo("de-DE");
+            try
+            {
+                var idle = new StatusReturn2700_08_IdleState(string.Join(",", Enumerable.Repeat("0", 25))) { TrapHeaterIdleTemperature_Display = 150.5 };
+                Assert.Equal("150.5", idle.GetParameterValues()[0]);
+                var device = new Device26002700(Types.InstrumentTypeOf26002700.Instrument2700);
+                var command = device.Activate2700Heater1To4Command(device.CurrentDevId, Types.ActivateChannelListOf2700.TrapHeater, 150.5, 60);
+                Assert.EndsWith(",150.5,60", Encoding.ASCII.GetString(command).TrimEnd('\r', '\n'));
+            }
+            finally
+            {
+                CultureInfo.CurrentCulture = culture;
+            }
         }
 
         [Fact]
