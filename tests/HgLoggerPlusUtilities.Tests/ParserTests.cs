@@ -63,6 +63,10 @@ namespace HgLoggerPlusUtilities.Tests
 
             Assert.True(dump.ParseRawDumpReadings(new[] { "RAWDUMP: 24-06-01 12:10:00", "1000 2000", "3000 -9999", Constants.RawDumpPeakTableHeader, "   1   0.017  120   0.412  150   0.018  180    30    14.733", "RAW END:", TestDb.Line("12:10:00", "CONT", "A", 14.733, 1.482) }));
             Assert.Equal(new[] { 0.001, 0.002 }, dump.PeakDataPoints);
+
+            var headerless = new RecordRawDump("c", false, DefinitionsAndTypes.AnalyserModel.Analyser2537ABS, DefinitionsAndTypes.MagnitudeHeader.Area);
+            Assert.True(headerless.ParseRawDumpReadings(new[] { "RAWDUMP: 24-06-01 12:10:00", "1000 2000", "3000 -9999", "RAW END:", TestDb.Line("12:10:00", "CONT", "A", 14.733, 1.482) }));
+            Assert.NotEmpty(headerless.GenerateRows());
         }
     }
 }
