@@ -130,7 +130,7 @@ namespace WelmeTia.Devices.Sequence
                 return IsBeginFlag(other) ? 1 : -1;
             }
             // 当时间一样时
-            else if (Convert.ToInt32(Math.Floor(Convert.ToDouble(other.CommandStartTime + 0.5))) == Convert.ToInt32(Math.Floor(Convert.ToDouble(CommandStartTime + 0.5))))
+            else if (Convert.ToInt32(Math.Floor(other.CommandStartTime + 0.5)) == Convert.ToInt32(Math.Floor(CommandStartTime + 0.5)))
             {
                 // 2. 类型从小排到大
                 if (other.SequenceCommandType < SequenceCommandType)
@@ -430,16 +430,16 @@ namespace WelmeTia.Devices.Sequence
                     switch (cmdType)
                     {
                         case (int)Types.Sequence2600CommandType.AD12Scan:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2600CommandType.AD24Start:
-                            currentCommandDescription += "from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "from " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " to " + Convert.ToInt32(Math.Floor(cmdEndTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2600CommandType.Done:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2600CommandType.BeginFlag:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2600CommandType.FanA:
                         case (int)Types.Sequence2600CommandType.FanB:
@@ -450,51 +450,51 @@ namespace WelmeTia.Devices.Sequence
                         case (int)Types.Sequence2600CommandType.Opt1Aux:
                         case (int)Types.Sequence2600CommandType.Opt2Beep:
                             friendlyValueOutput = "ON";
-                            currentCommandDescription += friendlyValueOutput + " from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += friendlyValueOutput + " from " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " to " + Convert.ToInt32(Math.Floor(cmdEndTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2600CommandType.HeaterA:
                         case (int)Types.Sequence2600CommandType.HeaterB:
                             // Values of 0 or less, after rounding, are shown unscaled. A positive
                             // value is scaled from 254 to percent, so 127 shows as 50.0%.
-                            if (Convert.ToInt32(Math.Floor(Convert.ToDouble(temp + 0.5))) > 0)
+                            if (Convert.ToInt32(Math.Floor(temp + 0.5)) > 0)
                             {
                                 temp = temp / 254 * 100;
                             }
                             friendlyValueOutput = temp.ToString("F1");
                             valueUnitOutput = "%";
-                            currentCommandDescription += "at " + friendlyValueOutput + valueUnitOutput + " from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + friendlyValueOutput + valueUnitOutput + " from " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " to " + Convert.ToInt32(Math.Floor(cmdEndTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2600CommandType.MFC:
-                            if (Convert.ToInt32(Math.Floor(Convert.ToDouble(temp + 0.5))) > 0)
+                            if (Convert.ToInt32(Math.Floor(temp + 0.5)) > 0)
                             {
                                 temp = DeviceTools.ETF_MFC_Value_To_FriendlyValue(temp);
                             }
                             friendlyValueOutput = temp.ToString("F1");
                             valueUnitOutput = "ml/min";
-                            currentCommandDescription += "at " + friendlyValueOutput + " " + valueUnitOutput + " from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + friendlyValueOutput + " " + valueUnitOutput + " from " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " to " + Convert.ToInt32(Math.Floor(cmdEndTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2600CommandType.Pump:
-                            if (Convert.ToInt32(Math.Floor(Convert.ToDouble(temp + 0.5))) > 0)
+                            if (Convert.ToInt32(Math.Floor(temp + 0.5)) > 0)
                             {
                                 // The full scale is 4095 here, so 2048 shows as 50.0%.
                                 temp = temp / 4095 * 100;
                             }
                             friendlyValueOutput = temp.ToString("F1");
                             valueUnitOutput = "%";
-                            currentCommandDescription += "at " + friendlyValueOutput + valueUnitOutput + " from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + friendlyValueOutput + valueUnitOutput + " from " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " to " + Convert.ToInt32(Math.Floor(cmdEndTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2600CommandType.AS_Down:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2600CommandType.AS_UP:
                         case (int)Types.Sequence2600CommandType.AS_Move:
                         case (int)Types.Sequence2600CommandType.AS_Reset:
                         case (int)Types.Sequence2600CommandType.AD24Stop:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2600CommandType.ScreenStringOut:
                             friendlyValueOutput = cmdETFValue;
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                     }
                     break;
@@ -502,19 +502,19 @@ namespace WelmeTia.Devices.Sequence
                     switch (cmdType)
                     {
                         case (int)Types.Sequence2700CommandType.AD24Start:
-                            currentCommandDescription += "from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "from " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " to " + Convert.ToInt32(Math.Floor(cmdEndTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.Done:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.AutoSamplerDown:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.AutoSamplerMove:
                             // Replaces the whole prefix according to the rounded value. A value
                             // that matches no move behavior keeps the prefix built from the
                             // moveBehavior argument.
-                            switch (Convert.ToInt32(Math.Floor(Convert.ToDouble(temp + 0.5))))
+                            switch (Convert.ToInt32(Math.Floor(temp + 0.5)))
                             {
                                 case 0:
                                     currentCommandDescription = GetFriendlyName(instruType, cmdType) + " Wash Station - (";
@@ -530,38 +530,38 @@ namespace WelmeTia.Devices.Sequence
                                     break;
 
                             }
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.ScreenStringOut:
                             friendlyValueOutput = cmdETFValue;
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.ValveStateScan:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.AutoSamplerWashPump:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.DDECapture:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.BeginFlag:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.ProcessValueScan:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.StatusBits:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.SyringePump:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.AutoSamplerUp:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.SystemReset:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.TrapOvenTemp:
                         case (int)Types.Sequence2700CommandType.GCOvenTemp:
@@ -569,7 +569,7 @@ namespace WelmeTia.Devices.Sequence
                         case (int)Types.Sequence2700CommandType.HotPlateHeater:
                             friendlyValueOutput = temp.ToString("F1");
                             valueUnitOutput = "°C";
-                            currentCommandDescription += "at " + friendlyValueOutput + valueUnitOutput + " from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + friendlyValueOutput + valueUnitOutput + " from " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " to " + Convert.ToInt32(Math.Floor(cmdEndTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.V01:
                         case (int)Types.Sequence2700CommandType.V02:
@@ -589,10 +589,10 @@ namespace WelmeTia.Devices.Sequence
                         case (int)Types.Sequence2700CommandType.UserOut4:
                         case (int)Types.Sequence2700CommandType.UserOut5:
                             friendlyValueOutput = "ON";
-                            currentCommandDescription += friendlyValueOutput + " from " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " to " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdEndTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += friendlyValueOutput + " from " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " to " + Convert.ToInt32(Math.Floor(cmdEndTime + 0.5)).ToString() + " sec.";
                             break;
                         case (int)Types.Sequence2700CommandType.AD24Stop:
-                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(Convert.ToDouble(cmdStartTime + 0.5))).ToString() + " sec.";
+                            currentCommandDescription += "at " + Convert.ToInt32(Math.Floor(cmdStartTime + 0.5)).ToString() + " sec.";
                             break;
                     }
                     break;

@@ -776,7 +776,7 @@ namespace WelmeTia.Devices.Sequence
                     // Times are rounded half up to whole seconds; 7.5 becomes 8. Duration is
                     // rounded separately from its own difference, so the exported end may not
                     // equal the rounded start plus the rounded duration.
-                    result.Append(GenerateETFFileBlock(Convert.ToInt32(Math.Floor(Convert.ToDouble(item.CommandStartTime + 0.5))).ToString(), item.SequenceCommandType.ToString(), item.CommandETFValue, Convert.ToInt32(Math.Floor(Convert.ToDouble(item.CommandEndTime - item.CommandStartTime + 0.5))).ToString(), item.CommandNote, i));
+                    result.Append(GenerateETFFileBlock(Convert.ToInt32(Math.Floor(item.CommandStartTime + 0.5)).ToString(), item.SequenceCommandType.ToString(), item.CommandETFValue, Convert.ToInt32(Math.Floor(item.CommandEndTime - item.CommandStartTime + 0.5)).ToString(), item.CommandNote, i));
                 }
                 // The bound is inclusive. With 3 commands this writes blocks for indices 3 through
                 // 50, which is 48 padding blocks. Each one is labelled with the count, not with
@@ -1063,7 +1063,7 @@ namespace WelmeTia.Devices.Sequence
         {
             StringBuilder result = new StringBuilder();
             result.Append("[Step " + stepIndex.ToString() + "]" + Environment.NewLine);
-            result.Append("start=" + Convert.ToInt32(Math.Floor(Convert.ToDouble(item.CommandStartTime + 0.5))).ToString() + Environment.NewLine);
+            result.Append("start=" + Convert.ToInt32(Math.Floor(item.CommandStartTime + 0.5)).ToString() + Environment.NewLine);
             result.Append("channel=" + item.SequenceCommandType.ToString() + Environment.NewLine);
             string currentString = "";
 
@@ -1100,7 +1100,7 @@ namespace WelmeTia.Devices.Sequence
                 result.Append("eguvalue=" + item.CommandETFValue + Environment.NewLine);
                 result.Append("rawvalue=" + item.CommandETFValue + Environment.NewLine);
             }
-            result.Append("duration=" + Convert.ToInt32(Math.Floor(Convert.ToDouble(item.CommandEndTime - item.CommandStartTime + 0.5))).ToString() + Environment.NewLine);
+            result.Append("duration=" + Convert.ToInt32(Math.Floor(item.CommandEndTime - item.CommandStartTime + 0.5)).ToString() + Environment.NewLine);
             result.Append("notes=" + item.CommandNote + Environment.NewLine + Environment.NewLine);
 
             return result.ToString();
@@ -1233,8 +1233,8 @@ namespace WelmeTia.Devices.Sequence
             {
                 string name = CommandTools.GetScriptNameByCommandType(SequenceList[i].InstrumentType, SequenceList[i].SequenceCommandType);
                 string value = "";
-                string duration = " From " + Convert.ToInt32(Math.Floor(Convert.ToDouble(SequenceList[i].CommandStartTime + 0.5))).ToString(); ;
-                string fromTime = " To " + Convert.ToInt32(Math.Floor(Convert.ToDouble(SequenceList[i].CommandEndTime + 0.5))).ToString(); ;
+                string duration = " From " + Convert.ToInt32(Math.Floor(SequenceList[i].CommandStartTime + 0.5)).ToString(); ;
+                string fromTime = " To " + Convert.ToInt32(Math.Floor(SequenceList[i].CommandEndTime + 0.5)).ToString(); ;
 
                 switch (CurrentInstrumentType)
                 {
@@ -1427,7 +1427,7 @@ namespace WelmeTia.Devices.Sequence
                                 if (double.TryParse(txtContent, out commandStartTime))
                                 {
                                     //Minimum 0.5 second
-                                    if (Convert.ToInt32(Math.Floor(Convert.ToDouble(commandStartTime + 0.5))) < 0)
+                                    if (Convert.ToInt32(Math.Floor(commandStartTime + 0.5)) < 0)
                                     {
                                         result = false;
                                     }
@@ -1445,7 +1445,7 @@ namespace WelmeTia.Devices.Sequence
                                 if (double.TryParse(txtContent, out commandEndTime))
                                 {
                                     //Minimum 0.5 second
-                                    if (Convert.ToInt32(Math.Floor(Convert.ToDouble(commandEndTime + 0.5))) < 0)
+                                    if (Convert.ToInt32(Math.Floor(commandEndTime + 0.5)) < 0)
                                     {
                                         result = false;
                                     }
