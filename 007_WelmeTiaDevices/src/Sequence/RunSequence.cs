@@ -1220,9 +1220,7 @@ namespace WelmeTia.Devices.Sequence
             return result;
         }
         /// <summary>
-        /// Each line reads name, " From" start, " To" end, and then a value. The variable names are
-        /// swapped relative to their content: duration holds the From part and fromTime holds the
-        /// To part.
+        /// Each line reads name, " From" start, " To" end, and then a value.
         /// </summary>
         public string GenerateScriptFile()
         {
@@ -1233,8 +1231,8 @@ namespace WelmeTia.Devices.Sequence
             {
                 string name = CommandTools.GetScriptNameByCommandType(SequenceList[i].InstrumentType, SequenceList[i].SequenceCommandType);
                 string value = "";
-                string duration = " From " + Convert.ToInt32(Math.Floor(SequenceList[i].CommandStartTime + 0.5)).ToString(); ;
-                string fromTime = " To " + Convert.ToInt32(Math.Floor(SequenceList[i].CommandEndTime + 0.5)).ToString(); ;
+                string fromPart = " From " + Convert.ToInt32(Math.Floor(SequenceList[i].CommandStartTime + 0.5)).ToString(); ;
+                string toPart = " To " + Convert.ToInt32(Math.Floor(SequenceList[i].CommandEndTime + 0.5)).ToString(); ;
 
                 switch (CurrentInstrumentType)
                 {
@@ -1281,8 +1279,8 @@ namespace WelmeTia.Devices.Sequence
                                 // Done is written with an empty name, so the check below leaves it
                                 // out of the script entirely.
                                 name = "";
-                                duration = "";
-                                fromTime = "";
+                                fromPart = "";
+                                toPart = "";
                                 value = "";
                                 break;
                             default:
@@ -1353,8 +1351,8 @@ namespace WelmeTia.Devices.Sequence
                                 break;
                             case (int)Types.Sequence2700CommandType.Done:
                                 name = "";
-                                duration = "";
-                                fromTime = "";
+                                fromPart = "";
+                                toPart = "";
                                 value = "";
                                 break;
                             default:
@@ -1367,8 +1365,8 @@ namespace WelmeTia.Devices.Sequence
                 if (name != "")
                 {
                     result.Append(name);
-                    result.Append(duration);
-                    result.Append(fromTime);
+                    result.Append(fromPart);
+                    result.Append(toPart);
                     result.Append(value);
                     result.Append(Environment.NewLine);
                 }
