@@ -1231,8 +1231,8 @@ namespace WelmeTia.Devices.Sequence
             {
                 string name = CommandTools.GetScriptNameByCommandType(SequenceList[i].InstrumentType, SequenceList[i].SequenceCommandType);
                 string value = "";
-                string fromPart = " From " + Convert.ToInt32(Math.Floor(SequenceList[i].CommandStartTime + 0.5)).ToString(); ;
-                string toPart = " To " + Convert.ToInt32(Math.Floor(SequenceList[i].CommandEndTime + 0.5)).ToString(); ;
+                string fromPart = " From " + Convert.ToInt32(Math.Floor(SequenceList[i].CommandStartTime + 0.5)).ToString();
+                string toPart = " To " + Convert.ToInt32(Math.Floor(SequenceList[i].CommandEndTime + 0.5)).ToString();
 
                 switch (CurrentInstrumentType)
                 {
