@@ -209,7 +209,7 @@ namespace WelmeTia.Modbus
                                 {
                                     retError = ModBusAddressAndDataNumberError.HoldingRegisterReadRequestAddressError;
                                 }
-                                else if (message.Message.TotalNumberOfRequestData > Convert.ToUInt16(125))
+                                else if (message.Message.TotalNumberOfRequestData > 125)
                                 {
                                     retError = ModBusAddressAndDataNumberError.TotalNumberOfRequestError;
                                 }
@@ -220,7 +220,7 @@ namespace WelmeTia.Modbus
                                 {
                                     retError = ModBusAddressAndDataNumberError.InputRegisterReadRequestAddressError;
                                 }
-                                else if (message.Message.TotalNumberOfRequestData > Convert.ToUInt16(125))
+                                else if (message.Message.TotalNumberOfRequestData > 125)
                                 {
                                     retError = ModBusAddressAndDataNumberError.TotalNumberOfRequestError;
                                 }
@@ -256,7 +256,7 @@ namespace WelmeTia.Modbus
                                 {
                                     retError = ModBusAddressAndDataNumberError.MultiRegistersWriteRequestAddressError;
                                 }
-                                else if (message.Message.TotalNumberOfRequestData > Convert.ToUInt16(125))
+                                else if (message.Message.TotalNumberOfRequestData > 125)
                                 {
                                     retError = ModBusAddressAndDataNumberError.TotalNumberOfRequestError;
                                 }
@@ -332,7 +332,7 @@ namespace WelmeTia.Modbus
                                 {
                                     retError = ModBusAddressAndDataNumberError.MultiRegistersWriteResponseAddressError;
                                 }
-                                else if (message.Message.TotalNumberOfResponseData > Convert.ToUInt16(125))
+                                else if (message.Message.TotalNumberOfResponseData > 125)
                                 {
                                     retError = ModBusAddressAndDataNumberError.TotalNumberOfResponseError;
                                 }

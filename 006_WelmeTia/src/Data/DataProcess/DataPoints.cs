@@ -48,7 +48,7 @@ public class DataPoints : System.Collections.IEnumerable
             }
             A /= 25;
             B /= 25;
-            balanceTan = (B - A) / (count - Convert.ToInt32(50) / 2);
+            balanceTan = (B - A) / (count - 50 / 2);
             NeedsToCalcBalanceTan = false;
         }
     }
