@@ -75,7 +75,7 @@ namespace WelmeTia.Modbus
                     _Message.DataAddress = Utilities_Modbus.BytesToUShorts(new byte[] { rawData[8], rawData[9] })[0];
                     // Quantity field of the request. For function codes 5 and 6 these bytes hold
                     // the written value instead, and the count is forced to 1.
-                    _Message.TotalNumberOfRequestData = (ushort)(Utilities_Modbus.BytesToUShorts(new byte[] { rawData[10], rawData[11] })[0]);
+                    _Message.TotalNumberOfRequestData = Utilities_Modbus.BytesToUShorts(new byte[] { rawData[10], rawData[11] })[0];
                     if (_Message.FuncCode == 5 || _Message.FuncCode == 6)
                     {
 

@@ -64,7 +64,7 @@ namespace WelmeTia.IO.Ports
         {
             // System.IO.Ports raises DataReceived on a secondary thread, so handlers that touch
             // Windows Forms controls must marshal to the UI thread.
-            OnCOMPortDataReceived?.Invoke((object)this, new EventArgs());
+            OnCOMPortDataReceived?.Invoke(this, new EventArgs());
         }
 
         public System.IO.Ports.SerialPort? Port => _port;
