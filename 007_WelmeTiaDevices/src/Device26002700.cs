@@ -2580,7 +2580,7 @@ namespace WelmeTia.Devices
             if (valveIndex > 0 && valveIndex <= Device26002700.FlushAirValveIndex2700
                 && duration >= 1 && duration <= 7200)
             {
-                string channelNumber = System.Convert.ToInt32(valveIndex).ToString();
+                string channelNumber = valveIndex.ToString();
                 string inputValue = (value == true ? "1" : "0");
                 string durationStr = duration.ToString();
 

@@ -261,7 +261,7 @@ namespace WelmeTia.Devices
     {
       // AS_Move and AutoSamplerMove are both 22, so a single move type is matched for both
       // instruments.
-      if (sequence != null && sequence.Count > 0 && sequenceCmdIndex > -1 && sequenceCmdIndex < sequence.Count && ((int) sequence[sequenceCmdIndex].SequenceCommandType == (int) Types.Sequence2600CommandType.AS_Move || (int) sequence[sequenceCmdIndex].SequenceCommandType == (int) Types.Sequence2700CommandType.AutoSamplerMove))
+      if (sequence != null && sequence.Count > 0 && sequenceCmdIndex > -1 && sequenceCmdIndex < sequence.Count && (sequence[sequenceCmdIndex].SequenceCommandType == (int) Types.Sequence2600CommandType.AS_Move || sequence[sequenceCmdIndex].SequenceCommandType == (int) Types.Sequence2700CommandType.AutoSamplerMove))
       {
         IList<int> sampleMoveCmdIndexList = Types.AutosamplerCommandIndexList(sequence);
         int asMoveCmdOrder = Types.GetAsMoveCmdOrder(sampleMoveCmdIndexList, sequenceCmdIndex);
@@ -287,7 +287,7 @@ namespace WelmeTia.Devices
       List<int> intList = new List<int>();
       for (int index = 0; index < sequence.Count; ++index)
       {
-        if ((int) sequence[index].SequenceCommandType == (int) Types.Sequence2600CommandType.AS_Move || (int) sequence[index].SequenceCommandType == (int) Types.Sequence2700CommandType.AutoSamplerMove)
+        if (sequence[index].SequenceCommandType == (int) Types.Sequence2600CommandType.AS_Move || sequence[index].SequenceCommandType == (int) Types.Sequence2700CommandType.AutoSamplerMove)
           intList.Add(index);
       }
       return intList;

@@ -80,7 +80,7 @@ public abstract class Rack
                     if (index < 0 || index > _StandardsRackNameList.Count() - 1)
                         return _StandardsRackNameList[0];
                     else
-                        return _StandardsRackNameList[(int)index];
+                        return _StandardsRackNameList[index];
                 }
                 else if (type >= AutoSamplerRackType.Sample_Rack_Divider)
                 {
@@ -88,7 +88,7 @@ public abstract class Rack
                     if (index < 0 || index > _SampleRackNameList.Count() - 1)
                         return _SampleRackNameList[0];
                     else
-                        return _SampleRackNameList[(int)index];
+                        return _SampleRackNameList[index];
                 }
                 break;
         }

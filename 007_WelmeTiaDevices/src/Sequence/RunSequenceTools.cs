@@ -171,8 +171,8 @@ namespace WelmeTia.Devices.Sequence
                 if (cmd.InstrumentType == Types.InstrumentTypeOf26002700.Instrument2600)
                 {
                     // Command type range for the 2600 is 1 to 30 inclusive.
-                    if (Convert.ToInt32(cmd.SequenceCommandType) > 0 &&
-                        Convert.ToInt32(cmd.SequenceCommandType) < 31)
+                    if (cmd.SequenceCommandType > 0 &&
+                        cmd.SequenceCommandType < 31)
                     {
                         isValid = true;
                     }
@@ -180,8 +180,8 @@ namespace WelmeTia.Devices.Sequence
                 else if (cmd.InstrumentType == Types.InstrumentTypeOf26002700.Instrument2700)
                 {
                     // Command type range for the 2700 is 1 to 400 inclusive.
-                    if (Convert.ToInt32(cmd.SequenceCommandType) > 0 &&
-                        Convert.ToInt32(cmd.SequenceCommandType) < 401)
+                    if (cmd.SequenceCommandType > 0 &&
+                        cmd.SequenceCommandType < 401)
                     {
                         isValid = true;
                     }
