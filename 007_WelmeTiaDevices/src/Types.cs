@@ -217,17 +217,17 @@ namespace WelmeTia.Devices
     {
       string index1 = "";
       if (index >= Types.ParameterListFor2700.GeneralDeviceCharacteristics && index <= Types.ParameterListFor2700.WaterDetectParameter)
-        index1 = Types._ParameterSettingListFor2700Names[System.Convert.ToInt32((object) index) - 1];
+        index1 = Types._ParameterSettingListFor2700Names[(int) index - 1];
       else if (index >= Types.ParameterListFor2700.ReturnAllCurrentProcessValue && index <= Types.ParameterListFor2700.CurrentStatusOf2700)
-        index1 = Types._ParameterSettingListFor2700Names[System.Convert.ToInt32((object) index) - 8];
+        index1 = Types._ParameterSettingListFor2700Names[(int) index - 8];
       else if (index == Types.ParameterListFor2700.WaterDetectAlarmAction)
-        index1 = Types._ParameterSettingListFor2700Names[System.Convert.ToInt32((object) index) - 2];
+        index1 = Types._ParameterSettingListFor2700Names[(int) index - 2];
       else if (index == Types.ParameterListFor2700.FaultSafeAction)
-        index1 = Types._ParameterSettingListFor2700Names[System.Convert.ToInt32((object) index) - 3];
+        index1 = Types._ParameterSettingListFor2700Names[(int) index - 3];
       else if (index == Types.ParameterListFor2700.ValveState)
-        index1 = Types._ParameterSettingListFor2700Names[System.Convert.ToInt32((object) index) - 9];
+        index1 = Types._ParameterSettingListFor2700Names[(int) index - 9];
       else if (index == Types.ParameterListFor2700.DetectorFrameRead || index == Types.ParameterListFor2700.DetectorFrameWrite)
-        index1 = Types._ParameterSettingListFor2700Names[System.Convert.ToInt32((object) index) - 12];
+        index1 = Types._ParameterSettingListFor2700Names[(int) index - 12];
       else if (index == Types.ParameterListFor2700.HardwareSerialNumber)
       {
         List<string> parameterSettingListFor2700Names = Types._ParameterSettingListFor2700Names;
