@@ -39,7 +39,7 @@ namespace WelmeTia.Devices
         return Sequence2600CommandNames;
       if (type == Types.InstrumentTypeOf26002700.Instrument2700)
         return Sequence2700CommandNames;
-      return (IList<string>) null;
+      return null;
     }
 
     public static IList<string> Sequence2600CommandNames

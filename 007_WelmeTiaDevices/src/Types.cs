@@ -176,7 +176,7 @@ namespace WelmeTia.Devices
       get
       {
         List<string> stringList = new List<string>();
-        stringList.AddRange((IEnumerable<string>) Types._InstrumentTypeOf26002700EnumList);
+        stringList.AddRange(Types._InstrumentTypeOf26002700EnumList);
         return stringList;
       }
     }
