@@ -187,20 +187,20 @@ namespace WelmeTia.Devices
     /// </summary>
     public static string ParameterNameFor2600(Types.ParameterListFor2600 index)
     {
-      string index1 = "";
+      string name = "";
       if (index >= Types.ParameterListFor2600.GeneralDeviceCharacteristics && index <= Types.ParameterListFor2600.AD24CurrentCondition)
-        index1 = Types._ParameterSettingListFor2600Names[(int) index - 1];
+        name = Types._ParameterSettingListFor2600Names[(int) index - 1];
       else if (index >= Types.ParameterListFor2600.ReturnCurrentLowResolutionADValue && index <= Types.ParameterListFor2600.CurrentStatusOf2600)
       {
         int index2 = (int) index - 20 + 10;
-        index1 = Types._ParameterSettingListFor2600Names[index2];
+        name = Types._ParameterSettingListFor2600Names[index2];
       }
       else if (index == Types.ParameterListFor2600.HardwareSerialNumber)
       {
         List<string> parameterSettingListFor2600Names = Types._ParameterSettingListFor2600Names;
-        index1 = parameterSettingListFor2600Names[parameterSettingListFor2600Names.Count - 1];
+        name = parameterSettingListFor2600Names[parameterSettingListFor2600Names.Count - 1];
       }
-      return index1;
+      return name;
     }
 
     public static string ParameterNumberStr(Types.ParameterListFor2600 num)
@@ -215,25 +215,25 @@ namespace WelmeTia.Devices
     /// </summary>
     public static string ParameterNameFor2700(Types.ParameterListFor2700 index)
     {
-      string index1 = "";
+      string name = "";
       if (index >= Types.ParameterListFor2700.GeneralDeviceCharacteristics && index <= Types.ParameterListFor2700.WaterDetectParameter)
-        index1 = Types._ParameterSettingListFor2700Names[(int) index - 1];
+        name = Types._ParameterSettingListFor2700Names[(int) index - 1];
       else if (index >= Types.ParameterListFor2700.ReturnAllCurrentProcessValue && index <= Types.ParameterListFor2700.CurrentStatusOf2700)
-        index1 = Types._ParameterSettingListFor2700Names[(int) index - 8];
+        name = Types._ParameterSettingListFor2700Names[(int) index - 8];
       else if (index == Types.ParameterListFor2700.WaterDetectAlarmAction)
-        index1 = Types._ParameterSettingListFor2700Names[(int) index - 2];
+        name = Types._ParameterSettingListFor2700Names[(int) index - 2];
       else if (index == Types.ParameterListFor2700.FaultSafeAction)
-        index1 = Types._ParameterSettingListFor2700Names[(int) index - 3];
+        name = Types._ParameterSettingListFor2700Names[(int) index - 3];
       else if (index == Types.ParameterListFor2700.ValveState)
-        index1 = Types._ParameterSettingListFor2700Names[(int) index - 9];
+        name = Types._ParameterSettingListFor2700Names[(int) index - 9];
       else if (index == Types.ParameterListFor2700.DetectorFrameRead || index == Types.ParameterListFor2700.DetectorFrameWrite)
-        index1 = Types._ParameterSettingListFor2700Names[(int) index - 12];
+        name = Types._ParameterSettingListFor2700Names[(int) index - 12];
       else if (index == Types.ParameterListFor2700.HardwareSerialNumber)
       {
         List<string> parameterSettingListFor2700Names = Types._ParameterSettingListFor2700Names;
-        index1 = parameterSettingListFor2700Names[parameterSettingListFor2700Names.Count - 1];
+        name = parameterSettingListFor2700Names[parameterSettingListFor2700Names.Count - 1];
       }
-      return index1;
+      return name;
     }
 
     public static string ParameterNumberStr(Types.ParameterListFor2700 num)
