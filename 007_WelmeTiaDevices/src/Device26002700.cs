@@ -658,10 +658,10 @@ namespace WelmeTia.Devices
                                     // and 50) stay in place.
                                     if (match.Count > 3)
                                     {
-                                        HeaterASafeValueSettingOf2600 = int.Parse(match[2].Value.ToString());
-                                        HeaterBSafeValueSettingOf2600 = int.Parse(match[3].Value.ToString());
-                                        HeaterATimeLimitOnHighValueOf2600 = int.Parse(match[0].Value.ToString());
-                                        HeaterBTimeLimitOnHighValueOf2600 = int.Parse(match[1].Value.ToString());
+                                        HeaterASafeValueSettingOf2600 = int.Parse(match[2].Value);
+                                        HeaterBSafeValueSettingOf2600 = int.Parse(match[3].Value);
+                                        HeaterATimeLimitOnHighValueOf2600 = int.Parse(match[0].Value);
+                                        HeaterBTimeLimitOnHighValueOf2600 = int.Parse(match[1].Value);
                                     }
                                 }
                             }
@@ -684,13 +684,13 @@ namespace WelmeTia.Devices
                                     // maximum and minimum fan speeds.
                                     if (match.Count > 6)
                                     {
-                                        MaxTrapHeaterTempOf2700 = double.Parse(match[0].Value.ToString());
-                                        MaxGCOvenHeaterTempOf2700 = double.Parse(match[1].Value.ToString());
-                                        MaxPyroHeaterTempOf2700 = double.Parse(match[2].Value.ToString());
-                                        MaxHotPlateHeaterTempOf2700 = double.Parse(match[3].Value.ToString());
+                                        MaxTrapHeaterTempOf2700 = double.Parse(match[0].Value);
+                                        MaxGCOvenHeaterTempOf2700 = double.Parse(match[1].Value);
+                                        MaxPyroHeaterTempOf2700 = double.Parse(match[2].Value);
+                                        MaxHotPlateHeaterTempOf2700 = double.Parse(match[3].Value);
 
-                                        MaxGCOvenFanSpeedOf2700 = int.Parse(match[5].Value.ToString());
-                                        MinGCOvenFanSpeedOf2700 = int.Parse(match[6].Value.ToString());
+                                        MaxGCOvenFanSpeedOf2700 = int.Parse(match[5].Value);
+                                        MinGCOvenFanSpeedOf2700 = int.Parse(match[6].Value);
                                     }
                                 }
                             }
@@ -1920,12 +1920,12 @@ namespace WelmeTia.Devices
                                                 // to parse becomes 0 V.
                                                 for (i = 0; i <= match.Count - 2; i++)
                                                 {
-                                                    matchValue = match[i].Value.ToString();
+                                                    matchValue = match[i].Value;
                                                     long.TryParse(matchValue, out readingBaseLine);
                                                     temp = BaseLineConversion(intReading: readingBaseLine, CurrentInstrumentType);
                                                     ReadBaseLines.Add(temp);
                                                 }
-                                                matchValue = match[i].Value.ToString();
+                                                matchValue = match[i].Value;
                                                 long.TryParse(matchValue, out readingBaseLine);
                                                 temp = BaseLineConversion(intReading: readingBaseLine, CurrentInstrumentType);
                                                 ReadBaseLines.Add(temp);

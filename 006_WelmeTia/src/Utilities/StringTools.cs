@@ -167,7 +167,7 @@ namespace WelmeTia.Utilities
                 strOutput = new string[match.Count];
 
                 for(int I = 0, loopTo = match.Count - 1; I <= loopTo; I++)
-                    strOutput[I] = match[I].Value.ToString();
+                    strOutput[I] = match[I].Value;
 
                 return strOutput;
 

@@ -923,7 +923,7 @@ namespace WelmeTia.Devices.Sequence
                     // longer misaligns every block after it and usually throws on parse.
                     for (int i = 0; i < matches.Count; i = i + LinesOfETFBlock)
                     {
-                        if (matches[i].Value.ToString().Trim() == ETFHeaderQuatation)
+                        if (matches[i].Value.Trim() == ETFHeaderQuatation)
                         {
                             if (hasHeader == true) //Only one [Header] block is allowed in a .etf file
                             {
@@ -937,15 +937,15 @@ namespace WelmeTia.Devices.Sequence
                                 // Channel, 6 is Value, 8 is Duration and 10 is Note. The
                                 // "valueN,0=" prefix is removed by text replacement, so a file
                                 // with spaces around '=' keeps its prefix.
-                                Description = matches[i + 6].Value.ToString().Trim().Replace("value3,0=", "");
-                                ModifiedDate = matches[i + 8].Value.ToString().Trim().Replace("value4,0=", "");
-                                RevWho = matches[i + 10].Value.ToString().Trim().Replace("value5,0=", "");
+                                Description = matches[i + 6].Value.Trim().Replace("value3,0=", "");
+                                ModifiedDate = matches[i + 8].Value.Trim().Replace("value4,0=", "");
+                                RevWho = matches[i + 10].Value.Trim().Replace("value5,0=", "");
                             }
                         }
                         else
                         {
-                            int commandType = int.Parse(matches[i + 4].Value.ToString().Trim().Replace("value2,0=", ""));
-                            double duration = double.Parse(matches[i + 8].Value.ToString().Trim().Replace("value4,0=", ""));
+                            int commandType = int.Parse(matches[i + 4].Value.Trim().Replace("value2,0=", ""));
+                            double duration = double.Parse(matches[i + 8].Value.Trim().Replace("value4,0=", ""));
 
                             if (duration < 0) //Duration can't be less than 0
                             {
@@ -957,16 +957,16 @@ namespace WelmeTia.Devices.Sequence
                             if (commandType > 0 && commandType < 31)
                             {
                                 //ETF files only have commands that belong to instrument type 2600               
-                                double startTime = double.Parse(matches[i + 2].Value.ToString().Trim().Replace("value1,0=", ""));
+                                double startTime = double.Parse(matches[i + 2].Value.Trim().Replace("value1,0=", ""));
 
                                 Command item = new Command()
                                 {
                                     CommandStartTime = startTime,
                                     SequenceCommandType = commandType,
                                     InstrumentType = Types.InstrumentTypeOf26002700.Instrument2600,
-                                    CommandETFValue = matches[i + 6].Value.ToString().Trim().Replace("value3,0=", ""),
+                                    CommandETFValue = matches[i + 6].Value.Trim().Replace("value3,0=", ""),
                                     CommandEndTime = startTime + duration,
-                                    CommandNote = matches[i + 10].Value.ToString().Trim().Replace("value5,0=", ""),
+                                    CommandNote = matches[i + 10].Value.Trim().Replace("value5,0=", ""),
                                 };
 
                                 if (!RunSequenceTools.IsValidCommandItem(this, item))
@@ -1121,12 +1121,12 @@ namespace WelmeTia.Devices.Sequence
             {
                 try
                 {
-                    SequenceName = matches[1].Value.ToString().Trim().Replace("DESCRIPTION=", "");
-                    ModifiedDate = matches[2].Value.ToString().Trim().Replace("DATE=", "");
-                    RevWho = matches[3].Value.ToString().Trim().Replace("REV=", "");
-                    LevelNameFor2700ETFX = matches[4].Value.ToString().Trim().Replace("LEVEL=", "");
-                    InstrumentNameFor2700ETFX = matches[5].Value.ToString().Trim().Replace("INSTRUMENT=", "");
-                    MethodNameFor2700ETFX = matches[6].Value.ToString().Trim().Replace("METHOD=", "");
+                    SequenceName = matches[1].Value.Trim().Replace("DESCRIPTION=", "");
+                    ModifiedDate = matches[2].Value.Trim().Replace("DATE=", "");
+                    RevWho = matches[3].Value.Trim().Replace("REV=", "");
+                    LevelNameFor2700ETFX = matches[4].Value.Trim().Replace("LEVEL=", "");
+                    InstrumentNameFor2700ETFX = matches[5].Value.Trim().Replace("INSTRUMENT=", "");
+                    MethodNameFor2700ETFX = matches[6].Value.Trim().Replace("METHOD=", "");
 
                     double duration = 0;
                     result = true;
@@ -1143,7 +1143,7 @@ namespace WelmeTia.Devices.Sequence
                         // lines, so it is 2 lines shorter.
                         if (i + LinesOfETFXBlock - 2 < matches.Count)
                         {
-                            line7 = matches[i + LinesOfETFXBlock - 2].Value.ToString().Trim();
+                            line7 = matches[i + LinesOfETFXBlock - 2].Value.Trim();
                         }
 
                         if (!line7.IndexOf("duration=").Equals(0))
@@ -1152,14 +1152,14 @@ namespace WelmeTia.Devices.Sequence
                         }
 
                         item.InstrumentType = Types.InstrumentTypeOf26002700.Instrument2700;
-                        item.CommandStartTime = double.Parse(matches[i + 1].Value.ToString().Trim().Replace("start=", ""));
-                        item.SequenceCommandType = int.Parse(matches[i + 2].Value.ToString().Trim().Replace("channel=", ""));
+                        item.CommandStartTime = double.Parse(matches[i + 1].Value.Trim().Replace("start=", ""));
+                        item.SequenceCommandType = int.Parse(matches[i + 2].Value.Trim().Replace("channel=", ""));
 
                         if (hasToChangeIndex)
                         {
                             // In a short block the duration sits at offset 4 and the notes at
                             // offset 5. The value is forced to "0".
-                            if (!double.TryParse(matches[i + LinesOfETFXBlock - 2 - lineOfBlock].Value.ToString().Trim().Replace("duration=", ""), out duration))
+                            if (!double.TryParse(matches[i + LinesOfETFXBlock - 2 - lineOfBlock].Value.Trim().Replace("duration=", ""), out duration))
                             {
                                 duration = 1; //if can't parse then duration = 1
                             }
@@ -1169,7 +1169,7 @@ namespace WelmeTia.Devices.Sequence
                             }
                             item.CommandETFValue = "0";
                             item.CommandEndTime = item.CommandStartTime + duration;
-                            item.CommandNote = matches[i + LinesOfETFXBlock - 1 - lineOfBlock].Value.ToString().Trim().Replace("notes=", "");
+                            item.CommandNote = matches[i + LinesOfETFXBlock - 1 - lineOfBlock].Value.Trim().Replace("notes=", "");
                             // The cursor is moved back by 2 so that, after the loop adds 8, the
                             // next block starts 6 lines on, matching the short block's length.
                             i = i - lineOfBlock;
@@ -1186,9 +1186,9 @@ namespace WelmeTia.Devices.Sequence
                             }
                             // The eguvalue line, not the display value line, becomes the stored
                             // command value.
-                            item.CommandETFValue = matches[i + 4].Value.ToString().Trim().Replace("eguvalue=", "");
+                            item.CommandETFValue = matches[i + 4].Value.Trim().Replace("eguvalue=", "");
                             item.CommandEndTime = item.CommandStartTime + duration;
-                            item.CommandNote = matches[i + LinesOfETFXBlock - 1].Value.ToString().Trim().Replace("notes=", "");
+                            item.CommandNote = matches[i + LinesOfETFXBlock - 1].Value.Trim().Replace("notes=", "");
                         }
 
 
@@ -1406,7 +1406,7 @@ namespace WelmeTia.Devices.Sequence
 
                 for (int j = 0; j < count2; j++)
                 {
-                    string txtContent = mc2[j].Value.ToString().Trim();
+                    string txtContent = mc2[j].Value.Trim();
                     if (!string.IsNullOrWhiteSpace(txtContent))
                     {
 
@@ -1491,7 +1491,7 @@ namespace WelmeTia.Devices.Sequence
 
                                     if (numbers.Count > 0)
                                     {
-                                        if (!double.TryParse(numbers[0].Value.ToString(), out num))
+                                        if (!double.TryParse(numbers[0].Value, out num))
                                         {
                                             result = false;
                                             break;
