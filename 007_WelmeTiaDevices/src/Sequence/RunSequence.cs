@@ -1074,7 +1074,7 @@ namespace WelmeTia.Devices.Sequence
                 item.SequenceCommandType >= (int)Types.Sequence2700CommandType.UserOut0 && item.SequenceCommandType <= (int)Types.Sequence2700CommandType.UserOut5)
             {
                 //For now item type is Instrument2700 and we don't have special cases inside 2800 commands like 26xx did.
-                if (System.Convert.ToString(item.CommandETFValue).Trim() == "1")
+                if (item.CommandETFValue.Trim() == "1")
                 {
                     currentString = "ON";
                     result.Append("value=" + currentString + Environment.NewLine);
@@ -1329,19 +1329,19 @@ namespace WelmeTia.Devices.Sequence
 
                                 // Autosampler move values 0, -1, -2 and -3 map to entries 0 to 3
                                 // of the move name list. Any other value writes no Value part.
-                                if (Convert.ToString(SequenceList[i].CommandETFValue).Trim() == "0")
+                                if (SequenceList[i].CommandETFValue.Trim() == "0")
                                 {
                                     value = " Value " + Definitions.AutoSamplerMoveListFor2700[0];
                                 }
-                                else if (Convert.ToString(SequenceList[i].CommandETFValue).Trim() == "-1")
+                                else if (SequenceList[i].CommandETFValue.Trim() == "-1")
                                 {
                                     value = " Value " + Definitions.AutoSamplerMoveListFor2700[1];
                                 }
-                                else if (Convert.ToString(SequenceList[i].CommandETFValue).Trim() == "-2")
+                                else if (SequenceList[i].CommandETFValue.Trim() == "-2")
                                 {
                                     value = " Value " + Definitions.AutoSamplerMoveListFor2700[2];
                                 }
-                                else if (Convert.ToString(SequenceList[i].CommandETFValue).Trim() == "-3")
+                                else if (SequenceList[i].CommandETFValue.Trim() == "-3")
                                 {
                                     value = " Value " + Definitions.AutoSamplerMoveListFor2700[3];
                                 }
