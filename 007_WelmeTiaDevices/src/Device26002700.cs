@@ -747,12 +747,12 @@ namespace WelmeTia.Devices
             switch (instruType)
             {
                 case Types.InstrumentTypeOf26002700.Instrument2600:
-                    result = intReading * 5.0 / 0x4000000;
+                    result = intReading * 5.0 / Constants.VoltCalcDenominatorFor2600;
                     break;
                 case Types.InstrumentTypeOf26002700.Instrument2700:
                 case Types.InstrumentTypeOf26002700.Instrument2700_2537Detector:
                 case Types.InstrumentTypeOf26002700.InstrumentUDMDetector:
-                    result = intReading * 4.095 / 0x780000;
+                    result = intReading * 4.095 / Constants.VoltCalcDenominatorFor2700;
                     break;
             }
             return result;
@@ -795,7 +795,7 @@ namespace WelmeTia.Devices
             // Every command path shares this mutex, so a detector read never interleaves with a
             // command and its reply. When the wait times out after 1 s the read is skipped and
             // reported as busy.
-            if (COMPortAccessMutex.WaitOne(1000))
+            if (COMPortAccessMutex.WaitOne(Constants.MutexWaitingTime))
             {
                 try
                 {
@@ -1511,7 +1511,7 @@ namespace WelmeTia.Devices
             // failed and returned null.
             RaiseInfoEvent($"Setting device status: " + SendingCommand.ByteArrayToString(), Types.CommandTypeOf26002700.ParameterSetCommand, false);
 
-            if (COMPortAccessMutex.WaitOne(1000))
+            if (COMPortAccessMutex.WaitOne(Constants.MutexWaitingTime))
             {
 
                 try
@@ -1602,7 +1602,7 @@ namespace WelmeTia.Devices
 
             RaiseInfoEvent("Requesting device status: " + SendingCommand.ByteArrayToString(), Types.CommandTypeOf26002700.StatusReturnCommand, false);
 
-            if (COMPortAccessMutex.WaitOne(1000))
+            if (COMPortAccessMutex.WaitOne(Constants.MutexWaitingTime))
             {
                 try
                 {
@@ -1689,7 +1689,7 @@ namespace WelmeTia.Devices
 
             RaiseInfoEvent($"Initializing device: " + SendingCommand.ByteArrayToString(), Types.CommandTypeOf26002700.DoneCommand, false);
 
-            if (COMPortAccessMutex.WaitOne(1000))
+            if (COMPortAccessMutex.WaitOne(Constants.MutexWaitingTime))
             {
                 try
                 {
@@ -1771,7 +1771,7 @@ namespace WelmeTia.Devices
             byte[] SendingCommand = GenerateGoCommand(DevId, NumberOfLine);
 
             RaiseInfoEvent($"Requesting data: " + SendingCommand.ByteArrayToString(), Types.CommandTypeOf26002700.GoCommand, false);
-            if (COMPortAccessMutex.WaitOne(1000))
+            if (COMPortAccessMutex.WaitOne(Constants.MutexWaitingTime))
             {
                 try
                 {
@@ -1859,7 +1859,7 @@ namespace WelmeTia.Devices
 
             RaiseInfoEvent($"Requesting data: " + SendingCommand.ByteArrayToString(), Types.CommandTypeOf26002700.ReadADDataCommand, false);
 
-            if (COMPortAccessMutex.WaitOne(1000))
+            if (COMPortAccessMutex.WaitOne(Constants.MutexWaitingTime))
             {
                 try
                 {
@@ -2007,7 +2007,7 @@ namespace WelmeTia.Devices
             RaiseInfoEvent($"Sending Activate command: " + SendingCommand.ByteArrayToString(),
                 Types.CommandTypeOf26002700.ActivateCommand, false);
 
-            if (COMPortAccessMutex.WaitOne(1000))
+            if (COMPortAccessMutex.WaitOne(Constants.MutexWaitingTime))
             {
                 try
                 {
@@ -2084,7 +2084,7 @@ namespace WelmeTia.Devices
             var result = false;
             byte[] SendingCommand = GenerateResetSyrelorInstrumentCommand(DevId);
             RaiseInfoEvent($"Reset Syrelor device: " + SendingCommand.ByteArrayToString(), Types.CommandTypeOf26002700.ResetSyrelorInstrumentCommand, false);
-            if (COMPortAccessMutex.WaitOne(1000))
+            if (COMPortAccessMutex.WaitOne(Constants.MutexWaitingTime))
             {
                 try
                 {
@@ -2401,7 +2401,7 @@ namespace WelmeTia.Devices
             if (duration != 0
                 && DevId != null
                 && duration > 0
-                && duration <= 3000)
+                && duration <= Constants.MaxSetting2600DurationTime)
             {
                 return GenerateActivateCommand(DevId, channelNumber, inputValue, duration.ToString());
             }
@@ -2434,12 +2434,12 @@ namespace WelmeTia.Devices
 
             // PWM duty runs from 0 to 254. Anything outside gives null rather than a clamped
             // value.
-            if (value >= 0 && value <= 254)
+            if (value >= 0 && value <= Constants.MaxSetting2600HeaterValue)
             {
                 if (duration != 0
                 && DevId != null
                 && duration > 0
-                && duration <= 3000)
+                && duration <= Constants.MaxSetting2600DurationTime)
                 {
                     return GenerateActivateCommand(DevId, channelNumber, value.ToString(), duration.ToString());
                 }
@@ -2479,7 +2479,7 @@ namespace WelmeTia.Devices
                 // is refused.
                 if (DevId != null
                     && duration >= 0
-                    && duration <= 3000)
+                    && duration <= Constants.MaxSetting2600DurationTime)
                 {
                     return GenerateActivateCommand(DevId, channelNumber, inputValue, duration.ToString());
                 }
@@ -2520,7 +2520,7 @@ namespace WelmeTia.Devices
             if (duration != 0
                 && DevId != null
                 && duration > 0
-                && duration <= 3000)
+                && duration <= Constants.MaxSetting2600DurationTime)
             {
                 return GenerateActivateCommand(DevId, channelNumber, inputValue, duration.ToString());
             }
@@ -2549,12 +2549,12 @@ namespace WelmeTia.Devices
 
 
             // DAC values run from 0 to 4095.
-            if (value >= 0 && value <= 4095)
+            if (value >= 0 && value <= Constants.MaxSetting26002700DACValue)
             {
                 if (duration != 0
                 && DevId != null
                 && duration > 0
-                && duration <= 3000)
+                && duration <= Constants.MaxSetting2600DurationTime)
                 {
                     return GenerateActivateCommand(DevId, channelNumber, value.ToString(), duration.ToString());
                 }
@@ -2578,7 +2578,7 @@ namespace WelmeTia.Devices
             // The 2700 valve channel is the index itself, 1 to 11 with 11 being the flush air
             // valve. Durations run from 1 to 7200, so 0 is refused.
             if (valveIndex > 0 && valveIndex <= Device26002700.FlushAirValveIndex2700
-                && duration >= 1 && duration <= 7200)
+                && duration >= Constants.MinimumActivateDurationOf2700 && duration <= Constants.MaximumActivateDurationOf2700)
             {
                 string channelNumber = valveIndex.ToString();
                 string inputValue = (value == true ? "1" : "0");
@@ -2604,7 +2604,7 @@ namespace WelmeTia.Devices
 
             if (userOutIndex >= Types.ActivateChannelListOf2700.UserOut0
                 && userOutIndex <= Types.ActivateChannelListOf2700.UserOut5
-                && duration >= 1 && duration <= 7200)
+                && duration >= Constants.MinimumActivateDurationOf2700 && duration <= Constants.MaximumActivateDurationOf2700)
             {
                 string channelNumber = Convert.ToInt32(userOutIndex).ToString();
                 string inputValue = (value == true ? "1" : "0");
@@ -2638,25 +2638,25 @@ namespace WelmeTia.Devices
 
             if (heaterIndex == Types.ActivateChannelListOf2700.TrapHeater
                 && value >= 0 && value <= 250
-                && duration >= 1 && duration <= 7200)
+                && duration >= Constants.MinimumActivateDurationOf2700 && duration <= Constants.MaximumActivateDurationOf2700)
             {
                 sendingCommand = GenerateActivateCommand(DevId, channelNumber, inputValue, durationStr);
             }
             else if (heaterIndex == Types.ActivateChannelListOf2700.GCOvenHeater
             && value >= 0 && value <= 300
-            && duration >= 1 && duration <= 7200)
+            && duration >= Constants.MinimumActivateDurationOf2700 && duration <= Constants.MaximumActivateDurationOf2700)
             {
                 sendingCommand = GenerateActivateCommand(DevId, channelNumber, inputValue, durationStr);
             }
             else if (heaterIndex == Types.ActivateChannelListOf2700.PyroHeater
            && value >= 0 && value <= 990
-           && duration >= 1 && duration <= 7200)
+           && duration >= Constants.MinimumActivateDurationOf2700 && duration <= Constants.MaximumActivateDurationOf2700)
             {
                 sendingCommand = GenerateActivateCommand(DevId, channelNumber, inputValue, durationStr);
             }
             else if (heaterIndex == Types.ActivateChannelListOf2700.HotPlateHeater
            && value >= 0 && value <= 60
-           && duration >= 1 && duration <= 7200)
+           && duration >= Constants.MinimumActivateDurationOf2700 && duration <= Constants.MaximumActivateDurationOf2700)
             {
                 sendingCommand = GenerateActivateCommand(DevId, channelNumber, inputValue, durationStr);
             }
@@ -2683,7 +2683,7 @@ namespace WelmeTia.Devices
             // example, -1200 is allowed and 0 to 599 is not. It is sent with one decimal place, so
             // 1200 becomes "1200.0".
             if (((value >= 600 && value <= 3600) || (value >= -3600 && value <= -600))
-                && duration >= 1 && duration <= 7200)
+                && duration >= Constants.MinimumActivateDurationOf2700 && duration <= Constants.MaximumActivateDurationOf2700)
             {
                 sendingCommand = GenerateActivateCommand(DevId, channelNumber, inputValue, durationStr);
             }
