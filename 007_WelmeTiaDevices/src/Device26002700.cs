@@ -841,7 +841,7 @@ namespace WelmeTia.Devices
         /// </summary>
         public void Process2700BoardFrame(byte[] dtReadings, bool isBoardReading)
         {
-            byte[] result = new byte[52];
+            byte[] result = new byte[ReadFrameOf2700Board.LengthOfDataFrameOf2700Board];
 
             if (dtReadings != null)
             {
@@ -852,7 +852,7 @@ namespace WelmeTia.Devices
                 }
                 // Nothing is parsed until at least one full frame's worth of bytes is queued.
                 // Smaller reads only accumulate.
-                if (ReadingsOf2700BoardQueue.Count >= 52)
+                if (ReadingsOf2700BoardQueue.Count >= ReadFrameOf2700Board.LengthOfDataFrameOf2700Board)
                 {
                     try
                     {
@@ -875,7 +875,7 @@ namespace WelmeTia.Devices
                                         FlagOfReadingsOf2700Board = 1;
 
                                         // The header stays queued, so the next call finds it again.
-                                        if (ReadingsOf2700BoardQueue.Count < 52)
+                                        if (ReadingsOf2700BoardQueue.Count < ReadFrameOf2700Board.LengthOfDataFrameOf2700Board)
                                         {
                                             FlagOfReadingsOf2700Board = 0;
                                             break;
@@ -938,7 +938,7 @@ namespace WelmeTia.Devices
                                                     // Stops once fewer than 52 bytes of the snapshot
                                                     // remain after this frame, leaving the rest queued
                                                     // for the next call.
-                                                    if (j - 1 - i < 52)
+                                                    if (j - 1 - i < ReadFrameOf2700Board.LengthOfDataFrameOf2700Board)
                                                         isEnough = false;
                                                 }
                                             }
@@ -995,8 +995,8 @@ namespace WelmeTia.Devices
                 // dropped frame and returns false.
                 if (strData != null && strData.Length > 0 && strData.Length == 53)
                 {
-                    string[] dtArray = new string[52];
-                    Array.Copy(strData, 1, dtArray, 0, 52);
+                    string[] dtArray = new string[ReadFrameOf2700Board.LengthOfDataFrameOf2700Board];
+                    Array.Copy(strData, 1, dtArray, 0, ReadFrameOf2700Board.LengthOfDataFrameOf2700Board);
                     if (frameOf2700Board.InputHexStringArray(dtArray))
                     {
                         // Frames read this way are never flagged as the first reading or as board
