@@ -28,8 +28,8 @@ namespace WelmeTia.Devices
       // Clamps to 0..10237 before converting, so 20000 is treated as 10237.
       if (ETF_MFC_int < 0)
         ETF_MFC_int = 0;
-      if (ETF_MFC_int > 10237)
-        ETF_MFC_int = 10237;
+      if (ETF_MFC_int > Constants.MaxSetting_ETF_MFC_Value)
+        ETF_MFC_int = Constants.MaxSetting_ETF_MFC_Value;
       return DeviceTools.ETF_MFC_Value_To_FriendlyValue((double) ETF_MFC_int);
     }
 
@@ -52,8 +52,8 @@ namespace WelmeTia.Devices
       double d = Math.Floor(friendlyValue / 200.0 * 4095.0 + 0.5);
       if (d < 0.0)
         d = 0.0;
-      if (d > 10237.0)
-        d = 10237.0;
+      if (d > Constants.MaxSetting_ETF_MFC_Value)
+        d = Constants.MaxSetting_ETF_MFC_Value;
       return d;
     }
   }
