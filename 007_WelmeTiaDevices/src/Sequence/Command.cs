@@ -458,7 +458,7 @@ namespace WelmeTia.Devices.Sequence
                             // value is scaled from 254 to percent, so 127 shows as 50.0%.
                             if (Convert.ToInt32(Math.Floor(temp + 0.5)) > 0)
                             {
-                                temp = temp / 254 * 100;
+                                temp = temp / Constants.MaxSetting2600HeaterValue * 100;
                             }
                             friendlyValueOutput = temp.ToString("F1");
                             valueUnitOutput = "%";
@@ -477,7 +477,7 @@ namespace WelmeTia.Devices.Sequence
                             if (Convert.ToInt32(Math.Floor(temp + 0.5)) > 0)
                             {
                                 // The full scale is 4095 here, so 2048 shows as 50.0%.
-                                temp = temp / 4095 * 100;
+                                temp = temp / Constants.MaxSetting26002700DACValue * 100;
                             }
                             friendlyValueOutput = temp.ToString("F1");
                             valueUnitOutput = "%";
