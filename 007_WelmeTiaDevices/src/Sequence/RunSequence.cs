@@ -1131,7 +1131,7 @@ namespace WelmeTia.Devices.Sequence
                     double duration = 0;
                     result = true;
 
-                    for (int i = 7; i < matches.Count; i = i + LinesOfETFXBlock)
+                    for (int i = LinesOfEFTXHeader; i < matches.Count; i = i + LinesOfETFXBlock)
                     {
                         Command item = new Command();
                         bool hasToChangeIndex = false; //Duration might not be included if eguvalue==0
