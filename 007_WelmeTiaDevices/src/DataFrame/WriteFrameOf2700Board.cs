@@ -69,7 +69,7 @@ namespace WelmeTia.Devices.DataFrame
             set
             {
                 // command signal.
-                _rawData[3] = 0x01;
+                _rawData[3] = (byte)WriteCommandIndexOf2700Board.SetPmtGain;
 
                 // first 2 bytes setting value.
                 _rawData[4] = (byte)(value % (UInt16)256);
@@ -108,7 +108,7 @@ namespace WelmeTia.Devices.DataFrame
             set
             {
                 // command signal.
-                _rawData[3] = 0x02;
+                _rawData[3] = (byte)WriteCommandIndexOf2700Board.SetPmtOffset;
 
                 // first 2 bytes setting value.
                 _rawData[4] = (byte)(value % (UInt16)256);
@@ -147,7 +147,7 @@ namespace WelmeTia.Devices.DataFrame
             set
             {
                 // command signal.
-                _rawData[3] = 0x03;
+                _rawData[3] = (byte)WriteCommandIndexOf2700Board.SetPmtHV;
 
                 // first 2 bytes setting value.
                 _rawData[4] = (byte)(value % (UInt16)256);
@@ -197,7 +197,7 @@ namespace WelmeTia.Devices.DataFrame
             set
             {
                 // command signal.
-                _rawData[3] = 0x07;
+                _rawData[3] = (byte)WriteCommandIndexOf2700Board.SetLampTemperature;
 
                 // 3 bytes setting value.
                 _rawData[4] = (byte)(value % (UInt32)256);
@@ -243,7 +243,7 @@ namespace WelmeTia.Devices.DataFrame
             set
             {
                 // command signal.
-                _rawData[3] = 0x08;
+                _rawData[3] = (byte)WriteCommandIndexOf2700Board.SetLampDout;
 
                 // 3 bytes setting value.
                 _rawData[4] = (byte)(value % (UInt32)256);
@@ -280,7 +280,7 @@ namespace WelmeTia.Devices.DataFrame
             set
             {
                 // command signal.
-                _rawData[3] = 0x0a;
+                _rawData[3] = (byte)WriteCommandIndexOf2700Board.SetPmtDataFilter;
 
                 // 1 byte setting value.
                 byte temporaryVar = 0;
