@@ -90,7 +90,7 @@ namespace WelmeTia.Devices.Sequence
         /// </summary>
         public object Clone()
         {
-            var cloneCommand = new Command
+            return new Command
             {
                 SequenceCommandType = this.SequenceCommandType,
                 CommandETFValue = this.CommandETFValue,
@@ -101,7 +101,6 @@ namespace WelmeTia.Devices.Sequence
                 HasBeenExecuted = this.HasBeenExecuted,
                 InstrumentType = this.InstrumentType
             };
-            return cloneCommand;
         }
 
         /// <summary>

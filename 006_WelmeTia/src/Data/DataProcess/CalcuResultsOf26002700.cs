@@ -158,7 +158,6 @@ public class CalcuResultsOf26002700
     }
     public CalcuResultsOf26002700 Clone()
     {
-        var clone = new CalcuResultsOf26002700(this);
-        return clone;
+        return new CalcuResultsOf26002700(this);
     }
 }
