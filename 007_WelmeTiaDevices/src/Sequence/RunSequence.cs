@@ -776,7 +776,7 @@ namespace WelmeTia.Devices.Sequence
                     // Times are rounded half up to whole seconds; 7.5 becomes 8. Duration is
                     // rounded separately from its own difference, so the exported end may not
                     // equal the rounded start plus the rounded duration.
-                    result.Append(GenerateETFFileBlock(Convert.ToInt32(Math.Floor(Convert.ToDouble(item.CommandStartTime + 0.5))).ToString(), item.SequenceCommandType.ToString(), item.CommandETFValue, Convert.ToInt32(Math.Floor(Convert.ToDouble(item.CommandEndTime - item.CommandStartTime + 0.5))).ToString(), item.CommandNote, i));
+                    result.Append(GenerateETFFileBlock(Convert.ToInt32(Math.Floor(item.CommandStartTime + 0.5)).ToString(), item.SequenceCommandType.ToString(), item.CommandETFValue, Convert.ToInt32(Math.Floor(item.CommandEndTime - item.CommandStartTime + 0.5)).ToString(), item.CommandNote, i));
                 }
                 // The bound is inclusive. With 3 commands this writes blocks for indices 3 through
                 // 50, which is 48 padding blocks. Each one is labelled with the count, not with
@@ -923,7 +923,7 @@ namespace WelmeTia.Devices.Sequence
                     // longer misaligns every block after it and usually throws on parse.
                     for (int i = 0; i < matches.Count; i = i + LinesOfETFBlock)
                     {
-                        if (matches[i].Value.ToString().Trim() == ETFHeaderQuatation)
+                        if (matches[i].Value.Trim() == ETFHeaderQuatation)
                         {
                             if (hasHeader == true) //Only one [Header] block is allowed in a .etf file
                             {
@@ -937,15 +937,15 @@ namespace WelmeTia.Devices.Sequence
                                 // Channel, 6 is Value, 8 is Duration and 10 is Note. The
                                 // "valueN,0=" prefix is removed by text replacement, so a file
                                 // with spaces around '=' keeps its prefix.
-                                Description = matches[i + 6].Value.ToString().Trim().Replace("value3,0=", "");
-                                ModifiedDate = matches[i + 8].Value.ToString().Trim().Replace("value4,0=", "");
-                                RevWho = matches[i + 10].Value.ToString().Trim().Replace("value5,0=", "");
+                                Description = matches[i + 6].Value.Trim().Replace("value3,0=", "");
+                                ModifiedDate = matches[i + 8].Value.Trim().Replace("value4,0=", "");
+                                RevWho = matches[i + 10].Value.Trim().Replace("value5,0=", "");
                             }
                         }
                         else
                         {
-                            int commandType = int.Parse(matches[i + 4].Value.ToString().Trim().Replace("value2,0=", ""));
-                            double duration = double.Parse(matches[i + 8].Value.ToString().Trim().Replace("value4,0=", ""));
+                            int commandType = int.Parse(matches[i + 4].Value.Trim().Replace("value2,0=", ""));
+                            double duration = double.Parse(matches[i + 8].Value.Trim().Replace("value4,0=", ""));
 
                             if (duration < 0) //Duration can't be less than 0
                             {
@@ -957,16 +957,16 @@ namespace WelmeTia.Devices.Sequence
                             if (commandType > 0 && commandType < 31)
                             {
                                 //ETF files only have commands that belong to instrument type 2600               
-                                double startTime = double.Parse(matches[i + 2].Value.ToString().Trim().Replace("value1,0=", ""));
+                                double startTime = double.Parse(matches[i + 2].Value.Trim().Replace("value1,0=", ""));
 
                                 Command item = new Command()
                                 {
                                     CommandStartTime = startTime,
                                     SequenceCommandType = commandType,
                                     InstrumentType = Types.InstrumentTypeOf26002700.Instrument2600,
-                                    CommandETFValue = matches[i + 6].Value.ToString().Trim().Replace("value3,0=", ""),
+                                    CommandETFValue = matches[i + 6].Value.Trim().Replace("value3,0=", ""),
                                     CommandEndTime = startTime + duration,
-                                    CommandNote = matches[i + 10].Value.ToString().Trim().Replace("value5,0=", ""),
+                                    CommandNote = matches[i + 10].Value.Trim().Replace("value5,0=", ""),
                                 };
 
                                 if (!RunSequenceTools.IsValidCommandItem(this, item))
@@ -1063,7 +1063,7 @@ namespace WelmeTia.Devices.Sequence
         {
             StringBuilder result = new StringBuilder();
             result.Append("[Step " + stepIndex.ToString() + "]" + Environment.NewLine);
-            result.Append("start=" + Convert.ToInt32(Math.Floor(Convert.ToDouble(item.CommandStartTime + 0.5))).ToString() + Environment.NewLine);
+            result.Append("start=" + Convert.ToInt32(Math.Floor(item.CommandStartTime + 0.5)).ToString() + Environment.NewLine);
             result.Append("channel=" + item.SequenceCommandType.ToString() + Environment.NewLine);
             string currentString = "";
 
@@ -1074,7 +1074,7 @@ namespace WelmeTia.Devices.Sequence
                 item.SequenceCommandType >= (int)Types.Sequence2700CommandType.UserOut0 && item.SequenceCommandType <= (int)Types.Sequence2700CommandType.UserOut5)
             {
                 //For now item type is Instrument2700 and we don't have special cases inside 2800 commands like 26xx did.
-                if (System.Convert.ToString(item.CommandETFValue).Trim() == "1")
+                if (item.CommandETFValue.Trim() == "1")
                 {
                     currentString = "ON";
                     result.Append("value=" + currentString + Environment.NewLine);
@@ -1100,7 +1100,7 @@ namespace WelmeTia.Devices.Sequence
                 result.Append("eguvalue=" + item.CommandETFValue + Environment.NewLine);
                 result.Append("rawvalue=" + item.CommandETFValue + Environment.NewLine);
             }
-            result.Append("duration=" + Convert.ToInt32(Math.Floor(Convert.ToDouble(item.CommandEndTime - item.CommandStartTime + 0.5))).ToString() + Environment.NewLine);
+            result.Append("duration=" + Convert.ToInt32(Math.Floor(item.CommandEndTime - item.CommandStartTime + 0.5)).ToString() + Environment.NewLine);
             result.Append("notes=" + item.CommandNote + Environment.NewLine + Environment.NewLine);
 
             return result.ToString();
@@ -1121,17 +1121,17 @@ namespace WelmeTia.Devices.Sequence
             {
                 try
                 {
-                    SequenceName = matches[1].Value.ToString().Trim().Replace("DESCRIPTION=", "");
-                    ModifiedDate = matches[2].Value.ToString().Trim().Replace("DATE=", "");
-                    RevWho = matches[3].Value.ToString().Trim().Replace("REV=", "");
-                    LevelNameFor2700ETFX = matches[4].Value.ToString().Trim().Replace("LEVEL=", "");
-                    InstrumentNameFor2700ETFX = matches[5].Value.ToString().Trim().Replace("INSTRUMENT=", "");
-                    MethodNameFor2700ETFX = matches[6].Value.ToString().Trim().Replace("METHOD=", "");
+                    SequenceName = matches[1].Value.Trim().Replace("DESCRIPTION=", "");
+                    ModifiedDate = matches[2].Value.Trim().Replace("DATE=", "");
+                    RevWho = matches[3].Value.Trim().Replace("REV=", "");
+                    LevelNameFor2700ETFX = matches[4].Value.Trim().Replace("LEVEL=", "");
+                    InstrumentNameFor2700ETFX = matches[5].Value.Trim().Replace("INSTRUMENT=", "");
+                    MethodNameFor2700ETFX = matches[6].Value.Trim().Replace("METHOD=", "");
 
                     double duration = 0;
                     result = true;
 
-                    for (int i = 7; i < matches.Count; i = i + LinesOfETFXBlock)
+                    for (int i = LinesOfEFTXHeader; i < matches.Count; i = i + LinesOfETFXBlock)
                     {
                         Command item = new Command();
                         bool hasToChangeIndex = false; //Duration might not be included if eguvalue==0
@@ -1143,7 +1143,7 @@ namespace WelmeTia.Devices.Sequence
                         // lines, so it is 2 lines shorter.
                         if (i + LinesOfETFXBlock - 2 < matches.Count)
                         {
-                            line7 = matches[i + LinesOfETFXBlock - 2].Value.ToString().Trim();
+                            line7 = matches[i + LinesOfETFXBlock - 2].Value.Trim();
                         }
 
                         if (!line7.IndexOf("duration=").Equals(0))
@@ -1152,14 +1152,14 @@ namespace WelmeTia.Devices.Sequence
                         }
 
                         item.InstrumentType = Types.InstrumentTypeOf26002700.Instrument2700;
-                        item.CommandStartTime = double.Parse(matches[i + 1].Value.ToString().Trim().Replace("start=", ""));
-                        item.SequenceCommandType = int.Parse(matches[i + 2].Value.ToString().Trim().Replace("channel=", ""));
+                        item.CommandStartTime = double.Parse(matches[i + 1].Value.Trim().Replace("start=", ""));
+                        item.SequenceCommandType = int.Parse(matches[i + 2].Value.Trim().Replace("channel=", ""));
 
                         if (hasToChangeIndex)
                         {
                             // In a short block the duration sits at offset 4 and the notes at
                             // offset 5. The value is forced to "0".
-                            if (!double.TryParse(matches[i + LinesOfETFXBlock - 2 - lineOfBlock].Value.ToString().Trim().Replace("duration=", ""), out duration))
+                            if (!double.TryParse(matches[i + LinesOfETFXBlock - 2 - lineOfBlock].Value.Trim().Replace("duration=", ""), out duration))
                             {
                                 duration = 1; //if can't parse then duration = 1
                             }
@@ -1169,7 +1169,7 @@ namespace WelmeTia.Devices.Sequence
                             }
                             item.CommandETFValue = "0";
                             item.CommandEndTime = item.CommandStartTime + duration;
-                            item.CommandNote = matches[i + LinesOfETFXBlock - 1 - lineOfBlock].Value.ToString().Trim().Replace("notes=", "");
+                            item.CommandNote = matches[i + LinesOfETFXBlock - 1 - lineOfBlock].Value.Trim().Replace("notes=", "");
                             // The cursor is moved back by 2 so that, after the loop adds 8, the
                             // next block starts 6 lines on, matching the short block's length.
                             i = i - lineOfBlock;
@@ -1186,9 +1186,9 @@ namespace WelmeTia.Devices.Sequence
                             }
                             // The eguvalue line, not the display value line, becomes the stored
                             // command value.
-                            item.CommandETFValue = matches[i + 4].Value.ToString().Trim().Replace("eguvalue=", "");
+                            item.CommandETFValue = matches[i + 4].Value.Trim().Replace("eguvalue=", "");
                             item.CommandEndTime = item.CommandStartTime + duration;
-                            item.CommandNote = matches[i + LinesOfETFXBlock - 1].Value.ToString().Trim().Replace("notes=", "");
+                            item.CommandNote = matches[i + LinesOfETFXBlock - 1].Value.Trim().Replace("notes=", "");
                         }
 
 
@@ -1220,9 +1220,7 @@ namespace WelmeTia.Devices.Sequence
             return result;
         }
         /// <summary>
-        /// Each line reads name, " From" start, " To" end, and then a value. The variable names are
-        /// swapped relative to their content: duration holds the From part and fromTime holds the
-        /// To part.
+        /// Each line reads name, " From" start, " To" end, and then a value.
         /// </summary>
         public string GenerateScriptFile()
         {
@@ -1233,8 +1231,8 @@ namespace WelmeTia.Devices.Sequence
             {
                 string name = CommandTools.GetScriptNameByCommandType(SequenceList[i].InstrumentType, SequenceList[i].SequenceCommandType);
                 string value = "";
-                string duration = " From " + Convert.ToInt32(Math.Floor(Convert.ToDouble(SequenceList[i].CommandStartTime + 0.5))).ToString(); ;
-                string fromTime = " To " + Convert.ToInt32(Math.Floor(Convert.ToDouble(SequenceList[i].CommandEndTime + 0.5))).ToString(); ;
+                string fromPart = " From " + Convert.ToInt32(Math.Floor(SequenceList[i].CommandStartTime + 0.5)).ToString();
+                string toPart = " To " + Convert.ToInt32(Math.Floor(SequenceList[i].CommandEndTime + 0.5)).ToString();
 
                 switch (CurrentInstrumentType)
                 {
@@ -1281,8 +1279,8 @@ namespace WelmeTia.Devices.Sequence
                                 // Done is written with an empty name, so the check below leaves it
                                 // out of the script entirely.
                                 name = "";
-                                duration = "";
-                                fromTime = "";
+                                fromPart = "";
+                                toPart = "";
                                 value = "";
                                 break;
                             default:
@@ -1331,19 +1329,19 @@ namespace WelmeTia.Devices.Sequence
 
                                 // Autosampler move values 0, -1, -2 and -3 map to entries 0 to 3
                                 // of the move name list. Any other value writes no Value part.
-                                if (Convert.ToString(SequenceList[i].CommandETFValue).Trim() == "0")
+                                if (SequenceList[i].CommandETFValue.Trim() == "0")
                                 {
                                     value = " Value " + Definitions.AutoSamplerMoveListFor2700[0];
                                 }
-                                else if (Convert.ToString(SequenceList[i].CommandETFValue).Trim() == "-1")
+                                else if (SequenceList[i].CommandETFValue.Trim() == "-1")
                                 {
                                     value = " Value " + Definitions.AutoSamplerMoveListFor2700[1];
                                 }
-                                else if (Convert.ToString(SequenceList[i].CommandETFValue).Trim() == "-2")
+                                else if (SequenceList[i].CommandETFValue.Trim() == "-2")
                                 {
                                     value = " Value " + Definitions.AutoSamplerMoveListFor2700[2];
                                 }
-                                else if (Convert.ToString(SequenceList[i].CommandETFValue).Trim() == "-3")
+                                else if (SequenceList[i].CommandETFValue.Trim() == "-3")
                                 {
                                     value = " Value " + Definitions.AutoSamplerMoveListFor2700[3];
                                 }
@@ -1353,8 +1351,8 @@ namespace WelmeTia.Devices.Sequence
                                 break;
                             case (int)Types.Sequence2700CommandType.Done:
                                 name = "";
-                                duration = "";
-                                fromTime = "";
+                                fromPart = "";
+                                toPart = "";
                                 value = "";
                                 break;
                             default:
@@ -1367,8 +1365,8 @@ namespace WelmeTia.Devices.Sequence
                 if (name != "")
                 {
                     result.Append(name);
-                    result.Append(duration);
-                    result.Append(fromTime);
+                    result.Append(fromPart);
+                    result.Append(toPart);
                     result.Append(value);
                     result.Append(Environment.NewLine);
                 }
@@ -1408,7 +1406,7 @@ namespace WelmeTia.Devices.Sequence
 
                 for (int j = 0; j < count2; j++)
                 {
-                    string txtContent = mc2[j].Value.ToString().Trim();
+                    string txtContent = mc2[j].Value.Trim();
                     if (!string.IsNullOrWhiteSpace(txtContent))
                     {
 
@@ -1427,7 +1425,7 @@ namespace WelmeTia.Devices.Sequence
                                 if (double.TryParse(txtContent, out commandStartTime))
                                 {
                                     //Minimum 0.5 second
-                                    if (Convert.ToInt32(Math.Floor(Convert.ToDouble(commandStartTime + 0.5))) < 0)
+                                    if (Convert.ToInt32(Math.Floor(commandStartTime + 0.5)) < 0)
                                     {
                                         result = false;
                                     }
@@ -1445,7 +1443,7 @@ namespace WelmeTia.Devices.Sequence
                                 if (double.TryParse(txtContent, out commandEndTime))
                                 {
                                     //Minimum 0.5 second
-                                    if (Convert.ToInt32(Math.Floor(Convert.ToDouble(commandEndTime + 0.5))) < 0)
+                                    if (Convert.ToInt32(Math.Floor(commandEndTime + 0.5)) < 0)
                                     {
                                         result = false;
                                     }
@@ -1493,7 +1491,7 @@ namespace WelmeTia.Devices.Sequence
 
                                     if (numbers.Count > 0)
                                     {
-                                        if (!double.TryParse(numbers[0].Value.ToString(), out num))
+                                        if (!double.TryParse(numbers[0].Value, out num))
                                         {
                                             result = false;
                                             break;
