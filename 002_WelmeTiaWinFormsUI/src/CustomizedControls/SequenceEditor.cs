@@ -65,24 +65,24 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
 
             if (!isCmdTestMode)
             {
-                dataGridViewEditSequence.Columns[3].Visible = true;
-                dataGridViewEditSequence.Columns[5].Visible = false;
+                dataGridViewEditSequence.Columns[startTimeColIndex].Visible = true;
+                dataGridViewEditSequence.Columns[startButtonColIndex].Visible = false;
 
                 SetTitle(formTitle);
                 ReLayout();
 
                 dataGridViewEditSequence.AllowUserToAddRows = true;
                 dataGridViewEditSequence.AllowUserToDeleteRows = false;
-                dataGridViewEditSequence.Columns[0].ReadOnly = false;
-                dataGridViewEditSequence.Columns[3].ReadOnly = false;
-                dataGridViewEditSequence.Columns[2].ReadOnly = true;
+                dataGridViewEditSequence.Columns[commandColIndex].ReadOnly = false;
+                dataGridViewEditSequence.Columns[startTimeColIndex].ReadOnly = false;
+                dataGridViewEditSequence.Columns[unitColIndex].ReadOnly = true;
 
-                dataGridViewEditSequence.Columns[0].SortMode = DataGridViewColumnSortMode.NotSortable;
-                dataGridViewEditSequence.Columns[1].SortMode = DataGridViewColumnSortMode.NotSortable;
-                dataGridViewEditSequence.Columns[2].SortMode = DataGridViewColumnSortMode.NotSortable;
-                dataGridViewEditSequence.Columns[3].SortMode = DataGridViewColumnSortMode.Automatic;
-                dataGridViewEditSequence.Columns[4].SortMode = DataGridViewColumnSortMode.Automatic;
-                dataGridViewEditSequence.Columns[5].SortMode = DataGridViewColumnSortMode.NotSortable;
+                dataGridViewEditSequence.Columns[commandColIndex].SortMode = DataGridViewColumnSortMode.NotSortable;
+                dataGridViewEditSequence.Columns[valueColIndex].SortMode = DataGridViewColumnSortMode.NotSortable;
+                dataGridViewEditSequence.Columns[unitColIndex].SortMode = DataGridViewColumnSortMode.NotSortable;
+                dataGridViewEditSequence.Columns[startTimeColIndex].SortMode = DataGridViewColumnSortMode.Automatic;
+                dataGridViewEditSequence.Columns[endTimeColIndex].SortMode = DataGridViewColumnSortMode.Automatic;
+                dataGridViewEditSequence.Columns[startButtonColIndex].SortMode = DataGridViewColumnSortMode.NotSortable;
 
                 _ = ShowDialog();
 
@@ -95,24 +95,24 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
             }
             else
             {
-                dataGridViewEditSequence.Columns[3].Visible = false;
-                dataGridViewEditSequence.Columns[5].Visible = true;
+                dataGridViewEditSequence.Columns[startTimeColIndex].Visible = false;
+                dataGridViewEditSequence.Columns[startButtonColIndex].Visible = true;
 
                 SetTitle(formTitle);
                 ReLayout();
 
                 dataGridViewEditSequence.AllowUserToAddRows = false;
                 dataGridViewEditSequence.AllowUserToDeleteRows = false;
-                dataGridViewEditSequence.Columns[0].ReadOnly = true;
-                dataGridViewEditSequence.Columns[3].ReadOnly = true;
-                dataGridViewEditSequence.Columns[2].ReadOnly = true;
+                dataGridViewEditSequence.Columns[commandColIndex].ReadOnly = true;
+                dataGridViewEditSequence.Columns[startTimeColIndex].ReadOnly = true;
+                dataGridViewEditSequence.Columns[unitColIndex].ReadOnly = true;
 
-                dataGridViewEditSequence.Columns[0].SortMode = DataGridViewColumnSortMode.NotSortable;
-                dataGridViewEditSequence.Columns[1].SortMode = DataGridViewColumnSortMode.NotSortable;
-                dataGridViewEditSequence.Columns[2].SortMode = DataGridViewColumnSortMode.NotSortable;
-                dataGridViewEditSequence.Columns[3].SortMode = DataGridViewColumnSortMode.NotSortable;
-                dataGridViewEditSequence.Columns[4].SortMode = DataGridViewColumnSortMode.NotSortable;
-                dataGridViewEditSequence.Columns[5].SortMode = DataGridViewColumnSortMode.NotSortable;
+                dataGridViewEditSequence.Columns[commandColIndex].SortMode = DataGridViewColumnSortMode.NotSortable;
+                dataGridViewEditSequence.Columns[valueColIndex].SortMode = DataGridViewColumnSortMode.NotSortable;
+                dataGridViewEditSequence.Columns[unitColIndex].SortMode = DataGridViewColumnSortMode.NotSortable;
+                dataGridViewEditSequence.Columns[startTimeColIndex].SortMode = DataGridViewColumnSortMode.NotSortable;
+                dataGridViewEditSequence.Columns[endTimeColIndex].SortMode = DataGridViewColumnSortMode.NotSortable;
+                dataGridViewEditSequence.Columns[startButtonColIndex].SortMode = DataGridViewColumnSortMode.NotSortable;
 
                 // The sort is posted so it runs once the message loop of ShowDialog is running and
                 // the rows have been filled by Load.
@@ -210,31 +210,31 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
             dataGridViewEditSequence.Width = Width - 16 - 5 - dataGridViewEditSequence.Left;
             dataGridViewEditSequence.Height = Height - 48 - 24;
 
-            dataGridViewEditSequence.Columns[5].HeaderText = "";
+            dataGridViewEditSequence.Columns[startButtonColIndex].HeaderText = "";
 
             // The columns share the grid width less room for a vertical scroll bar; the fractions
             // add up to 1.0 in both modes.
             var totalColumnWidth = dataGridViewEditSequence.Width - 18;
             if (!isCommandTestMode)
             {
-                dataGridViewEditSequence.Columns[0].Width = (int)Math.Floor(totalColumnWidth * 0.25d);
-                dataGridViewEditSequence.Columns[1].Width = (int)Math.Floor(totalColumnWidth * 0.21d);
-                dataGridViewEditSequence.Columns[2].Width = (int)Math.Floor(totalColumnWidth * 0.10d);
-                dataGridViewEditSequence.Columns[3].Width = (int)Math.Floor(totalColumnWidth * 0.22d);
-                dataGridViewEditSequence.Columns[4].Width = (int)Math.Floor(totalColumnWidth * 0.22d);
-                dataGridViewEditSequence.Columns[4].HeaderText = EndTimeHeaderText;
+                dataGridViewEditSequence.Columns[commandColIndex].Width = (int)Math.Floor(totalColumnWidth * 0.25d);
+                dataGridViewEditSequence.Columns[valueColIndex].Width = (int)Math.Floor(totalColumnWidth * 0.21d);
+                dataGridViewEditSequence.Columns[unitColIndex].Width = (int)Math.Floor(totalColumnWidth * 0.10d);
+                dataGridViewEditSequence.Columns[startTimeColIndex].Width = (int)Math.Floor(totalColumnWidth * 0.22d);
+                dataGridViewEditSequence.Columns[endTimeColIndex].Width = (int)Math.Floor(totalColumnWidth * 0.22d);
+                dataGridViewEditSequence.Columns[endTimeColIndex].HeaderText = EndTimeHeaderText;
             }
             else
             {
-                dataGridViewEditSequence.Columns[0].Width = (int)Math.Floor(totalColumnWidth * 0.27d);
-                dataGridViewEditSequence.Columns[1].Width = (int)Math.Floor(totalColumnWidth * 0.18d);
-                dataGridViewEditSequence.Columns[2].Width = (int)Math.Floor(totalColumnWidth * 0.12d);
+                dataGridViewEditSequence.Columns[commandColIndex].Width = (int)Math.Floor(totalColumnWidth * 0.27d);
+                dataGridViewEditSequence.Columns[valueColIndex].Width = (int)Math.Floor(totalColumnWidth * 0.18d);
+                dataGridViewEditSequence.Columns[unitColIndex].Width = (int)Math.Floor(totalColumnWidth * 0.12d);
                 // Test mode hides the start column, so its width is not set; the end column header
                 // reads as a duration.
-                dataGridViewEditSequence.Columns[4].Width = (int)Math.Floor(totalColumnWidth * 0.18d);
-                dataGridViewEditSequence.Columns[5].Width = (int)Math.Floor(totalColumnWidth * 0.25d);
+                dataGridViewEditSequence.Columns[endTimeColIndex].Width = (int)Math.Floor(totalColumnWidth * 0.18d);
+                dataGridViewEditSequence.Columns[startButtonColIndex].Width = (int)Math.Floor(totalColumnWidth * 0.25d);
 
-                dataGridViewEditSequence.Columns[4].HeaderText = DurationHeaderText;
+                dataGridViewEditSequence.Columns[endTimeColIndex].HeaderText = DurationHeaderText;
             }
         }
 
@@ -375,7 +375,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                     result = false;
                     dataGridViewEditSequence.Rows[i].Cells[commandColIndex].Selected = true;
 
-                    _ = MessageBox.Show(dataGridViewEditSequence.Columns[0].HeaderText + " column of a command cannot be empty.", "Incorrect Input", MessageBoxButtons.OK, MessageBoxIcon.Warning);
+                    _ = MessageBox.Show(dataGridViewEditSequence.Columns[commandColIndex].HeaderText + " column of a command cannot be empty.", "Incorrect Input", MessageBoxButtons.OK, MessageBoxIcon.Warning);
                     break;
                 }
 
@@ -1245,9 +1245,9 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                         // below while the user is still typing or choosing from the combo box.
                         _ = dataGridViewEditSequence.CommitEdit(DataGridViewDataErrorContexts.LeaveControl);
 
-                        if (dataGridViewEditSequence.Rows[rowIndex].Cells[0].Value != null)
+                        if (dataGridViewEditSequence.Rows[rowIndex].Cells[commandColIndex].Value != null)
                         {
-                            var val = dataGridViewEditSequence.Rows[rowIndex].Cells[0].Value?.ToString();
+                            var val = dataGridViewEditSequence.Rows[rowIndex].Cells[commandColIndex].Value?.ToString();
                             cmd.SequenceCommandType = cmd.GetCommandTypeByFriendlyName(val ?? "");
 
                             SetRowValues(cmd.GetFriendlyName(), null, null, null, null, rowIndex);
@@ -1255,11 +1255,11 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
 
                         cmd.GetAutoGeneratedETFCommandDescription(out var commandFriendlyValue, out var commandUnit);
 
-                        if (colIndex == 0)
+                        if (colIndex == commandColIndex)
                         {
                             string startTimeStr = null;
                             string endTimeStr = null;
-                            if (dataGridViewEditSequence.Rows[rowIndex].Cells[3].Value?.ToString() == NAInput)
+                            if (dataGridViewEditSequence.Rows[rowIndex].Cells[startTimeColIndex].Value?.ToString() == NAInput)
                             {
                                 // Time and endTime are fixed at 0 and 1 here, so a newly chosen
                                 // command on a row still showing N/A gets start 0 and end 1.
@@ -1267,7 +1267,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                                 startTimeStr = tm.ToString(StringTools.CurrentAppCulturInfo);
                             }
 
-                            if (dataGridViewEditSequence.Rows[rowIndex].Cells[4].Value?.ToString() == NAInput)
+                            if (dataGridViewEditSequence.Rows[rowIndex].Cells[endTimeColIndex].Value?.ToString() == NAInput)
                             {
                                 var tm = (int)Math.Floor(endTime + 0.5d);
                                 endTimeStr = tm.ToString(StringTools.CurrentAppCulturInfo);
@@ -1283,7 +1283,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
 
                             switch (colIndex)
                             {
-                                case 1:
+                                case valueColIndex:
                                     if (cmd.IsCommandTypeStringOut(cmd.SequenceCommandType))
                                     {
                                         cmd.CommandETFValue = valValueStr;
@@ -1343,18 +1343,18 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                                     }
                                     break;
 
-                                case 3:
-                                case 4:
-                                    if (dataGridViewEditSequence.Rows[rowIndex].Cells[3].Value == null)
+                                case startTimeColIndex:
+                                case endTimeColIndex:
+                                    if (dataGridViewEditSequence.Rows[rowIndex].Cells[startTimeColIndex].Value == null)
                                     {
                                         valValueStr = "";
                                     }
                                     else
                                     {
-                                        valValueStr = dataGridViewEditSequence.Rows[rowIndex].Cells[3].Value?.ToString();
+                                        valValueStr = dataGridViewEditSequence.Rows[rowIndex].Cells[startTimeColIndex].Value?.ToString();
                                     }
 
-                                    // Cases 3 and 4 both read the start cell first, so editing
+                                    // Both time cases read the start cell first, so editing
                                     // either time re-validates both; start must round to 0 or
                                     // more, else it becomes 0.
                                     if (!double.TryParse(valValueStr, out value) || (int)Math.Floor(value + 0.5d) < 0)
@@ -1369,13 +1369,13 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                                     var tmInt = (int)Math.Floor(cmd.CommandStartTime + 0.5d);
                                     SetRowValues(null, null, null, tmInt.ToString(StringTools.CurrentAppCulturInfo), null, rowIndex);
 
-                                    if (dataGridViewEditSequence.Rows[rowIndex].Cells[4].Value == null)
+                                    if (dataGridViewEditSequence.Rows[rowIndex].Cells[endTimeColIndex].Value == null)
                                     {
                                         valValueStr = "";
                                     }
                                     else
                                     {
-                                        var val = dataGridViewEditSequence.Rows[rowIndex].Cells[4].Value?.ToString();
+                                        var val = dataGridViewEditSequence.Rows[rowIndex].Cells[endTimeColIndex].Value?.ToString();
 
                                         valValueStr = val != null ? val : string.Empty;
                                     }
@@ -1387,7 +1387,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                                     if (!double.TryParse(valValueStr, out value) || (int)Math.Floor(value + 0.5d) <= (int)Math.Floor(cmd.CommandStartTime + 0.5d))
                                     {
                                         isIncorrectValue = true;
-                                        msg = $"{dataGridViewEditSequence.Columns[colIndex].HeaderText} must be a integer number that is greater then {dataGridViewEditSequence.Columns[3].HeaderText}";
+                                        msg = $"{dataGridViewEditSequence.Columns[colIndex].HeaderText} must be a integer number that is greater then {dataGridViewEditSequence.Columns[startTimeColIndex].HeaderText}";
 
                                         value = cmd.CommandStartTime + 1d;
                                     }
