@@ -289,22 +289,22 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
 
             if (valueValue != null)
             {
-                ((DataGridViewCell)dataGridViewEditSequence[valueColIndex, rowIndex]).Value = valueValue.Trim();
+                dataGridViewEditSequence[valueColIndex, rowIndex].Value = valueValue.Trim();
             }
 
             if (unitValue != null)
             {
-                ((DataGridViewCell)dataGridViewEditSequence[unitColIndex, rowIndex]).Value = unitValue.Trim();
+                dataGridViewEditSequence[unitColIndex, rowIndex].Value = unitValue.Trim();
             }
 
             if (startTimeValue != null)
             {
-                ((DataGridViewCell)dataGridViewEditSequence[startTimeColIndex, rowIndex]).Value = startTimeValue.Trim();
+                dataGridViewEditSequence[startTimeColIndex, rowIndex].Value = startTimeValue.Trim();
             }
 
             if (endTimeValue != null)
             {
-                ((DataGridViewCell)dataGridViewEditSequence[endTimeColIndex, rowIndex]).Value = endTimeValue.Trim();
+                dataGridViewEditSequence[endTimeColIndex, rowIndex].Value = endTimeValue.Trim();
             }
 
             if (startButtonValue != null)
