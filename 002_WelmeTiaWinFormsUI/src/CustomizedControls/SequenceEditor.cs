@@ -714,9 +714,9 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
             {
                 // Any sorted column other than start time is re-sorted by end time, so a sort on
                 // another column is replaced by an end-time sort in the same direction.
-                var sortSqlIndex = dataGridViewEditSequence.SortedColumn.Index == startTimeColIndex ? startTimeColIndex : endTimeColIndex;
+                var sortColIndex = dataGridViewEditSequence.SortedColumn.Index == startTimeColIndex ? startTimeColIndex : endTimeColIndex;
                 var sortOrder = dataGridViewEditSequence.SortOrder == SortOrder.Descending ? ListSortDirection.Descending : ListSortDirection.Ascending;
-                dataGridViewEditSequence.Sort(dataGridViewEditSequence.Columns[sortSqlIndex], sortOrder);
+                dataGridViewEditSequence.Sort(dataGridViewEditSequence.Columns[sortColIndex], sortOrder);
             }
         }
 
