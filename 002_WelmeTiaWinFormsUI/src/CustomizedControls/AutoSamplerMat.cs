@@ -1111,8 +1111,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
             {
                 if (rack != null)
                 {
-                    AutoSamplerRack tempRack = rack as AutoSamplerRack;
-                    ChangeProperties(type, tempRack);
+                    ChangeProperties(type, rack);
                 }
             }
 
@@ -1120,8 +1119,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
             {
                 if (rack != null)
                 {
-                    AutoSamplerRack tempRack = rack as AutoSamplerRack;
-                    ChangeProperties(type, tempRack);
+                    ChangeProperties(type, rack);
                 }
             }
 
@@ -1129,8 +1127,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
             {
                 if (rack != null)
                 {
-                    AutoSamplerRack tempRack = rack as AutoSamplerRack;
-                    ChangeProperties(type, tempRack);
+                    ChangeProperties(type, rack);
                 }
             }
         }
