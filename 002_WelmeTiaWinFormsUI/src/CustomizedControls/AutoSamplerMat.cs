@@ -1438,7 +1438,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                     // 10, 3 columns gives 4 per column, so index 5 goes to column 1, row 1.
                     int maxRackCountPerColumn =
                         (int)Math.Ceiling((double)CurrentMat.MaxNumberOfSampleRack
-                        / (double)matLayout.ColumnsOfSampleRacks);
+                        / matLayout.ColumnsOfSampleRacks);
 
                     int resultingColumnIndex = sampleRackIndex / maxRackCountPerColumn;
                     return new Point(
