@@ -1480,12 +1480,12 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
         /// </summary>
         protected Size GetRacksAreaSize()
         {
-            // The 20 px trimmed from each dimension is RackSpacing on both sides; e.g. a 314x311
+            // RackSpacing is trimmed from both sides of each dimension; e.g. a 314x311
             // control gives a 294x291 racks area, and every ratio in the layout methods scales
             // this area, not the full control.
             return new Size(
-                Width - 20,
-                Height - 20);
+                Width - 2 * RackSpacing,
+                Height - 2 * RackSpacing);
         }
         #endregion
 
