@@ -519,14 +519,14 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                     {
                         // Wash stations are created with rack index 0, matching SetSelectedStatus,
                         // where rack index 0 with sample index 0 goes to the first wash station.
-                        AutoSamplerRack standardRackControl = CreateARack(
+                        AutoSamplerRack washStationRackControl = CreateARack(
                             CurrentMat.WashStations[i].RackType,
                             0,
                             GetWashStationRackSize(),
                             GetWashStationRackPosition(i),
                             AllowMultiSelect);
-                        CurrentWashStationControls.Add(standardRackControl);
-                        this.Controls.Add(standardRackControl);
+                        CurrentWashStationControls.Add(washStationRackControl);
+                        this.Controls.Add(washStationRackControl);
                     }
 
                     // 1.1 Standard
