@@ -424,7 +424,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
             int width = panelOfProgressBars.Width - 5 - startX;
             // The top 25 px band holds the time labels and is painted in the control's back colour
             // instead of white.
-            Region region = new Region(new Rectangle(0, 0, panelOfProgressBars.Width, 25));//最上面的title栏
+            Region region = new Region(new Rectangle(0, 0, panelOfProgressBars.Width, topSpaceOfPregressBars));//最上面的title栏
             SolidBrush emptyBrush = new SolidBrush(BackColor);
             _graphics.FillRegion(emptyBrush, region);
 
