@@ -557,12 +557,12 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                     // This is the mark's x in pixels, rounded to the nearest whole pixel.
                     linePointX = (int)Math.Floor((startX + (senconds * scale))+0.5);
                     _graphics.DrawLine(pen3, linePointX, startY, linePointX, (startY + height));
-                    SizeF sizeOfTextWidth = _graphics.MeasureString(senconds.ToString(StringTools.CurrentAppCulturInfo), font);
+                    SizeF sizeOfText = _graphics.MeasureString(senconds.ToString(StringTools.CurrentAppCulturInfo), font);
                     // Half the label width, so the number is centred on its mark line.
-                    TX = (int)Math.Floor ((double)sizeOfTextWidth.Width/2 + 0.5);
+                    TX = (int)Math.Floor ((double)sizeOfText.Width/2 + 0.5);
                     // The label's top is its text height minus 10, which places the number inside
                     // the 25 px top band above the bars.
-                    TYMinus = 0 - distanceBetweenTwoBars + (int)Math.Floor(sizeOfTextWidth.Height);
+                    TYMinus = 0 - distanceBetweenTwoBars + (int)Math.Floor(sizeOfText.Height);
                     SolidBrush forwardBrush = new SolidBrush(TimeMarkerColor);
                     _graphics.DrawString(senconds.ToString(StringTools.CurrentAppCulturInfo), font, forwardBrush, linePointX - TX, TYMinus);
                     forwardBrush.Dispose();
