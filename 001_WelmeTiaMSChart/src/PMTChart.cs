@@ -2154,7 +2154,7 @@ namespace WelmeTia.MSChart
             if (Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count > (int)ChartPageSize)
             {
                 hScrollBarChartX.Maximum =
-                    Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count / Convert.ToInt32(ChartPageSize) +
+                    Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count / (int)ChartPageSize +
                     1;
             }
 
@@ -2391,7 +2391,7 @@ namespace WelmeTia.MSChart
             if (Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count > (int)ChartPageSize)
             {
                 hScrollBarChartX.Maximum =
-                    Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count / Convert.ToInt32(ChartPageSize) +
+                    Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count / (int)ChartPageSize +
                     1;
             }
 
@@ -2507,7 +2507,7 @@ namespace WelmeTia.MSChart
             if (Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count > (int)ChartPageSize)
             {
                 hScrollBarChartX.Maximum =
-                    Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count / Convert.ToInt32(ChartPageSize) +
+                    Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count / (int)ChartPageSize +
                     1;
             }
 
