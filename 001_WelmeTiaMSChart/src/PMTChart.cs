@@ -89,7 +89,7 @@ namespace WelmeTia.MSChart
         [DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)]
         public double ChartYMaximum { get; set; } = 5;
         [DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)]
-        public double ChartYInterval { get; set; } = (double)0.5;
+        public double ChartYInterval { get; set; } = 0.5;
         private int _ChartYScaleDigits = 4;
         private double _MinimumScaleFactor = 1;
         /// <summary>
@@ -495,10 +495,10 @@ namespace WelmeTia.MSChart
             // OADate span.
             if ((int)ChartPageSize % 12 == 0)
                 pagesOfOneSecInMightyChartXAxis =
-                    (int)ChartPageSize / NumberOfPointsPerSecondFor26002700 / (double)12;
+                    (int)ChartPageSize / NumberOfPointsPerSecondFor26002700 / 12.0;
             else
                 pagesOfOneSecInMightyChartXAxis =
-                    (int)ChartPageSize / NumberOfPointsPerSecondFor26002700 / (double)10;
+                    (int)ChartPageSize / NumberOfPointsPerSecondFor26002700 / 10.0;
 
             SetChartXInterval(ChartXOneSecInterval * pagesOfOneSecInMightyChartXAxis);
         }
