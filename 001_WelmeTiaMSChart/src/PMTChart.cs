@@ -489,18 +489,18 @@ namespace WelmeTia.MSChart
 
         public void AutoSetChartXScale()
         {
-            double pagesOfOneSecInMightyChartXAxis;
+            double pagesOfOneSecInMSChartXAxis;
             // Page sizes divisible by 12 get 12 labelled ticks per page, all others get 10. The
             // interval is the page length in seconds divided by that tick count, expressed as an
             // OADate span.
             if ((int)ChartPageSize % 12 == 0)
-                pagesOfOneSecInMightyChartXAxis =
+                pagesOfOneSecInMSChartXAxis =
                     (int)ChartPageSize / NumberOfPointsPerSecondFor26002700 / 12.0;
             else
-                pagesOfOneSecInMightyChartXAxis =
+                pagesOfOneSecInMSChartXAxis =
                     (int)ChartPageSize / NumberOfPointsPerSecondFor26002700 / 10.0;
 
-            SetChartXInterval(ChartXOneSecInterval * pagesOfOneSecInMightyChartXAxis);
+            SetChartXInterval(ChartXOneSecInterval * pagesOfOneSecInMSChartXAxis);
         }
 
         public void SetChartXInterval(double vInterval)
