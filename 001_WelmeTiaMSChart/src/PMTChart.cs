@@ -2039,10 +2039,10 @@ namespace WelmeTia.MSChart
             var peaks = dataPoints.Peaks;
             var hitTestResult = chart1.HitTest(e.Location.X, e.Location.Y, false);
 
-            if (CheckIfHitsEndOfPeaks(dataPoints, peaks, hitTestResult, out var index, out var bo))
+            if (CheckIfHitsEndOfPeaks(dataPoints, peaks, hitTestResult, out var index, out var isPeakBeginning))
             {
                 IsDraggingPoint = true;
-                CurrentDraggingSamplePeakEndPoint.Set(index, bo);
+                CurrentDraggingSamplePeakEndPoint.Set(index, isPeakBeginning);
             }
         }
 
