@@ -2684,7 +2684,7 @@ namespace WelmeTia.MSChart
             _curveEnableStatus.Clear();
             // Only the first four curve names get an enable state. EnableACurve can add others
             // later.
-            for (var i = 0; i < 4; i++)
+            for (var i = 0; i < (int)ChartCurveType.EndFlag; i++)
             {
                 _curveEnableStatus.Add(ChartCurveLegendNameList[i], ChartCurveInitialEnableStatus[i]);
             }
@@ -2773,7 +2773,7 @@ namespace WelmeTia.MSChart
 
                 #endregion
 
-                for (var i = 0; i < 4; i++)
+                for (var i = 0; i < (int)ChartCurveType.EndFlag; i++)
                 {
                     if (_curveEnableStatus.TryGetValue(ChartCurveLegendNameList[i], out var curveValue))
                     {
