@@ -87,9 +87,9 @@ namespace WelmeTia.MSChart
         public string DefaultChartDateTimeFormat { get; set; } = "'M'MDd HH:mm:ss.f";
 
         [DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)]
-        public double ChartYMaximum { get; set; } = 5;
+        public double ChartYMaximum { get; set; } = DefaultChartYMaximum;
         [DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)]
-        public double ChartYInterval { get; set; } = 0.5;
+        public double ChartYInterval { get; set; } = DefaultChartYInterval;
         private int _ChartYScaleDigits = 4;
         private double _MinimumScaleFactor = 1;
         /// <summary>
@@ -370,7 +370,7 @@ namespace WelmeTia.MSChart
             if (Curves.Count == 0) Init(_calcSD, _customizedReadingsLegend);
         }
 
-        public void SetChartYScale(double vMin = 0, double vMax = 5, double vInterval = 0.5)
+        public void SetChartYScale(double vMin = DefaultChartYMinimum, double vMax = DefaultChartYMaximum, double vInterval = DefaultChartYInterval)
         {
             if (chart1.InvokeRequired)
             {
@@ -452,8 +452,8 @@ namespace WelmeTia.MSChart
             {
                 // An inverted range, as left by the initial MinValue/MaxValue page values, falls
                 // back to the default 0..5 V.
-                yMax = 5;
-                yMin = 0;
+                yMax = DefaultChartYMaximum;
+                yMin = DefaultChartYMinimum;
             }
             // Max is equal to min!
             else if (NumericTools.DblEqual(yMax, yMin))
@@ -482,7 +482,7 @@ namespace WelmeTia.MSChart
         /// <summary>
         /// Splits the span into equal steps. Example: max 5, min 0, steps 10 gives 0.5.
         /// </summary>
-        public static double CalcChartYScaleInterval(double max, double min, int steps = 10)
+        public static double CalcChartYScaleInterval(double max, double min, int steps = ChartYScaleSteps)
         {
             return (max - min) / steps;
         }
@@ -555,7 +555,7 @@ namespace WelmeTia.MSChart
 
             if (chart1.ChartAreas[0].AxisY.ScaleView.IsZoomed)
             {
-                var vInterval = (vMax - vMin) / 10;
+                var vInterval = (vMax - vMin) / ChartYScaleSteps;
                 SetChartYScale(vMin, vMax, vInterval);
             }
         }
