@@ -118,10 +118,10 @@ namespace HgLoggerPlusChart {
                 return "";
             }
 
-            string lIMIT = "ORDER BY";
+            string orderByKeyword = "ORDER BY";
 
             var tableName = DatabaseTables[(int)chartType];
-            string[] splittedSQLForChart = generalSQL.Split(new string[] { lIMIT }, StringSplitOptions.None);
+            string[] splittedSQLForChart = generalSQL.Split(new string[] { orderByKeyword }, StringSplitOptions.None);
             StringBuilder result = new StringBuilder();
 
             result.Append(splittedSQLForChart[0]);
@@ -133,7 +133,7 @@ namespace HgLoggerPlusChart {
             else { //Sensors
                 result.Append($" And {tableName}.ComputerRxTimeLocal >= {beginDateTimeTicks} And {tableName}.ComputerRxTimeLocal <= {endDateTimeTicks} ");
             }
-            result.Append(lIMIT);
+            result.Append(orderByKeyword);
             result.Append(splittedSQLForChart[1]);
 
             return result.ToString();
