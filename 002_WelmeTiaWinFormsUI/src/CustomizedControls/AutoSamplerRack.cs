@@ -9,7 +9,7 @@ using WelmeTia.Utilities;
 namespace WelmeTia.WinFormsUI.CustomizedControls
 {
     /// <summary>
-    /// One rack of an AutoSamplerMat: draws the ways of a 007 Rack as Rows x Columns circles and
+    /// One rack of an AutoSamplerMat: draws the ways of a WelmeTia.Devices.AS Rack as Rows x Columns circles and
     /// lets the user pick them with the mouse. A wash station's only way is sample index 0; every
     /// other rack counts its ways from 1, row by row.
     /// </summary>

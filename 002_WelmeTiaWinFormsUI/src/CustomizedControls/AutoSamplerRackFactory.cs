@@ -3,7 +3,7 @@ using WelmeTia.Devices.AS;
 namespace WelmeTia.WinFormsUI.CustomizedControls
 {
     /// <summary>
-    /// Builds the rack control for a 007 rack type.
+    /// Builds the rack control for a Rack.AutoSamplerRackType.
     /// </summary>
     public static class AutoSamplerRackFactory
     {
