@@ -87,9 +87,9 @@ namespace WelmeTia.MSChart
         public string DefaultChartDateTimeFormat { get; set; } = "'M'MDd HH:mm:ss.f";
 
         [DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)]
-        public double ChartYMaximum { get; set; } = 5;
+        public double ChartYMaximum { get; set; } = DefaultChartYMaximum;
         [DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)]
-        public double ChartYInterval { get; set; } = (double)0.5;
+        public double ChartYInterval { get; set; } = DefaultChartYInterval;
         private int _ChartYScaleDigits = 4;
         private double _MinimumScaleFactor = 1;
         /// <summary>
@@ -370,7 +370,7 @@ namespace WelmeTia.MSChart
             if (Curves.Count == 0) Init(_calcSD, _customizedReadingsLegend);
         }
 
-        public void SetChartYScale(double vMin = 0, double vMax = 5, double vInterval = 0.5)
+        public void SetChartYScale(double vMin = DefaultChartYMinimum, double vMax = DefaultChartYMaximum, double vInterval = DefaultChartYInterval)
         {
             if (chart1.InvokeRequired)
             {
@@ -452,8 +452,8 @@ namespace WelmeTia.MSChart
             {
                 // An inverted range, as left by the initial MinValue/MaxValue page values, falls
                 // back to the default 0..5 V.
-                yMax = 5;
-                yMin = 0;
+                yMax = DefaultChartYMaximum;
+                yMin = DefaultChartYMinimum;
             }
             // Max is equal to min!
             else if (NumericTools.DblEqual(yMax, yMin))
@@ -482,25 +482,25 @@ namespace WelmeTia.MSChart
         /// <summary>
         /// Splits the span into equal steps. Example: max 5, min 0, steps 10 gives 0.5.
         /// </summary>
-        public static double CalcChartYScaleInterval(double max, double min, int steps = 10)
+        public static double CalcChartYScaleInterval(double max, double min, int steps = ChartYScaleSteps)
         {
             return (max - min) / steps;
         }
 
         public void AutoSetChartXScale()
         {
-            double pagesOfOneSecInMightyChartXAxis;
+            double pagesOfOneSecInMSChartXAxis;
             // Page sizes divisible by 12 get 12 labelled ticks per page, all others get 10. The
             // interval is the page length in seconds divided by that tick count, expressed as an
             // OADate span.
             if ((int)ChartPageSize % 12 == 0)
-                pagesOfOneSecInMightyChartXAxis =
-                    (int)ChartPageSize / NumberOfPointsPerSecondFor26002700 / (double)12;
+                pagesOfOneSecInMSChartXAxis =
+                    (int)ChartPageSize / NumberOfPointsPerSecondFor26002700 / 12.0;
             else
-                pagesOfOneSecInMightyChartXAxis =
-                    (int)ChartPageSize / NumberOfPointsPerSecondFor26002700 / (double)10;
+                pagesOfOneSecInMSChartXAxis =
+                    (int)ChartPageSize / NumberOfPointsPerSecondFor26002700 / 10.0;
 
-            SetChartXInterval(ChartXOneSecInterval * pagesOfOneSecInMightyChartXAxis);
+            SetChartXInterval(ChartXOneSecInterval * pagesOfOneSecInMSChartXAxis);
         }
 
         public void SetChartXInterval(double vInterval)
@@ -555,7 +555,7 @@ namespace WelmeTia.MSChart
 
             if (chart1.ChartAreas[0].AxisY.ScaleView.IsZoomed)
             {
-                var vInterval = (vMax - vMin) / 10;
+                var vInterval = (vMax - vMin) / ChartYScaleSteps;
                 SetChartYScale(vMin, vMax, vInterval);
             }
         }
@@ -2039,10 +2039,10 @@ namespace WelmeTia.MSChart
             var peaks = dataPoints.Peaks;
             var hitTestResult = chart1.HitTest(e.Location.X, e.Location.Y, false);
 
-            if (CheckIfHitsEndOfPeaks(dataPoints, peaks, hitTestResult, out var index, out var bo))
+            if (CheckIfHitsEndOfPeaks(dataPoints, peaks, hitTestResult, out var index, out var isPeakBeginning))
             {
                 IsDraggingPoint = true;
-                CurrentDraggingSamplePeakEndPoint.Set(index, bo);
+                CurrentDraggingSamplePeakEndPoint.Set(index, isPeakBeginning);
             }
         }
 
@@ -2154,7 +2154,7 @@ namespace WelmeTia.MSChart
             if (Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count > (int)ChartPageSize)
             {
                 hScrollBarChartX.Maximum =
-                    Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count / Convert.ToInt32(ChartPageSize) +
+                    Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count / (int)ChartPageSize +
                     1;
             }
 
@@ -2391,7 +2391,7 @@ namespace WelmeTia.MSChart
             if (Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count > (int)ChartPageSize)
             {
                 hScrollBarChartX.Maximum =
-                    Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count / Convert.ToInt32(ChartPageSize) +
+                    Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count / (int)ChartPageSize +
                     1;
             }
 
@@ -2507,7 +2507,7 @@ namespace WelmeTia.MSChart
             if (Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count > (int)ChartPageSize)
             {
                 hScrollBarChartX.Maximum =
-                    Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count / Convert.ToInt32(ChartPageSize) +
+                    Curves[ChartCurveLegendNameList[(int)ChartCurveType.Readings]].Count / (int)ChartPageSize +
                     1;
             }
 
@@ -2684,7 +2684,7 @@ namespace WelmeTia.MSChart
             _curveEnableStatus.Clear();
             // Only the first four curve names get an enable state. EnableACurve can add others
             // later.
-            for (var i = 0; i < 4; i++)
+            for (var i = 0; i < (int)ChartCurveType.EndFlag; i++)
             {
                 _curveEnableStatus.Add(ChartCurveLegendNameList[i], ChartCurveInitialEnableStatus[i]);
             }
@@ -2773,7 +2773,7 @@ namespace WelmeTia.MSChart
 
                 #endregion
 
-                for (var i = 0; i < 4; i++)
+                for (var i = 0; i < (int)ChartCurveType.EndFlag; i++)
                 {
                     if (_curveEnableStatus.TryGetValue(ChartCurveLegendNameList[i], out var curveValue))
                     {

@@ -519,14 +519,14 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                     {
                         // Wash stations are created with rack index 0, matching SetSelectedStatus,
                         // where rack index 0 with sample index 0 goes to the first wash station.
-                        AutoSamplerRack standardRackControl = CreateARack(
+                        AutoSamplerRack washStationRackControl = CreateARack(
                             CurrentMat.WashStations[i].RackType,
                             0,
                             GetWashStationRackSize(),
                             GetWashStationRackPosition(i),
                             AllowMultiSelect);
-                        CurrentWashStationControls.Add(standardRackControl);
-                        this.Controls.Add(standardRackControl);
+                        CurrentWashStationControls.Add(washStationRackControl);
+                        this.Controls.Add(washStationRackControl);
                     }
 
                     // 1.1 Standard
@@ -1111,8 +1111,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
             {
                 if (rack != null)
                 {
-                    AutoSamplerRack tempRack = rack as AutoSamplerRack;
-                    ChangeProperties(type, tempRack);
+                    ChangeProperties(type, rack);
                 }
             }
 
@@ -1120,8 +1119,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
             {
                 if (rack != null)
                 {
-                    AutoSamplerRack tempRack = rack as AutoSamplerRack;
-                    ChangeProperties(type, tempRack);
+                    ChangeProperties(type, rack);
                 }
             }
 
@@ -1129,8 +1127,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
             {
                 if (rack != null)
                 {
-                    AutoSamplerRack tempRack = rack as AutoSamplerRack;
-                    ChangeProperties(type, tempRack);
+                    ChangeProperties(type, rack);
                 }
             }
         }
@@ -1441,7 +1438,7 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                     // 10, 3 columns gives 4 per column, so index 5 goes to column 1, row 1.
                     int maxRackCountPerColumn =
                         (int)Math.Ceiling((double)CurrentMat.MaxNumberOfSampleRack
-                        / (double)matLayout.ColumnsOfSampleRacks);
+                        / matLayout.ColumnsOfSampleRacks);
 
                     int resultingColumnIndex = sampleRackIndex / maxRackCountPerColumn;
                     return new Point(
@@ -1483,12 +1480,12 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
         /// </summary>
         protected Size GetRacksAreaSize()
         {
-            // The 20 px trimmed from each dimension is RackSpacing on both sides; e.g. a 314x311
+            // RackSpacing is trimmed from both sides of each dimension; e.g. a 314x311
             // control gives a 294x291 racks area, and every ratio in the layout methods scales
             // this area, not the full control.
             return new Size(
-                Width - 20,
-                Height - 20);
+                Width - 2 * RackSpacing,
+                Height - 2 * RackSpacing);
         }
         #endregion
 
