@@ -78,7 +78,7 @@ public class AnaylserEvaluator
         _recordMeasurements.Where(s => s.Value.IsCartridgeB).Sum(s => s.Value.InstrumentConcentration) / MeasurementCountB;
 
     public double MeasurementConcDiff =>
-        (MeasurementConcAverageA - MeasurementConcAverageB) / (double)System.Math.Max(MeasurementConcAverageA, MeasurementConcAverageB);
+        (MeasurementConcAverageA - MeasurementConcAverageB) / System.Math.Max(MeasurementConcAverageA, MeasurementConcAverageB);
 
     public double MeasurementVolumeMinA =>
         _recordMeasurements.Where(s => s.Value.IsCartridgeA).Min(s => s.Value.InstrumentSampleVolume);
@@ -99,7 +99,7 @@ public class AnaylserEvaluator
         _recordMeasurements.Where(s => s.Value.IsCartridgeB).Sum(s => s.Value.InstrumentSampleVolume) / MeasurementCountB;
 
     public double MeasurementVolumeDiff =>
-        (MeasurementVolumeAverageA - MeasurementVolumeAverageB) / (double)System.Math.Max(MeasurementVolumeAverageA, MeasurementVolumeAverageB);
+        (MeasurementVolumeAverageA - MeasurementVolumeAverageB) / System.Math.Max(MeasurementVolumeAverageA, MeasurementVolumeAverageB);
 
     public double MeasurementBaselineMinA =>
         _recordMeasurements.Where(s => s.Value.IsCartridgeA).Min(s => s.Value.InstrumentBaselineVoltage);
@@ -156,7 +156,7 @@ public class AnaylserEvaluator
         _recordMeasurements.Where(s => s.Value.IsCartridgeB).Sum(s => s.Value.InstrumentPeakMaxVoltage) / MeasurementCountB;
 
     public double MeasurementPeakHeightDiff =>
-        (double)(MeasurementPeakHeightAverageA - MeasurementPeakHeightAverageB) / System.Math.Max(MeasurementPeakHeightAverageA, MeasurementPeakHeightAverageB);
+        (MeasurementPeakHeightAverageA - MeasurementPeakHeightAverageB) / System.Math.Max(MeasurementPeakHeightAverageA, MeasurementPeakHeightAverageB);
 
     /// <summary>
     /// Sensitivity is (peak-height average minus baseline average) divided by the concentration
