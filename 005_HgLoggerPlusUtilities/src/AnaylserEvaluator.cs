@@ -460,7 +460,7 @@ public class AnaylserEvaluator
                     // InstrumentABCycle is read as seconds and turned into DateTime ticks, at
                     // 10,000,000 ticks per second. For example, 60 gives 600,000,000. A record
                     // with a cycle of zero or less keeps the previous cycle.
-                    defaultABCycle = s.Value.InstrumentABCycle * 10_000_000L;
+                    defaultABCycle = s.Value.InstrumentABCycle * Constants.TicksPerSecond;
                 }
 
 
