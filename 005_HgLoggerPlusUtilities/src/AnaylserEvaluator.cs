@@ -468,7 +468,7 @@ public class AnaylserEvaluator
             }
             #endregion
 
-            var r1 = false;
+            var calWritten = false;
             // File.CreateText overwrites an existing file. If creating the CAL file throws, the
             // outer catch returns false and the DAT file is not written.
             using (var sw = File.CreateText(calfilePath))
@@ -478,7 +478,7 @@ public class AnaylserEvaluator
                     sw.Write(calOutput.ToString());
                     sw.Flush();
                     sw.Close();
-                    r1 = true;
+                    calWritten = true;
                 }
                 catch (System.Exception)
                 {
@@ -487,7 +487,7 @@ public class AnaylserEvaluator
             }
 
             // The DAT file is still written when writing the CAL content failed.
-            var r2 = false;
+            var datWritten = false;
             using (var sw = File.CreateText(datfilePath))
             {
                 try
@@ -495,7 +495,7 @@ public class AnaylserEvaluator
                     sw.Write(datOutput.ToString());
                     sw.Flush();
                     sw.Close();
-                    r2 = true;
+                    datWritten = true;
                 }
                 catch (System.Exception)
                 {
@@ -504,7 +504,7 @@ public class AnaylserEvaluator
             }
 
             // The result is true only when both files were written completely.
-            r = r2 && r1;
+            r = datWritten && calWritten;
         }
         catch (System.Exception)
         {
