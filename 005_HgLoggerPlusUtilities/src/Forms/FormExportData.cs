@@ -1236,7 +1236,7 @@ namespace HgLoggerPlusUtilities.Forms
             uint maxLinesOfSensorsSheetPage = GetMaxLinesOfSensorsSheetPage();
             uint bulkRecordsCountOfDumpSensors = 50000;
 
-            uint maxLinesOfMeasurementSheetPage = (uint)GetMaxLinesOfMeasurementSheetPage();
+            uint maxLinesOfMeasurementSheetPage = GetMaxLinesOfMeasurementSheetPage();
             uint bulkRecordsCountOfDumpMeasurement = 100000;
 
             string saveFileNameExcel = GenerateSaveFileName(connectionName, saveFolder, beginDT, endDT, DefinitionsAndTypes.OutputTypeSelection.MicrosoftExcel);
