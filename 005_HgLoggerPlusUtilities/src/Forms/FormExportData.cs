@@ -1234,10 +1234,10 @@ namespace HgLoggerPlusUtilities.Forms
             // Rows per worksheet depend on installed RAM; see GetMaxLinesOfOneExcelSheetPage. The
             // bulk counts are how many text rows are buffered before being written to disk.
             uint maxLinesOfSensorsSheetPage = GetMaxLinesOfSensorsSheetPage();
-            uint bulkRecordsCountOfDumpSensors = 50000;
+            uint bulkRecordsCountOfDumpSensors = Constants.MaxLinesToFlushSaveForSensorsTextExport;
 
             uint maxLinesOfMeasurementSheetPage = GetMaxLinesOfMeasurementSheetPage();
-            uint bulkRecordsCountOfDumpMeasurement = 100000;
+            uint bulkRecordsCountOfDumpMeasurement = Constants.MaxLinesToFlushSaveForMeasurementTextExport;
 
             string saveFileNameExcel = GenerateSaveFileName(connectionName, saveFolder, beginDT, endDT, DefinitionsAndTypes.OutputTypeSelection.MicrosoftExcel);
             if (outputTypeSelection != null && outputTypeSelection.Count == Enum.GetValues(typeof(DefinitionsAndTypes.OutputTypeSelection)).Length)
@@ -1366,12 +1366,12 @@ namespace HgLoggerPlusUtilities.Forms
                                             // last record 10:00:00, next 10:20:00 gives empty rows
                                             // at 10:05, 10:10 and 10:15. 10:20 is not added
                                             // because it is not earlier than the next record.
-                                            if (listOfDataOutput[i].InstrumentTime - lastTime > instrumentABCycle * 10000000)
+                                            if (listOfDataOutput[i].InstrumentTime - lastTime > instrumentABCycle * Constants.TicksPerSecond)
                                             {
                                                 // Filling stops one day after the last record. At
                                                 // the 150 s minimum cycle, that is at most 86,400 /
                                                 // 150 = 576 empty rows per gap.
-                                                long missingInstrumentTime = lastTime + instrumentABCycle * 10000000;
+                                                long missingInstrumentTime = lastTime + instrumentABCycle * Constants.TicksPerSecond;
                                                 while ((missingInstrumentTime < listOfDataOutput[i].InstrumentTime) && 
                                                        (missingInstrumentTime <= lastTime + TimeSpan.TicksPerDay)
                                                    )
@@ -1386,7 +1386,7 @@ namespace HgLoggerPlusUtilities.Forms
                                                     // toward the exported record count or the text flush
                                                     // counter.
                                                     measurementRowsCountInDump++;
-                                                    missingInstrumentTime += instrumentABCycle * 10000000;
+                                                    missingInstrumentTime += instrumentABCycle * Constants.TicksPerSecond;
                                                 }
                                             }
                                         }
@@ -1436,13 +1436,13 @@ namespace HgLoggerPlusUtilities.Forms
                                         {
                                             instrumentABCycle = listOfDataOutput[i].InstrumentABCycle;
                                         }
-                                        if (instrumentABCycle > 600)
+                                        if (instrumentABCycle > Constants.MaximumTimeOfABCycle)
                                         {
-                                            instrumentABCycle = 600;
+                                            instrumentABCycle = Constants.MaximumTimeOfABCycle;
                                         }
-                                        if (instrumentABCycle < 150)
+                                        if (instrumentABCycle < Constants.MinimumTimeOfABCycle)
                                         {
-                                            instrumentABCycle = 150;
+                                            instrumentABCycle = Constants.MinimumTimeOfABCycle;
                                         }
                                     }
 
