@@ -71,8 +71,8 @@ namespace HgLoggerPlusUtilities
                 {
                     _DateTimeTicks = value;
                     // Conversion between instrument ticks and a unix time stamp
-                    if (value > 621355968000000000)
-                        _DateTimeUnixTimeStamp = (int)((value - 621355968000000000) / 10000000);
+                    if (value > Constants.TicksOfUnixTimeStampZero)
+                        _DateTimeUnixTimeStamp = (int)((value - Constants.TicksOfUnixTimeStampZero) / Constants.TicksPerSecond);
                 }
             }
         }
@@ -97,7 +97,7 @@ namespace HgLoggerPlusUtilities
                 if (value > 0)
                 {
                     _DateTimeUnixTimeStamp = value;
-                    _DateTimeTicks = (long)value * 10000000 + 621355968000000000;
+                    _DateTimeTicks = (long)value * Constants.TicksPerSecond + Constants.TicksOfUnixTimeStampZero;
                 }
             }
         }
