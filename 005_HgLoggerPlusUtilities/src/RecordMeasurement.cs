@@ -283,8 +283,8 @@ namespace HgLoggerPlusUtilities
         /// </summary>
         public virtual DocumentFormat.OpenXml.Spreadsheet.Row GenerateExcelMeasurementRowOfHeader(System.Collections.Generic.IList<bool> eventStatusFilter = null, System.Collections.Generic.IList<bool> cartridgeSelection = null)
         {
-            System.Collections.Generic.List<string> HeaderColumns = new System.Collections.Generic.List<string>((MagnitudeHeaderSelection == DefinitionsAndTypes.MagnitudeHeader.Mag ? "Date Time,Activity,Cartridge,Zero Subtraction,Desorption,Event,AB Cycle,Sample Volume,Baseline Voltage,Baseline Std. Dev.,Peak Max. Voltage,Peak Magnitude,Concentration ng/m3" :
-                                                                                                                  "Date Time,Activity,Cartridge,Zero Subtraction,Desorption,Event,AB Cycle,Sample Volume,Baseline Voltage,Baseline Std. Dev.,Peak Max. Voltage,Peak Area,Concentration ng/m3").Split(new char[] { ',' }, System.StringSplitOptions.RemoveEmptyEntries));
+            System.Collections.Generic.List<string> HeaderColumns = new System.Collections.Generic.List<string>((MagnitudeHeaderSelection == DefinitionsAndTypes.MagnitudeHeader.Mag ? Constants.MeasurementExcelFileHeader_Mag :
+                                                                                                                  Constants.MeasurementExcelFileHeader_Area).Split(new char[] { ',' }, System.StringSplitOptions.RemoveEmptyEntries));
 
             if (eventStatusFilter != null)
                 for (int i = 0; i < eventStatusFilter.Count; i++)
