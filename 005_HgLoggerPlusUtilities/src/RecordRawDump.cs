@@ -59,23 +59,23 @@ namespace HgLoggerPlusUtilities
             {
                 // Marker lines are tested first, so a marker is never read as data. A line ending
                 // in -9999 closes the raw block, and its own values are dropped.
-                if (rawDumpReadings[i].StartsWith("RAWDUMP:"))
+                if (rawDumpReadings[i].StartsWith(Constants.RawDumpBeginFlag))
                 {
                     rawDumpFlag = true;
                     continue;
                 }
-                else if (rawDumpReadings[i].EndsWith("-9999"))
+                else if (rawDumpReadings[i].EndsWith(Constants.RawDumpEndFlagTrim))
                 {
                     rawDumpEndFlag = true;
                     continue;
                 }
-                else if (rawDumpReadings[i].StartsWith("PEAK     SBL  STM"))
+                else if (rawDumpReadings[i].StartsWith(Constants.RawDumpPeakTableHeadePrefix))
                 {
                     peakDataFlag = true;
                     PeakTableHeader = rawDumpReadings[i];
                     continue;
                 }
-                else if (rawDumpReadings[i] == "RAW END:")
+                else if (rawDumpReadings[i] == Constants.RawDumpEndFlag)
                 {
                     rawDumpLineEndFlag = true;
                     continue;
@@ -98,7 +98,7 @@ namespace HgLoggerPlusUtilities
                 }
                 else if (peakDataFlag && !rawDumpLineEndFlag)
                 {
-                    if (rawDumpReadings[i] == "RAW END:")
+                    if (rawDumpReadings[i] == Constants.RawDumpEndFlag)
                     {
                         PeakTableLine = null;
                     }
@@ -157,14 +157,14 @@ namespace HgLoggerPlusUtilities
             {
                 for(int i = 0; i < PeakDataPoints.Length; i++)
                 {
-                    resultString.Append(StringTools.DoubleToString(PeakDataPoints[i], 6));
+                    resultString.Append(StringTools.DoubleToString(PeakDataPoints[i], Constants.ConvertedRawDumpTextDigits));
                     resultString.Append(" ");
                 }
             }
             resultString.AppendLine();
 
             resultString.AppendLine(PeakTableHeader);
-            resultString.AppendLine(PeakTableLine == null? "No Peak Detected" : PeakTableLine);
+            resultString.AppendLine(PeakTableLine == null? Constants.NoPeakTableInfo : PeakTableLine);
 
             // The Area magnitude header puts an Area column where the Mag header has Mag.
             resultString.AppendLine(_CurrentMagnitudeHeader == DefinitionsAndTypes.MagnitudeHeader.Area ? "  Date     Time   Typ  C Stat  AdTim     Vol    Bl  BlDev  MaxV    Area    ng/m3" : "  Date     Time   Typ  C Stat  AdTim     Vol    Bl  BlDev  MaxV     Mag    ng/m3");
@@ -201,7 +201,7 @@ namespace HgLoggerPlusUtilities
                     peakIntegralRow.InsertAt<Cell>(
                         new Cell()
                         {
-                            CellValue = new CellValue(StringTools.DoubleToString(PeakDataPoints[i], 6,"", StringTools.GetPeriodDecimalSeparatorCulture())),
+                            CellValue = new CellValue(StringTools.DoubleToString(PeakDataPoints[i], Constants.ConvertedRawDumpTextDigits,"", StringTools.GetPeriodDecimalSeparatorCulture())),
                             DataType = CellValues.Number
                         }, i);
                 }
@@ -229,7 +229,7 @@ namespace HgLoggerPlusUtilities
                 peakTableLineRow.InsertAt<Cell>(
                     new Cell()
                     {
-                        CellValue = new CellValue("No Peak Detected"),
+                        CellValue = new CellValue(Constants.NoPeakTableInfo),
                         DataType = CellValues.String
                     }, 0);
             }
