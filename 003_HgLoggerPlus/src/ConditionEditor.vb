@@ -13,7 +13,7 @@ Public Class ConditionEditor
     
     Public Sub ResetObject()
         ' Clearing first makes the grid rebuild its rows for Proxy.
-        ppg.SelectedObject = CType(Nothing,Object)
+        ppg.SelectedObject = Nothing
         ppg.SelectedObject = Proxy
     End Sub
     

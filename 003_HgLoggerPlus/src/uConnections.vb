@@ -1623,7 +1623,7 @@ Public Module uConnections
 
                 M.Post(ADBConnection)
 
-                LastMeasurementID = New Guid(M.ID.ToString())
+                LastMeasurementID = M.ID
             Catch e As Exception
                 Dim NoticeMsg As String = e.Message
             End Try
