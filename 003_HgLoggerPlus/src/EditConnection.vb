@@ -158,7 +158,7 @@ Public Class EditConnection
         End If
 
         ' The message states the unit as days.
-        If Not uHgLoggerPlusGlobal.InRange(ProxySerialConnection.ExportInterval, 1, 120) Then
+        If Not uHgLoggerPlusGlobal.InRange(ProxySerialConnection.ExportInterval, 1, uConnections.MaxExportInterval) Then
             MessageBox.Show("Export interval must be between 1 and 120 days.", uHgLoggerPlusGlobal.AppFullName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Me.DialogResult = DialogResult.None
             Exit Sub
@@ -224,7 +224,7 @@ Public Class EditConnection
             Exit Sub
         End If
 
-        If Not uHgLoggerPlusGlobal.InRange(ProxyTCPConnection.ExportInterval, 1, 120) Then
+        If Not uHgLoggerPlusGlobal.InRange(ProxyTCPConnection.ExportInterval, 1, uConnections.MaxExportInterval) Then
             MessageBox.Show("Export interval must be between 1 and 120 days.", uHgLoggerPlusGlobal.AppFullName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Me.DialogResult = DialogResult.None
             Exit Sub
