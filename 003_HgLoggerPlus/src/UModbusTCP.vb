@@ -65,7 +65,7 @@ Public Module uModbusTCP
             ' The address is read again in Open, so changes to the connection settings apply on
             ' the next reopen.
             RemoteIPAddress = CType(AnOwner.FConnection, TCPConnection).FIPAddress
-            RemoteTCPPort = 502
+            RemoteTCPPort = Servers.DefaultModBusServerPort
         End Sub
 
 
@@ -88,7 +88,7 @@ Public Module uModbusTCP
                 Try
                     TCPClient = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
                     RemoteIPAddress = CType(FOwner.FConnection, TCPConnection).FIPAddress
-                    RemoteTCPPort = 502
+                    RemoteTCPPort = Servers.DefaultModBusServerPort
                     TCPClient.SendTimeout = SendTimeout
                     TCPClient.ReceiveTimeout = ReceiveTimeout
                     ' The connect is asynchronous: Opened is set only in OnConnected, and Send
