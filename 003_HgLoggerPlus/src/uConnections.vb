@@ -1603,7 +1603,7 @@ Public Module uConnections
                 ALine = ALine.Trim()
 
                 ' Only trimmed lines of at least 80 characters are parsed as measurements.
-                If ALine.Length < 80 Then
+                If ALine.Length < HgLoggerPlusUtilities.Constants.LengthOfShortReadings Then
                     Return
                 End If
 
@@ -2124,7 +2124,7 @@ Public Module uConnections
             Try
 
                 FHardware = eHardware.hw2537TCP
-                FTCPPort = 65003 ' default value
+                FTCPPort = Servers.DefaultReadingsServerPort ' default value
                 If Proxy Then Return
                 ReadBuffer = New Byte(4096) {}
 
