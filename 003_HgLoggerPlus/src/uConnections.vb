@@ -1953,13 +1953,13 @@ Public Module uConnections
                 ' This sets the port's ReadTimeout to 10 ms for good, replacing the 200 ms set in
                 ' InitPort. Each wait for a missing line end therefore lasts at most 10 ms.
                 serPort.ReadTimeout = 10
-                Dim hasMoreData = False
-                While Not hasMoreData
+                Dim noMoreData = False
+                While Not noMoreData
                     Try
                         Dim ReadString = serPort.ReadLine()
                         ProcessReceivedData(ReadString)
                     Catch ex As TimeoutException
-                        hasMoreData = True
+                        noMoreData = True
                     End Try
                 End While
             End SyncLock
