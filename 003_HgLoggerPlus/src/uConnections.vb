@@ -928,13 +928,10 @@ Public Module uConnections
         ''' </summary>
         Public Function BaseFileDate() As Date
             Dim ObjectName As String
-            Dim D As Date
 
 
             ObjectName = MakeObjectName(Name, "BaseFileDate")
-            D = New Date(DateTime.MinValue.Ticks)
-            Dim l_bfd = Db.ReadDateTime(ObjectName, D.Ticks)
-            BaseFileDate = l_bfd
+            BaseFileDate = Db.ReadDateTime(ObjectName, Date.MinValue.Ticks)
             If BaseFileDate.Equals(Date.MinValue) Then
                 BaseFileDate = Midnight(Now())
                 Db.WriteDateTime(MakeObjectName(Name, "BaseFileDate"), BaseFileDate)
@@ -1956,8 +1953,7 @@ Public Module uConnections
                 Dim noMoreData = False
                 While Not noMoreData
                     Try
-                        Dim ReadString = serPort.ReadLine()
-                        ProcessReceivedData(ReadString)
+                        ProcessReceivedData(serPort.ReadLine())
                     Catch ex As TimeoutException
                         noMoreData = True
                     End Try
