@@ -620,7 +620,7 @@ Public Module Db
     ''' <param name="Reader"> SQlite data reader. </param>
     ''' <param name="ADefault"> Default value. </param>
     ''' <returns> Long value. </returns>
-    Public Function DBLongDef(Reader As SQLiteDataReader, idx As Integer, Optional ADefault As Long = -9223372036854775807) As Long
+    Public Function DBLongDef(Reader As SQLiteDataReader, idx As Integer, Optional ADefault As Long = InvalidLong) As Long
         Try
             Dim FResult As Long = Reader.GetInt64(idx)
             Return FResult
@@ -661,7 +661,7 @@ Public Module Db
     ''' <param name="Reader"> SQlite data reader. </param>
     ''' <param name="ADefault"> Default value. </param>
     ''' <returns> Time span value. </returns>
-    Public Function DBTimeSpanDef(Reader As SQLiteDataReader, idx As Integer, Optional ADefault As Long = -9223372036854775807) As TimeSpan
+    Public Function DBTimeSpanDef(Reader As SQLiteDataReader, idx As Integer, Optional ADefault As Long = InvalidTimeSpanTicks) As TimeSpan
         Try
             ' The default tick count is Long.MinValue + 1, the same marker the long scalars below
             ' return.
@@ -1039,14 +1039,14 @@ Public Module Db
         If Not IsNothing(Reader) Then
             Try
                 If Reader.Read() Then
-                    Return DBLongDef(Reader, 0, -9223372036854775807)
+                    Return DBLongDef(Reader, 0, InvalidLong)
                 End If
             Catch ex As Exception
             Finally
                 CleanupReader(Reader, AConnection Is Nothing)
             End Try
         End If
-        Return -9223372036854775807
+        Return InvalidLong
     End Function
 
     Public Function DataLongScalar(AConnection As SQLiteConnection, SQL As String) As Long
@@ -1055,18 +1055,18 @@ Public Module Db
         If Not IsNothing(Reader) Then
             Try
                 If Reader.Read() Then
-                    Return DBLongDef(Reader, 0, -9223372036854775807)
+                    Return DBLongDef(Reader, 0, InvalidLong)
                 Else
-                    Return -9223372036854775807
+                    Return InvalidLong
                 End If
             Catch
-                Return -9223372036854775807
+                Return InvalidLong
             Finally
                 CleanupReader(Reader, AConnection Is Nothing)
             End Try
         End If
 
-        Return -9223372036854775807
+        Return InvalidLong
     End Function
 
     ''' <summary>
@@ -1473,7 +1473,7 @@ Public Module Db
         End Try
     End Function
 
-    Public Function ReadTimeSpan(AKey As String, Optional ADefault As Long = -9223372036854775807) As TimeSpan
+    Public Function ReadTimeSpan(AKey As String, Optional ADefault As Long = InvalidTimeSpanTicks) As TimeSpan
         Dim S As String = ReadString(AKey, CStr(ADefault))
         Try
             Return New TimeSpan(Long.Parse(S))
