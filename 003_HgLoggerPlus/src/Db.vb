@@ -2474,22 +2474,22 @@ Public Module Db
         ''' </summary>
         Public Overloads Function ToString(Pad As Boolean) As String
             Dim Res As New StringBuilder
-            Dim Third As Boolean
-            Dim First As Boolean
+            Dim HasPreviousCondition As Boolean
+            Dim HasPrevious As Boolean
 
             Res.Append("SELECT ")
-            First = False
+            HasPrevious = False
             For Each Col As SQLColumn In Columns
-                If First Then Res.Append(",")
-                First = True
+                If HasPrevious Then Res.Append(",")
+                HasPrevious = True
                 Res.Append(Col.ToString)
             Next
             Res.Append(" FROM ")
 
-            First = False
+            HasPrevious = False
             For Each Table As String In Tables
-                If First Then Res.Append(",")
-                First = True
+                If HasPrevious Then Res.Append(",")
+                HasPrevious = True
                 Res.Append(Table)
             Next
 
@@ -2505,22 +2505,22 @@ Public Module Db
             End If
 
             If Conditions.Count > 0 Then
-                Third = False
+                HasPreviousCondition = False
                 Res.Append(" WHERE ")
                 For Each Cond As WhereCondition In Conditions
-                    If Third Then Res.Append(" AND ")
-                    Third = True
+                    If HasPreviousCondition Then Res.Append(" AND ")
+                    HasPreviousCondition = True
                     Res.Append(Cond.ToString(True, Pad))
                 Next
             End If
 
             If OrderColumns.Count > 0 Then
                 Res.Append(" ORDER BY ")
-                First = False
+                HasPrevious = False
 
                 For Each Col As SQLColumn In OrderColumns
-                    If First Then Res.Append(",")
-                    First = True
+                    If HasPrevious Then Res.Append(",")
+                    HasPrevious = True
                     Res.Append(Col.ToString)
                 Next
 
