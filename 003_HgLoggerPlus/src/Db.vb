@@ -1365,8 +1365,7 @@ Public Module Db
 
     Public Function SQLTable(AnSQL As String) As String
         Try
-            Dim Stmt As New SQLStatement(AnSQL)
-            Return Stmt.Table()
+            Return New SQLStatement(AnSQL).Table()
         Catch ex As Exception
             Return ""
         End Try
@@ -1374,8 +1373,7 @@ Public Module Db
 
     Public Function SQLColumns(AnSQL As String) As String()
         Try
-            Dim Stmt As New SQLStatement(AnSQL)
-            Return Stmt.ColumnNames().ToArray()
+            Return New SQLStatement(AnSQL).ColumnNames().ToArray()
         Catch ex As Exception
             Return New String() {}
         End Try
