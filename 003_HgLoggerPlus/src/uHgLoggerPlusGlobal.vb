@@ -1186,9 +1186,9 @@ Public Module uHgLoggerPlusGlobal
     End Function
 
     ''' <summary>
-    ''' As an Integer literal, &amp;HFFFFFFFF is -1, the same value as InvalidID.
+    ''' The default is InvalidID, that is -1.
     ''' </summary>
-    Public Function ParseIntegerDef(ByVal AString As String, Optional ByVal ADefault As Integer = &HFFFFFFFF) As Integer
+    Public Function ParseIntegerDef(ByVal AString As String, Optional ByVal ADefault As Integer = InvalidID) As Integer
 
         Dim i As Integer
 
