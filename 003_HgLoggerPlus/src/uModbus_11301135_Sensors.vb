@@ -287,28 +287,28 @@ Public Module uModbus_11301135_Sensors
             FMaster = New uModbusSerial.ModbusMasterSerial(Me)
 
             'Temperatures are stored *10, flow is stored *1000
-            Datapoints.Add(New Datapoint(11, 40029, "1130 Denuder temp", False, 10)) 'Use this to display temp
+            Datapoints.Add(New Datapoint(11, 40029, "1130 Denuder temp", False, HgLoggerPlusUtilities.Constants.DenuderTemp1130ModbusFactor)) 'Use this to display temp
             ' Each controller slave uses 40029 for the reading and 40128 and 40130 for the two
             ' setpoints; only the setpoints are writable.
             Datapoints.Add(New Datapoint(11, 40128, "1130 Denuder temp sp. 1", True, 10))
             Datapoints.Add(New Datapoint(11, 40130, "1130 Denuder temp sp. 2", True, 10))
 
 
-            Datapoints.Add(New Datapoint(12, 40029, "1130 Sample line temp", False, 10))
+            Datapoints.Add(New Datapoint(12, 40029, "1130 Sample line temp", False, HgLoggerPlusUtilities.Constants.SampleLineTemp1130ModbusFactor))
             Datapoints.Add(New Datapoint(12, 40128, "1130 Sample line temp sp. 1", True, 10))
             Datapoints.Add(New Datapoint(12, 40130, "1130 Sample line temp sp. 2", True, 10))
 
-            Datapoints.Add(New Datapoint(13, 40029, "1130 External heater temp", False, 10))
+            Datapoints.Add(New Datapoint(13, 40029, "1130 External heater temp", False, HgLoggerPlusUtilities.Constants.ExternalHeaterTemp1130ModbusFactor))
             Datapoints.Add(New Datapoint(13, 40128, "1130 External heater temp sp. 1", True, 10))
             Datapoints.Add(New Datapoint(13, 40130, "1130 External heater temp sp. 2", True, 10))
 
-            Datapoints.Add(New Datapoint(14, 40029, "1130 Case temp", False, 10))
+            Datapoints.Add(New Datapoint(14, 40029, "1130 Case temp", False, HgLoggerPlusUtilities.Constants.CaseTemp1130ModbusFactor))
             Datapoints.Add(New Datapoint(14, 40128, "1130 Case temp sp. 1", True, 10))
             Datapoints.Add(New Datapoint(14, 40130, "1130 Case temp sp. 2", True, 10))
 
             ' The sensor items below look these points up by name, so all of them must be added
             ' first; this order also fixes the indexes UpdateDatapoints uses.
-            Datapoints.Add(New Datapoint(19, 40029, "1130 Sample flow", False, 1000))
+            Datapoints.Add(New Datapoint(19, 40029, "1130 Sample flow", False, HgLoggerPlusUtilities.Constants.SampleFlow1130ModbusFactor))
 
             'Add the associated sensor items
             SensorListAdd1130(SensorList)
@@ -328,15 +328,15 @@ Public Module uModbus_11301135_Sensors
             ' Only "1135 Case temp" is checked, so a second call adds nothing.
             If Has1135Datapoints() Then Exit Sub
 
-            Datapoints.Add(New Datapoint(21, 40029, "1135 Particulate temp", False, 10)) 'Use this to display temp
+            Datapoints.Add(New Datapoint(21, 40029, "1135 Particulate temp", False, HgLoggerPlusUtilities.Constants.ParticulateTemp1135ModbusFactor)) 'Use this to display temp
             Datapoints.Add(New Datapoint(21, 40128, "1135 Particulate temp sp. 1", True, 10))
             Datapoints.Add(New Datapoint(21, 40130, "1135 Particulate temp sp. 2", True, 10))
 
-            Datapoints.Add(New Datapoint(22, 40029, "1135 Pyrolizer temp", False, 10))
+            Datapoints.Add(New Datapoint(22, 40029, "1135 Pyrolizer temp", False, HgLoggerPlusUtilities.Constants.PyrolizerTemp1135ModbusFactor))
             Datapoints.Add(New Datapoint(22, 40128, "1135 Pyrolizer temp sp. 1", True, 10))
             Datapoints.Add(New Datapoint(22, 40130, "1135 Pyrolizer temp sp. 2", True, 10))
 
-            Datapoints.Add(New Datapoint(23, 40029, "1135 Case temp", False, 10))
+            Datapoints.Add(New Datapoint(23, 40029, "1135 Case temp", False, HgLoggerPlusUtilities.Constants.CaseTemp1135ModbusFactor))
             Datapoints.Add(New Datapoint(23, 40128, "1135 Case temp sp. 1", True, 10))
             Datapoints.Add(New Datapoint(23, 40130, "1135 Case temp sp. 2", True, 10))
 
