@@ -620,7 +620,7 @@ Public Module Db
     ''' <param name="Reader"> SQlite data reader. </param>
     ''' <param name="ADefault"> Default value. </param>
     ''' <returns> Long value. </returns>
-    Public Function DBLongDef(Reader As SQLiteDataReader, idx As Integer, Optional ADefault As Long = -9223372036854775807) As Long
+    Public Function DBLongDef(Reader As SQLiteDataReader, idx As Integer, Optional ADefault As Long = InvalidLong) As Long
         Try
             Dim FResult As Long = Reader.GetInt64(idx)
             Return FResult
@@ -661,7 +661,7 @@ Public Module Db
     ''' <param name="Reader"> SQlite data reader. </param>
     ''' <param name="ADefault"> Default value. </param>
     ''' <returns> Time span value. </returns>
-    Public Function DBTimeSpanDef(Reader As SQLiteDataReader, idx As Integer, Optional ADefault As Long = -9223372036854775807) As TimeSpan
+    Public Function DBTimeSpanDef(Reader As SQLiteDataReader, idx As Integer, Optional ADefault As Long = InvalidTimeSpanTicks) As TimeSpan
         Try
             ' The default tick count is Long.MinValue + 1, the same marker the long scalars below
             ' return.
@@ -1039,14 +1039,14 @@ Public Module Db
         If Not IsNothing(Reader) Then
             Try
                 If Reader.Read() Then
-                    Return DBLongDef(Reader, 0, -9223372036854775807)
+                    Return DBLongDef(Reader, 0, InvalidLong)
                 End If
             Catch ex As Exception
             Finally
                 CleanupReader(Reader, AConnection Is Nothing)
             End Try
         End If
-        Return -9223372036854775807
+        Return InvalidLong
     End Function
 
     Public Function DataLongScalar(AConnection As SQLiteConnection, SQL As String) As Long
@@ -1055,18 +1055,18 @@ Public Module Db
         If Not IsNothing(Reader) Then
             Try
                 If Reader.Read() Then
-                    Return DBLongDef(Reader, 0, -9223372036854775807)
+                    Return DBLongDef(Reader, 0, InvalidLong)
                 Else
-                    Return -9223372036854775807
+                    Return InvalidLong
                 End If
             Catch
-                Return -9223372036854775807
+                Return InvalidLong
             Finally
                 CleanupReader(Reader, AConnection Is Nothing)
             End Try
         End If
 
-        Return -9223372036854775807
+        Return InvalidLong
     End Function
 
     ''' <summary>
@@ -1365,8 +1365,7 @@ Public Module Db
 
     Public Function SQLTable(AnSQL As String) As String
         Try
-            Dim Stmt As New SQLStatement(AnSQL)
-            Return Stmt.Table()
+            Return New SQLStatement(AnSQL).Table()
         Catch ex As Exception
             Return ""
         End Try
@@ -1374,8 +1373,7 @@ Public Module Db
 
     Public Function SQLColumns(AnSQL As String) As String()
         Try
-            Dim Stmt As New SQLStatement(AnSQL)
-            Return Stmt.ColumnNames().ToArray()
+            Return New SQLStatement(AnSQL).ColumnNames().ToArray()
         Catch ex As Exception
             Return New String() {}
         End Try
@@ -1473,7 +1471,7 @@ Public Module Db
         End Try
     End Function
 
-    Public Function ReadTimeSpan(AKey As String, Optional ADefault As Long = -9223372036854775807) As TimeSpan
+    Public Function ReadTimeSpan(AKey As String, Optional ADefault As Long = InvalidTimeSpanTicks) As TimeSpan
         Dim S As String = ReadString(AKey, CStr(ADefault))
         Try
             Return New TimeSpan(Long.Parse(S))
@@ -2474,22 +2472,22 @@ Public Module Db
         ''' </summary>
         Public Overloads Function ToString(Pad As Boolean) As String
             Dim Res As New StringBuilder
-            Dim Third As Boolean
-            Dim First As Boolean
+            Dim HasPreviousCondition As Boolean
+            Dim HasPrevious As Boolean
 
             Res.Append("SELECT ")
-            First = False
+            HasPrevious = False
             For Each Col As SQLColumn In Columns
-                If First Then Res.Append(",")
-                First = True
+                If HasPrevious Then Res.Append(",")
+                HasPrevious = True
                 Res.Append(Col.ToString)
             Next
             Res.Append(" FROM ")
 
-            First = False
+            HasPrevious = False
             For Each Table As String In Tables
-                If First Then Res.Append(",")
-                First = True
+                If HasPrevious Then Res.Append(",")
+                HasPrevious = True
                 Res.Append(Table)
             Next
 
@@ -2505,22 +2503,22 @@ Public Module Db
             End If
 
             If Conditions.Count > 0 Then
-                Third = False
+                HasPreviousCondition = False
                 Res.Append(" WHERE ")
                 For Each Cond As WhereCondition In Conditions
-                    If Third Then Res.Append(" AND ")
-                    Third = True
+                    If HasPreviousCondition Then Res.Append(" AND ")
+                    HasPreviousCondition = True
                     Res.Append(Cond.ToString(True, Pad))
                 Next
             End If
 
             If OrderColumns.Count > 0 Then
                 Res.Append(" ORDER BY ")
-                First = False
+                HasPrevious = False
 
                 For Each Col As SQLColumn In OrderColumns
-                    If First Then Res.Append(",")
-                    First = True
+                    If HasPrevious Then Res.Append(",")
+                    HasPrevious = True
                     Res.Append(Col.ToString)
                 Next
 

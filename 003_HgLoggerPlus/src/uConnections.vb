@@ -928,13 +928,10 @@ Public Module uConnections
         ''' </summary>
         Public Function BaseFileDate() As Date
             Dim ObjectName As String
-            Dim D As Date
 
 
             ObjectName = MakeObjectName(Name, "BaseFileDate")
-            D = New Date(DateTime.MinValue.Ticks)
-            Dim l_bfd = Db.ReadDateTime(ObjectName, D.Ticks)
-            BaseFileDate = l_bfd
+            BaseFileDate = Db.ReadDateTime(ObjectName, Date.MinValue.Ticks)
             If BaseFileDate.Equals(Date.MinValue) Then
                 BaseFileDate = Midnight(Now())
                 Db.WriteDateTime(MakeObjectName(Name, "BaseFileDate"), BaseFileDate)
@@ -1603,7 +1600,7 @@ Public Module uConnections
                 ALine = ALine.Trim()
 
                 ' Only trimmed lines of at least 80 characters are parsed as measurements.
-                If ALine.Length < 80 Then
+                If ALine.Length < HgLoggerPlusUtilities.Constants.LengthOfShortReadings Then
                     Return
                 End If
 
@@ -1623,7 +1620,7 @@ Public Module uConnections
 
                 M.Post(ADBConnection)
 
-                LastMeasurementID = New Guid(M.ID.ToString())
+                LastMeasurementID = M.ID
             Catch e As Exception
                 Dim NoticeMsg As String = e.Message
             End Try
@@ -1953,13 +1950,12 @@ Public Module uConnections
                 ' This sets the port's ReadTimeout to 10 ms for good, replacing the 200 ms set in
                 ' InitPort. Each wait for a missing line end therefore lasts at most 10 ms.
                 serPort.ReadTimeout = 10
-                Dim hasMoreData = False
-                While Not hasMoreData
+                Dim noMoreData = False
+                While Not noMoreData
                     Try
-                        Dim ReadString = serPort.ReadLine()
-                        ProcessReceivedData(ReadString)
+                        ProcessReceivedData(serPort.ReadLine())
                     Catch ex As TimeoutException
-                        hasMoreData = True
+                        noMoreData = True
                     End Try
                 End While
             End SyncLock
@@ -2124,7 +2120,7 @@ Public Module uConnections
             Try
 
                 FHardware = eHardware.hw2537TCP
-                FTCPPort = 65003 ' default value
+                FTCPPort = Servers.DefaultReadingsServerPort ' default value
                 If Proxy Then Return
                 ReadBuffer = New Byte(4096) {}
 

@@ -78,7 +78,7 @@ public class AnaylserEvaluator
         _recordMeasurements.Where(s => s.Value.IsCartridgeB).Sum(s => s.Value.InstrumentConcentration) / MeasurementCountB;
 
     public double MeasurementConcDiff =>
-        (MeasurementConcAverageA - MeasurementConcAverageB) / (double)System.Math.Max(MeasurementConcAverageA, MeasurementConcAverageB);
+        (MeasurementConcAverageA - MeasurementConcAverageB) / System.Math.Max(MeasurementConcAverageA, MeasurementConcAverageB);
 
     public double MeasurementVolumeMinA =>
         _recordMeasurements.Where(s => s.Value.IsCartridgeA).Min(s => s.Value.InstrumentSampleVolume);
@@ -99,7 +99,7 @@ public class AnaylserEvaluator
         _recordMeasurements.Where(s => s.Value.IsCartridgeB).Sum(s => s.Value.InstrumentSampleVolume) / MeasurementCountB;
 
     public double MeasurementVolumeDiff =>
-        (MeasurementVolumeAverageA - MeasurementVolumeAverageB) / (double)System.Math.Max(MeasurementVolumeAverageA, MeasurementVolumeAverageB);
+        (MeasurementVolumeAverageA - MeasurementVolumeAverageB) / System.Math.Max(MeasurementVolumeAverageA, MeasurementVolumeAverageB);
 
     public double MeasurementBaselineMinA =>
         _recordMeasurements.Where(s => s.Value.IsCartridgeA).Min(s => s.Value.InstrumentBaselineVoltage);
@@ -156,7 +156,7 @@ public class AnaylserEvaluator
         _recordMeasurements.Where(s => s.Value.IsCartridgeB).Sum(s => s.Value.InstrumentPeakMaxVoltage) / MeasurementCountB;
 
     public double MeasurementPeakHeightDiff =>
-        (double)(MeasurementPeakHeightAverageA - MeasurementPeakHeightAverageB) / System.Math.Max(MeasurementPeakHeightAverageA, MeasurementPeakHeightAverageB);
+        (MeasurementPeakHeightAverageA - MeasurementPeakHeightAverageB) / System.Math.Max(MeasurementPeakHeightAverageA, MeasurementPeakHeightAverageB);
 
     /// <summary>
     /// Sensitivity is (peak-height average minus baseline average) divided by the concentration
@@ -460,7 +460,7 @@ public class AnaylserEvaluator
                     // InstrumentABCycle is read as seconds and turned into DateTime ticks, at
                     // 10,000,000 ticks per second. For example, 60 gives 600,000,000. A record
                     // with a cycle of zero or less keeps the previous cycle.
-                    defaultABCycle = s.Value.InstrumentABCycle * 10_000_000L;
+                    defaultABCycle = s.Value.InstrumentABCycle * Constants.TicksPerSecond;
                 }
 
 
@@ -468,7 +468,7 @@ public class AnaylserEvaluator
             }
             #endregion
 
-            var r1 = false;
+            var calWritten = false;
             // File.CreateText overwrites an existing file. If creating the CAL file throws, the
             // outer catch returns false and the DAT file is not written.
             using (var sw = File.CreateText(calfilePath))
@@ -478,7 +478,7 @@ public class AnaylserEvaluator
                     sw.Write(calOutput.ToString());
                     sw.Flush();
                     sw.Close();
-                    r1 = true;
+                    calWritten = true;
                 }
                 catch (System.Exception)
                 {
@@ -487,7 +487,7 @@ public class AnaylserEvaluator
             }
 
             // The DAT file is still written when writing the CAL content failed.
-            var r2 = false;
+            var datWritten = false;
             using (var sw = File.CreateText(datfilePath))
             {
                 try
@@ -495,7 +495,7 @@ public class AnaylserEvaluator
                     sw.Write(datOutput.ToString());
                     sw.Flush();
                     sw.Close();
-                    r2 = true;
+                    datWritten = true;
                 }
                 catch (System.Exception)
                 {
@@ -504,7 +504,7 @@ public class AnaylserEvaluator
             }
 
             // The result is true only when both files were written completely.
-            r = r2 && r1;
+            r = datWritten && calWritten;
         }
         catch (System.Exception)
         {

@@ -71,8 +71,8 @@ namespace HgLoggerPlusUtilities
                 {
                     _DateTimeTicks = value;
                     // Conversion between instrument ticks and a unix time stamp
-                    if (value > 621355968000000000)
-                        _DateTimeUnixTimeStamp = (int)((value - 621355968000000000) / 10000000);
+                    if (value > Constants.TicksOfUnixTimeStampZero)
+                        _DateTimeUnixTimeStamp = (int)((value - Constants.TicksOfUnixTimeStampZero) / Constants.TicksPerSecond);
                 }
             }
         }
@@ -97,7 +97,7 @@ namespace HgLoggerPlusUtilities
                 if (value > 0)
                 {
                     _DateTimeUnixTimeStamp = value;
-                    _DateTimeTicks = (long)value * 10000000 + 621355968000000000;
+                    _DateTimeTicks = (long)value * Constants.TicksPerSecond + Constants.TicksOfUnixTimeStampZero;
                 }
             }
         }
@@ -283,8 +283,8 @@ namespace HgLoggerPlusUtilities
         /// </summary>
         public virtual DocumentFormat.OpenXml.Spreadsheet.Row GenerateExcelMeasurementRowOfHeader(System.Collections.Generic.IList<bool> eventStatusFilter = null, System.Collections.Generic.IList<bool> cartridgeSelection = null)
         {
-            System.Collections.Generic.List<string> HeaderColumns = new System.Collections.Generic.List<string>((MagnitudeHeaderSelection == DefinitionsAndTypes.MagnitudeHeader.Mag ? "Date Time,Activity,Cartridge,Zero Subtraction,Desorption,Event,AB Cycle,Sample Volume,Baseline Voltage,Baseline Std. Dev.,Peak Max. Voltage,Peak Magnitude,Concentration ng/m3" :
-                                                                                                                  "Date Time,Activity,Cartridge,Zero Subtraction,Desorption,Event,AB Cycle,Sample Volume,Baseline Voltage,Baseline Std. Dev.,Peak Max. Voltage,Peak Area,Concentration ng/m3").Split(new char[] { ',' }, System.StringSplitOptions.RemoveEmptyEntries));
+            System.Collections.Generic.List<string> HeaderColumns = new System.Collections.Generic.List<string>((MagnitudeHeaderSelection == DefinitionsAndTypes.MagnitudeHeader.Mag ? Constants.MeasurementExcelFileHeader_Mag :
+                                                                                                                  Constants.MeasurementExcelFileHeader_Area).Split(new char[] { ',' }, System.StringSplitOptions.RemoveEmptyEntries));
 
             if (eventStatusFilter != null)
                 for (int i = 0; i < eventStatusFilter.Count; i++)
