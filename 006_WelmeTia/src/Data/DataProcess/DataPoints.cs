@@ -138,14 +138,7 @@ public class DataPoints : System.Collections.IEnumerable
         NeedsToCalcBalanceTan = true;
     }
 
-    public void AddRange(DataPoints dataPoints)
-    {
-        var start = Points.Count;
-        Points.AddRange(dataPoints.Points);
-        if (IsUsingMiniature)
-            for (var k = start; k < Points.Count; k++) CalcMiniature(k, Points[k]);
-        NeedsToCalcBalanceTan = true;
-    }
+    public void AddRange(DataPoints dataPoints) => AddRange(dataPoints.Points);
 
     System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() => (System.Collections.IEnumerator)Points.GetEnumerator();
 
