@@ -134,8 +134,7 @@ namespace WelmeTia.Devices.DataFrame
             byte[] newData = new byte[LengthOfDataFrameOf2700Board];
 
             // A null or wrong-length array returns false and leaves the frame as it was.
-            if(data != null &&
-                data.Length == LengthOfDataFrameOf2700Board)
+            if (retVal)
             {
                 byte val = 0;
 
