@@ -38,11 +38,13 @@ Public Class ConditionEditor
                         End If
                     Case PresetEdit.ColType.Float
                         Dim d As Double
-                        ' Uses the current culture, so the accepted decimal separator follows
-                        ' system settings.
-                        If (Not Double.TryParse(Proxy.Value, d)) Then
+                        ' The invariant form, in which the number is stored, is read first; else the
+                        ' current culture's, so the accepted decimal separator follows system settings.
+                        If (Not Double.TryParse(Proxy.Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, d)) AndAlso (Not Double.TryParse(Proxy.Value, d)) Then
                             MessageBox.Show("For this column, value must be a real number or a column name.", "HgLogger Plus", MessageBoxButtons.OK, MessageBoxIcon.Information)
                             Me.DialogResult = System.Windows.Forms.DialogResult.None
+                        Else
+                            Proxy.Value = d.ToString("R", System.Globalization.CultureInfo.InvariantCulture)
                         End If
                     Case Else 
                         ' Numeric literals stay unquoted. Other types are wrapped by
