@@ -58,8 +58,8 @@ Public Module Servers
     End Function
 
     ''' <summary>
-    ''' Returns False only when an exception occurs in the static-address branch. Rename and
-    ''' DHCP failures are swallowed and still return True. When DHCP is False, Gateways and DNS
+    ''' Returns False only when an exception occurs in the static-address or DHCP branch.
+    ''' Rename failures are swallowed and still return True. When DHCP is False, Gateways and DNS
     ''' must not be Nothing, because their Length is read.
     ''' </summary>
     Public Function SetNetworking(AName As String, IP As String, NETSubmask As String, Gateways() As String, DNS() As String, WINS1 As String, WINS2 As String, Optional DHCP As Boolean = False) As Boolean
@@ -94,7 +94,7 @@ Public Module Servers
                 setIP = oWmi.GetMethodParameters("EnableDHCP")
                 oWmi.InvokeMethod("EnableDHCP", setIP, Nothing)
             Catch ex As Exception
-
+                resp = False
             End Try
         Else
 
@@ -161,7 +161,10 @@ Public Module Servers
     Public Sub CloseASocket(ByRef socket As System.Net.Sockets.Socket)
         Try
             If Not IsNothing(socket) Then
-                socket.Shutdown(SocketShutdown.Both)
+                Try
+                    socket.Shutdown(SocketShutdown.Both)
+                Catch ex As SocketException
+                End Try
                 socket.Close()
                 socket.Dispose()
             End If
@@ -306,13 +309,19 @@ Public Module Servers
                 ' This runs on a thread-pool thread, not on the thread that calls the Close
                 ' methods or on the UI thread. Windows Forms handlers of OnNewConnection must
                 ' marshal before touching controls.
-                Clients.Add(newClient)
+                SyncLock Clients
+                    Clients.RemoveAll(Function(c) c.ClientSocket Is Nothing)
+                    Clients.Add(newClient)
+                End SyncLock
 
                 'NewConnectionComing
 
                 Dim E As New NewConnectionComingEventArgs
                 E.ClientSocket = newClient
-                RaiseEvent OnNewConnection(Me, E)
+                Try
+                    RaiseEvent OnNewConnection(Me, E)
+                Catch ex As Exception
+                End Try
 
                 'Rehacer el accept
                 Try
@@ -321,6 +330,13 @@ Public Module Servers
                     ServerSocket.BeginAccept(New AsyncCallback(AddressOf OnClientConnected), Nothing)
                 Catch ex As Exception
                 End Try
+            Catch ex As SocketException
+                If ex.SocketErrorCode <> SocketError.OperationAborted Then
+                    Try
+                        ServerSocket.BeginAccept(New AsyncCallback(AddressOf OnClientConnected), Nothing)
+                    Catch
+                    End Try
+                End If
             Catch ex As Exception
             End Try
         End Sub
@@ -338,20 +354,24 @@ Public Module Servers
 
             ' Client.Close does not remove the client from Clients, so iterating the live list
             ' here is fine before Clear.
-            For Each Client In Clients
-                Client.Close()
-            Next
+            SyncLock Clients
+                For Each Client In Clients
+                    Client.Close()
+                Next
 
-            Clients.Clear()
+                Clients.Clear()
+            End SyncLock
         End Sub
 
         Public Sub CloseClient(AnID As Guid)
-            Dim MyClient As HardwareClient
-            MyClient = HardwareClientByID(AnID)
-            If Not IsNothing(MyClient) Then
-                MyClient.Close()
-                Clients.Remove(MyClient)
-            End If
+            SyncLock Clients
+                Dim MyClient As HardwareClient
+                MyClient = HardwareClientByID(AnID)
+                If Not IsNothing(MyClient) Then
+                    MyClient.Close()
+                    Clients.Remove(MyClient)
+                End If
+            End SyncLock
         End Sub
 
         Public Sub CloseClientsByIP(ip As IPAddress)
@@ -393,7 +413,7 @@ Public Module Servers
             Try
                 ' An unknown ID yields Nothing, and the resulting NullReferenceException makes
                 ' this return False.
-                HardwareClientByID(AnID).Send(AData)
+                resp = HardwareClientByID(AnID).Send(AData)
             Catch ex As Exception
                 resp = False
             End Try
@@ -478,6 +498,8 @@ Public Module Servers
                         'IGNORE
                     End Try
 
+                Else
+                    Close()
                 End If
 
             Catch ex As Exception
@@ -498,6 +520,7 @@ Public Module Servers
 
         Private Sub OnSendComplete(ByVal ar As IAsyncResult)
             Try
+                ClientSocket.EndSend(ar)
                 RaiseEvent OnDataSendSuccessful(Me, New EventArgs)
             Catch ex As Exception
             End Try
@@ -664,12 +687,15 @@ Public Module Servers
             Dim resp As Boolean = False
             If Not IsNothing(MasterSocket) Then
                 Try
+                    Dim blockingState As Boolean = MasterSocket.Blocking
                     MasterSocket.Blocking = False
                     Dim sendError As SocketError
                     ' Sends one real data byte of value zero, so the device receives it on the
-                    ' stream, and the socket is left with Blocking = False after the call.
+                    ' stream: a zero-byte send reports success on a lost or never-made connection.
+                    ' The previous Blocking mode is restored after the call.
                     ' Success and WouldBlock both count as still connected.
                     MasterSocket.Send(New Byte(0) {}, 0, 1, SocketFlags.None, sendError)
+                    MasterSocket.Blocking = blockingState
                     If sendError = 0 OrElse sendError = SocketError.WouldBlock Then
                         resp = True
                     End If
@@ -691,7 +717,7 @@ Public Module Servers
             Try
                 MasterSocket.BeginSend(AData, 0, AData.Length, SocketFlags.None, New AsyncCallback(AddressOf OnSendComplete), MasterSocket)
             Catch ex As Exception
-
+                RaiseEvent OnDataSendFailed(Me, New EventArgs)
             End Try
         End Sub
 
