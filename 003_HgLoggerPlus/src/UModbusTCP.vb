@@ -121,6 +121,7 @@ Public Module uModbusTCP
 
         Public Overrides Sub Close()
             MyBase.Close
+            Opened = False
             Servers.CloseASocket(TCPClient)
         End Sub
 
@@ -163,6 +164,10 @@ Public Module uModbusTCP
                             ' Receive timeouts throw, are traced, and the loop retries until the
                             ' deadline.
                             Received = TCPClient.Receive(TCPBuffer, Total, Remain, SocketFlags.None)
+                            If Received = 0 Then
+                                Close() ' the remote side closed the connection; the poll loop opens it again.
+                                Return CommResult.ConnectionLost
+                            End If
                             I += Received
                             Total += Received
                             Remain -= Received
@@ -170,6 +175,12 @@ Public Module uModbusTCP
                             Trace("uModBusTCP.TCPMaster.Send 2 " + ex.Message)
                         End Try
                     Loop Until (Remain <= 0) OrElse (DateTime.Compare(DateTime.Now, Timer) >= 0)
+
+                    If (Remain <= 0) AndAlso ((TCPBuffer(0) <> TCPBufferOut(0)) OrElse (TCPBuffer(1) <> TCPBufferOut(1))) Then
+                        ' The reply belongs to another transaction.
+                        Trace("Modbus TCP transaction ID mismatch.")
+                        Return CommResult.Timeout
+                    End If
 
                     TCPBufferOut = Nothing
 
