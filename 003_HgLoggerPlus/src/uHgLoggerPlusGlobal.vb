@@ -409,6 +409,9 @@ Public Module uHgLoggerPlusGlobal
             result.Add(COMPortFullNameByID(coll, com))
         Next
 
+        coll.Dispose()
+        searcher.Dispose()
+
         Return result
 
     End Function
@@ -1717,7 +1720,7 @@ Public Module uHgLoggerPlusGlobal
     Public Function CutString(ByRef ALine As String, ByVal AStart As Integer, ByVal ALength As Integer) As String
 
         CutString = ALine.Substring(AStart, ALength)
-        ALine = ALine.Substring(ALength)
+        ALine = ALine.Substring(AStart + ALength)
 
     End Function
 
@@ -1758,8 +1761,8 @@ Public Module uHgLoggerPlusGlobal
     End Function
 
     ''' <summary>
-    ''' For a one-character Divider, ALine loses everything up to and including the first Divider,
-    ''' and the rest is trimmed. With "a, b" and "," the result is "a" and ALine becomes "b". A
+    ''' For a one-character Divider, ALine loses everything up to and including the first Divider.
+    ''' When Trim is set, the token and the rest are trimmed. With "a, b" and "," the result is "a" and ALine becomes "b". A
     ''' missing Divider throws.
     ''' </summary>
     Public Function NextToken(ByRef ALine As String, ByVal Divider As String, ByVal Trim As Boolean) As String
@@ -1769,14 +1772,17 @@ Public Module uHgLoggerPlusGlobal
         i = ALine.IndexOf(Divider)
         NextToken = ALine.Substring(0, i)
         ALine = ALine.Substring(i + 1)
-        ALine = ALine.Trim
+        If Trim Then
+            NextToken = NextToken.Trim
+            ALine = ALine.Trim
+        End If
 
     End Function
 
     Public Function HardcodedDecimalPointToDouble(ByVal AVal As String) As Double
 
         If uHgLoggerPlusGlobal.DecimalSeparator <> "." Then
-            AVal.Replace(uHgLoggerPlusGlobal.DecimalSeparator, ".")
+            AVal = AVal.Replace(".", uHgLoggerPlusGlobal.DecimalSeparator)
         End If
 
         Return Double.Parse(AVal)
@@ -1812,9 +1818,10 @@ Public Module uHgLoggerPlusGlobal
     Public Sub SaveText(ByVal APath As String, ByVal AText As String)
 
         Try
-            Dim f As New StreamWriter(APath)
-            f.Write(AText)
-            f.Close()
+            Using f As New StreamWriter(APath)
+                f.Write(AText)
+                f.Close()
+            End Using
         Catch
         End Try
 
@@ -1845,7 +1852,7 @@ Public Module uHgLoggerPlusGlobal
             If Not Regex.IsMatch(APath, "^(([a-zA-Z]:|\\)\\)?(((\.)|(\.\.)|([^\\/:\*\?" + Quote + "\|<>\. ](([^\\/:\*\?" + Quote + "\|<>\. ])|([^\\/:\*\?" + Quote + "\|<>]*[^\\/:\*\?" + Quote + "\|<>\. ]))?))\\)*[^\\/:\*\?" + Quote + "\|<>\. ](([^\\/:\*\?" + Quote + "\|<>\. ])|([^\\/:\*\?" + Quote + "\|<>]*[^\\/:\*\?" + Quote + "\|<>\. ]))?$") Then
                 Return False
             Else
-                Return (Path.GetPathRoot(APath).Length < 248)
+                Return (APath.Length < 248)
             End If
         Catch ex As Exception
             Return False
