@@ -344,9 +344,9 @@ Public Module uMeasurements
 			End If
 			' The line carries a two-digit year.
 			Sender.InstrumentTime = StringToDateTime("yy-MM-dd HH:mm:ss", Fields(FieldInstrumentTime))
-			' Local and UTC receive the same computer time; no conversion is applied here.
+			' Local receives the computer time as given; UTC receives it converted to universal time.
 			Sender.InstrumentRxTimeLocal = AComputerTime
-			Sender.InstrumentRxTimeUTC = AComputerTime
+			Sender.InstrumentRxTimeUTC = AComputerTime.ToUniversalTime
 			Sender.InstrumentTimeUnix = DateTimeToUnixTime(Sender.InstrumentTime)
 			Sender.InstrumentRxTimeUnixLocal = DateTimeToUnixTime(Sender.InstrumentRxTimeLocal)
 			Sender.InstrumentRxTimeUnixUTC = DateTimeToUnixTime(Sender.InstrumentRxTimeUTC)
