@@ -45,6 +45,22 @@ Public Class SlipTests
     End Sub
 
     <Fact>
+    Public Sub MeasurementsKeepTheirReceiveTimeInUniversalTime()
+        Dim C As Connection = F.AddConnection("Zone", ProgramFixture.FreePort())
+        Dim Zone As String = Environment.GetEnvironmentVariable("TZ")
+        ' Two hours east of UTC, with no summer time.
+        Environment.SetEnvironmentVariable("TZ", "Etc/GMT-2")
+        TimeZoneInfo.ClearCachedData()
+        Try
+            F.Ui(Sub() C.SaveTransmissionLine(File.ReadAllLines(Path.Combine(ProgramFixture.Stubs, "Analyzer2537", "sample.txt")).Last(), Now, Now, Nothing, False))
+        Finally
+            Environment.SetEnvironmentVariable("TZ", Zone)
+            TimeZoneInfo.ClearCachedData()
+        End Try
+        Assert.Equal(TimeSpan.FromHours(2).Ticks, CLng(ProgramFixture.DataScalar("SELECT InstrumentRxTimeLocal - InstrumentRxTimeUTC FROM Measurements WHERE Name=@Name", "Zone")))
+    End Sub
+
+    <Fact>
     Public Sub Remove1135RemovesThe1135SensorItems()
         Dim Device As New uModbus_11301135_Sensors.SensorDevice(Nothing)
         Device.Add1135()
