@@ -59,6 +59,21 @@ Public Class ViewTests
         frmPresetEdit.BtnWhereAddClick(Nothing, Nothing)
     End Sub
 
+    ''' <summary>
+    ''' Clicks AButton with the window's thread in a culture whose decimal separator is a comma.
+    ''' </summary>
+    Private Sub UnderACommaCulture(AButton As ToolStripButton)
+        F.Ui(Sub()
+                 Dim Culture As Globalization.CultureInfo = Thread.CurrentThread.CurrentCulture
+                 Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                 Try
+                     AButton.PerformClick()
+                 Finally
+                     Thread.CurrentThread.CurrentCulture = Culture
+                 End Try
+             End Sub)
+    End Sub
+
     Private Shared Sub AddSensorRow(AName As String, ATime As Date, AValue As Double)
         Using Connection As New SQLiteConnection("Data Source=" & DataPath)
             Connection.Open()
@@ -113,6 +128,25 @@ Public Class ViewTests
         F.Ui(Sub() C.FForm.btnPresetEdit.PerformClick())
         Dim Saved As String = F.Ui(Function() Db.PresetSQL(Db.tblGridPreset, "Cartridge A again"))
         Assert.Equal(2L, ProgramFixture.DataScalar("SELECT COUNT(*) FROM (" & Saved.Replace("[HgLoggerPlusConnectionName]", "@Name") & ")", "Presets"))
+
+        ' Under a comma culture a real number is typed with a comma and filters as that number;
+        ' editing the condition again keeps it.
+        WhenShown(frmPresetEdit, Sub()
+                                     frmPresetEdit.Controls.Find("txtPreset", True)(0).Text = "Over 1,47"
+                                     AddCondition("Measurements.InstrumentConcentration", ">", "1,47")
+                                 End Sub)
+        UnderACommaCulture(C.FForm.btnPresetNew)
+        Assert.Equal({"Over 1,47", "3"}, F.Ui(Function() {C.FForm.cbbPreset2537.Text, C.FForm.grdConnection2537.RowCount.ToString()}))
+        WhenShown(frmPresetEdit, Sub()
+                                     frmPresetEdit.Controls.Find("txtPreset", True)(0).Text = "Over 1,47 again"
+                                     Dim Conditions As ListBox = CType(frmPresetEdit.Controls.Find("lbCondition", True)(0), ListBox)
+                                     Conditions.SelectedIndex = Conditions.Items.Count - 1
+                                     WhenShown(frmConditionEditor, Sub()
+                                                                   End Sub)
+                                     frmPresetEdit.BtnEditConditionClick(Nothing, Nothing)
+                                 End Sub)
+        UnderACommaCulture(C.FForm.btnPresetEdit)
+        Assert.Equal({"Over 1,47 again", "3"}, F.Ui(Function() {C.FForm.cbbPreset2537.Text, C.FForm.grdConnection2537.RowCount.ToString()}))
     End Sub
 
     <Fact>
