@@ -75,21 +75,28 @@ namespace WelmeTia.IO.TCP
         private void OnClientConnected(IAsyncResult ar)
         {
             var socket = (Socket)ar.AsyncState!;
-            Socket accepted;
+            Socket? accepted = null;
             try
             {
                 accepted = socket.EndAccept(ar);
             }
             catch (Exception)
             {
-                // The listener was closed: the accept loop ends here.
-                return;
+                // The listener was closed: the accept loop ends here. A connection that failed
+                // before it was accepted leaves the listener open, and accepting goes on.
+                if (!ReferenceEquals(socket, ServerSocket))
+                {
+                    return;
+                }
             }
 
-            var client = new TCPIncomingConnection(accepted, BufferSizeOfClientSocket);
-            Clients[client.DeviceID] = client;
-            OnNewConnection?.Invoke(this, new NewConnectionComingEventArgs { ClientSocket = client });
-            client.StartReceiving();
+            if (accepted != null)
+            {
+                var client = new TCPIncomingConnection(accepted, BufferSizeOfClientSocket);
+                Clients[client.DeviceID] = client;
+                OnNewConnection?.Invoke(this, new NewConnectionComingEventArgs { ClientSocket = client });
+                client.StartReceiving();
+            }
 
             try
             {
