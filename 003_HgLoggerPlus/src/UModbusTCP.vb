@@ -151,7 +151,6 @@ Public Module uModbusTCP
                     End If
 
                     ' Receive
-                    Dim I As Integer = 0
                     Dim Total As Integer = 0
                     Dim Received As Integer = 0
                     Dim Remain As Integer = Len + 1
@@ -168,7 +167,6 @@ Public Module uModbusTCP
                                 Close() ' the remote side closed the connection; the poll loop opens it again.
                                 Return CommResult.ConnectionLost
                             End If
-                            I += Received
                             Total += Received
                             Remain -= Received
                         Catch ex As Exception
