@@ -1820,7 +1820,6 @@ Public Module uHgLoggerPlusGlobal
         Try
             Using f As New StreamWriter(APath)
                 f.Write(AText)
-                f.Close()
             End Using
         Catch
         End Try
