@@ -255,7 +255,8 @@ Public Class ViewTests
                  CType(C.FForm.FExportData.Controls.Find("comboBoxConnectionList", True)(0), ComboBox).SelectedItem = "Dialogs"
                  CType(C.FForm.FExportData.Controls.Find("buttonExport", True)(0), Button).PerformClick()
              End Sub)
-        ProgramFixture.WaitFor(Function() Directory.GetFiles(C.DataPath, "Dialogs_*.dat").Length = 1)
+        ' The export file is there before its lines are written.
+        ProgramFixture.WaitFor(Function() Directory.GetFiles(C.DataPath, "Dialogs_*.dat").Length = 1 AndAlso File.ReadAllLines(Directory.GetFiles(C.DataPath, "Dialogs_*.dat").Single()).Length = 5)
         Assert.Equal(5, File.ReadAllLines(Directory.GetFiles(C.DataPath, "Dialogs_*.dat").Single()).Length)
 
         Dim Evaluation As Task(Of Boolean) = F.Ui(Function()
