@@ -40,7 +40,7 @@ Public Class ConditionEditor
                         Dim d As Double
                         ' The invariant form, in which the number is stored, is read first; else the
                         ' current culture's, so the accepted decimal separator follows system settings.
-                        If (Not Double.TryParse(Proxy.Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, d)) AndAlso (Not Double.TryParse(Proxy.Value, d)) Then
+                        If (Not Double.TryParse(Proxy.Value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, d)) AndAlso (Not Double.TryParse(Proxy.Value, d)) Then
                             MessageBox.Show("For this column, value must be a real number or a column name.", "HgLogger Plus", MessageBoxButtons.OK, MessageBoxIcon.Information)
                             Me.DialogResult = System.Windows.Forms.DialogResult.None
                         Else
