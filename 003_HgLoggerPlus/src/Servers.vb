@@ -322,21 +322,19 @@ Public Module Servers
                     RaiseEvent OnNewConnection(Me, E)
                 Catch ex As Exception
                 End Try
-
-                'Rehacer el accept
-                Try
-                    ' Accepting is re-armed only after the OnNewConnection handlers return, so
-                    ' slow handlers delay the next accept.
-                    ServerSocket.BeginAccept(New AsyncCallback(AddressOf OnClientConnected), Nothing)
-                Catch ex As Exception
-                End Try
+            Catch ex As SocketException When ex.SocketErrorCode = SocketError.OperationAborted
+                Return
             Catch ex As SocketException
-                If ex.SocketErrorCode <> SocketError.OperationAborted Then
-                    Try
-                        ServerSocket.BeginAccept(New AsyncCallback(AddressOf OnClientConnected), Nothing)
-                    Catch
-                    End Try
-                End If
+                ' One connection failed before it was accepted: accepting goes on below.
+            Catch ex As Exception
+                Return
+            End Try
+
+            'Rehacer el accept
+            Try
+                ' Accepting is re-armed only after the OnNewConnection handlers return, so
+                ' slow handlers delay the next accept.
+                ServerSocket.BeginAccept(New AsyncCallback(AddressOf OnClientConnected), Nothing)
             Catch ex As Exception
             End Try
         End Sub
