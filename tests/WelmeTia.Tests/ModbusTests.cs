@@ -137,6 +137,7 @@ public class ModbusFrameTests
         Assert.Equal(new byte[] { 0x12, 0x34, 0x56, 0x78 }, response.SendingMessage.Skip(9));
         Assert.Equal(new byte[] { 0x34, 0x12, 0x78, 0x56 }, response.RespondDataBody);
         Assert.Equal(ModbusMessage.ModbusMessageType.WrongResponse, tooShort.MessageType);
+        Assert.Equal(new ushort[] { 0x1234, 0x5678 }, Utilities_Modbus.BytesToUShortsForImcompatibleModbus(new byte[] { 0x34, 0x12, 0x78, 0x56 }, swapped));
     }
 
     [Fact]

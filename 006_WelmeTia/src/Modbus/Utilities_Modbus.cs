@@ -372,7 +372,7 @@ namespace WelmeTia.Modbus
                 switch (EndiannessAndOffset.Endianness)
                 {
                     case ModbusEndiannessAndAddressOffset.ModbusEndianness.BothBigEndian:
-                    case ModbusEndiannessAndAddressOffset.ModbusEndianness.InsideLittleEndian:
+                    case ModbusEndiannessAndAddressOffset.ModbusEndianness.InsideBigEndian:
                         preOne = AnIn[i * 2];
                         if ((i * 2 + 1) < AnIn.Length)
                         {
@@ -385,7 +385,7 @@ namespace WelmeTia.Modbus
                         break;
 
                     case ModbusEndiannessAndAddressOffset.ModbusEndianness.BothLittleEndian:
-                    case ModbusEndiannessAndAddressOffset.ModbusEndianness.InsideBigEndian:
+                    case ModbusEndiannessAndAddressOffset.ModbusEndianness.InsideLittleEndian:
                         postOne = AnIn[i * 2];
                         if ((i * 2 + 1) < AnIn.Length)
                         {
