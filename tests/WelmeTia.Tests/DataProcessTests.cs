@@ -92,9 +92,26 @@ public class DataProcessTests
     [Fact]
     public void HigherOrderFiniteDifferencesFromAStartIndexDifferenceTheLevelBelow()
     {
-        UtilitiesForDataPoints.HighOrderFiniteDifference(new double[] { 5, 0, 1, 2, 3, 2, 1, 0 }, 2, 1, 7, out _, out _, out var secondOrder);
+        UtilitiesForDataPoints.HighOrderFiniteDifference(new double[] { 5, 0, 1, 2, 3, 2, 1, 0 }, 2, 1, 7, out var min, out var max, out var secondOrder);
 
         Assert.Equal(new double[] { double.NaN, double.NaN, 0, 0, -2, 0, 0 }, secondOrder);
+        Assert.Equal((0, 3), (min, max));
+    }
+
+    [Fact]
+    public void FiniteDifferenceTakesAPeaksEdgesFromItsOwnWindowOnly()
+    {
+        // Two peaks, then a drift from 175 on: the first window holds no rise after its peak.
+        var curve = new DataPoints();
+        for (var i = 0; i < 200; i++)
+            curve.AddXY(i, 0.01 + Math.Exp(-Math.Pow((i - 60) / 4.0, 2)) + Math.Exp(-Math.Pow((i - 140) / 4.0, 2)) + Math.Max(0, i - 175) * 0.001);
+
+        curve.FiniteDifference(new[] { new PresetPeakAreaPosition(30, 100, "A"), new PresetPeakAreaPosition(110, 190, "B") }, new ParametersDetectPeak(), 2, out var peaks, out _);
+
+        var peak = Assert.Single(peaks);
+        Assert.Equal(140, peak.PeakPosition);
+        Assert.InRange(peak.BeginningPos, 110, 139);
+        Assert.InRange(peak.EndingPos, 161, 190);
     }
 
     [Fact]

@@ -172,9 +172,9 @@ namespace WelmeTia.Data.DataProcess
                 orderNumber = FiniteDifferenceOrderLimit;
             }
 
-            // Min and max are seeded from element 0 even when startIndex is not 0.
-            min = input[0].Equals(double.NaN) ? double.MaxValue : input[0];
-            max = input[0].Equals(double.NaN) ? double.MinValue : input[0];
+            // Min and max are seeded from the first element of the range.
+            min = input[startIndex].Equals(double.NaN) ? double.MaxValue : input[startIndex];
+            max = input[startIndex].Equals(double.NaN) ? double.MinValue : input[startIndex];
             for (int n = 0; n < orderNumber; n++)
             {
                 var newFDList = new List<double>();

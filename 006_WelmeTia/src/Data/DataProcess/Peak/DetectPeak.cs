@@ -392,7 +392,7 @@ namespace WelmeTia.Data.DataProcess.Peak
 
 
                 // The difference is taken over the whole input, not the window, so j and the
-                // stored indices are absolute data indices.
+                // stored indices are absolute data indices; only the window's entries are read.
                 IList<double> tmpFdArray = UtilitiesForDataPoints.HighOrderFiniteDifference(input, orderNumber, out double tmpMin, out double tmpMax, out IList<double>  fdArray);
 
                 #region 对阶数匹配的结果合法性检查
@@ -405,7 +405,7 @@ namespace WelmeTia.Data.DataProcess.Peak
                 bool tmpIsBeginPointFound = false;
                 bool tmpIsEndPointFound = false;
 
-                for (int j = 0; j < tmpFdArray.Count; j++)
+                for (int j = tmpStartIdx; j <= tmpEndIdx; j++)
                 {
                     // 标记以后是否经历过 尖锐的峰 的下降过程
                     if (j < tmpMaxIndex)
