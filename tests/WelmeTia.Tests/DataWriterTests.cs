@@ -45,4 +45,19 @@ public sealed class DataWriterTests : IDisposable
 
         Assert.True(ModbusRelayTests.WaitFor(() => File.Exists(file)));
     }
+
+    [Fact]
+    public void AWriterDoesNotStopWhileAnItemItFailedToWriteIsBuffered()
+    {
+        var writer = new DataWriteToFileText();
+        var failed = false;
+        writer.OnError += (s, e) => failed = true;
+
+        // The target is a folder, so every write of the item fails.
+        writer.Write("x", "", _dir);
+
+        Assert.True(ModbusRelayTests.WaitFor(() => failed));
+        Assert.False(writer.Stop());
+        writer.ForceStop();
+    }
 }

@@ -55,7 +55,8 @@ namespace WelmeTia.Data.DataOps
         protected DateTime PreviousSavingDT = DateTime.Now;
 
         /// <summary>
-        /// This buffer is touched only by the worker loop; it is not synchronized.
+        /// This buffer is filled and written only by the worker loop, and HasUnwrittenData reads
+        /// it; it is not synchronized.
         /// </summary>
         protected Dictionary<TUri, List<T>> WritingBuffer { get; }
             = new Dictionary<TUri, List<T>>();
@@ -203,8 +204,7 @@ namespace WelmeTia.Data.DataOps
 
         public virtual bool Stop()
         {
-            // Refuses to stop while the queue still holds items. Items already moved into the
-            // buffer are not counted.
+            // Refuses to stop while the queue or the write buffer still holds items.
             if (HasUnwrittenData) return false;
 
             ForceStop();
@@ -213,6 +213,8 @@ namespace WelmeTia.Data.DataOps
         }
         public virtual bool Start()
         {
+            // One worker at a time: the constructor has already started one.
+            if (IsRunning) return true;
             try
             {
                 IsRunning = true;
@@ -232,8 +234,7 @@ namespace WelmeTia.Data.DataOps
         {
             get
             {
-                // Checks only the queue, not WritingBuffer.
-                return !Queue.IsEmpty;
+                return !Queue.IsEmpty || !IsWritingBufferEmpty();
             }
         }
 
