@@ -106,9 +106,13 @@ namespace WelmeTiaDevices.Tests
         [Fact]
         public void AddASequenceTellsItWorked()
         {
-            var target = Build(I2700);
+            var target = Build(I2700, CommandFactory.Create(I2700, (int)T27.V02, "1", "", 0, 500));
             Assert.True(target.AddASequence(Sequence2700()));
             AssertSame(Sequence2700(), target);
+            Assert.Equal(60, target.SequenceStopTime);
+
+            Assert.True(target.UpdateACommand(0, CommandFactory.Create(I2700, (int)T27.TrapOvenTemp, "150", "", 0, 40)));
+            Assert.Equal(40, target.SequenceStopTime);
         }
 
         [Fact]

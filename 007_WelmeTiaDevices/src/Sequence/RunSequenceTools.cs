@@ -33,6 +33,7 @@ namespace WelmeTia.Devices.Sequence
                 // Clearing happens before validation, so if every command is invalid the sequence
                 // ends up empty yet true is still returned.
                 target.SequenceList.Clear(); // Clear all.
+                target.SequenceStopTime = 0; // The new commands set it again.
                 // Add new command list; invalid commands are skipped.
                 for (int i = 0, c = cmdList.Count; i < c; i++)
                 {
@@ -121,11 +122,10 @@ namespace WelmeTia.Devices.Sequence
                     if (target.IsValidCommandItem(cmd))
                     {
                         target.SequenceList[index] = cmd;
-                        // Update Sequence StopTime as well.
-                        if (NumericTools.DblLower(target.SequenceStopTime, cmd.CommandEndTime, 0.1)) // minutes
-                        {
-                            target.SequenceStopTime = cmd.CommandEndTime;
-                        }
+                        // Update Sequence StopTime as well, from every command: the replaced one
+                        // may have been the last to end.
+                        target.SequenceStopTime = double.MinValue;
+                        target.FindSequenceStopTime();
 
                         return true;
                     }
