@@ -1307,8 +1307,9 @@ namespace WelmeTia.Devices
                 double z;
 
                 // The field order in the reply is x, h, z, and the NeedlePosition constructor is
-                // called in the same order. double.TryParse uses the current culture.
-                if (double.TryParse(arr[0], out x) && double.TryParse(arr[1], out h) && double.TryParse(arr[2], out z))
+                // called in the same order. The instrument writes decimal points whatever the
+                // culture.
+                if (double.TryParse(arr[0], NumberStyles.Float, CultureInfo.InvariantCulture, out x) && double.TryParse(arr[1], NumberStyles.Float, CultureInfo.InvariantCulture, out h) && double.TryParse(arr[2], NumberStyles.Float, CultureInfo.InvariantCulture, out z))
                 {
                     pos = new NeedlePosition(x, h, z);
                     isNeedlePosRead = true;

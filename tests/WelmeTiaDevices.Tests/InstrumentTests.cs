@@ -102,6 +102,30 @@ namespace WelmeTiaDevices.Tests
         }
 
         [Fact]
+        public void TheNeedleMovesAndReadsItsPositionWithDecimalPointsUnderACommaCulture()
+        {
+            using var standIn = new StandIn();
+            var device = new Device26002700(I2700);
+            var culture = System.Globalization.CultureInfo.CurrentCulture;
+            System.Globalization.CultureInfo.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+            try
+            {
+                Assert.True(device.Connect(I2700, standIn.Port));
+                device.SetAutoSampler(AutoSamplerFactory.Create(AutoSampler.AutoSamplerModel.AIM3300,
+                    new[] { Rack.AutoSamplerRackType.Standards_AIM3300_1_By_6 }, new[] { Rack.AutoSamplerRackType.Syrelor_3_By_8 }));
+                // The wash station is read at (0,0,0) first; the sample lies at its rack offsets from it.
+                Assert.True(device.SendASMoveCommand(new SamplePosition(1, 1), out _));
+                Assert.True(device.SendASReadPositionCommand(out _, out var position));
+                Assert.Equal(WelmeTia.Utilities.AutoSamplerTools.Syrelor_3_By_8_Rack_SampleXPos(1, 1), position.X, 6);
+            }
+            finally
+            {
+                System.Globalization.CultureInfo.CurrentCulture = culture;
+                device.Disconnect();
+            }
+        }
+
+        [Fact]
         public void StoppingPollingDuringALineReadLeavesThePortToDone()
         {
             using var standIn = new StandIn();

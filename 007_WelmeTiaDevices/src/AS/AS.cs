@@ -1,3 +1,4 @@
+using System.Globalization;
 using System.Runtime.CompilerServices;
 
 namespace WelmeTia.Devices.AS
@@ -451,7 +452,7 @@ namespace WelmeTia.Devices.AS
 
         public override ASCommand GetCommandMoveDown() => new ASCommand() { IsStringCommand = true, StringCommand = $"move_z({NeedleDown_Z})\r" };
 
-        public override ASCommand GetCommandMoveToXYPosition(NeedlePosition position) => new ASCommand() { IsStringCommand = true, StringCommand = $"move_xy({position.X}, {position.Y})\r" };
+        public override ASCommand GetCommandMoveToXYPosition(NeedlePosition position) => new ASCommand() { IsStringCommand = true, StringCommand = FormattableString.Invariant($"move_xy({position.X}, {position.Y})\r") };
 
         /// <summary>
         /// RackIndex 0 with SampleIndex 0 means the wash station. Rack indexes below the standard
@@ -593,8 +594,8 @@ namespace WelmeTia.Devices.AS
         }
 
         /// <summary>
-        /// Success needs a parsed reply with exactly three comma-separated numbers, parsed with the
-        /// current culture. Any other reply returns false with position (0,0,0).
+        /// Success needs a parsed reply with exactly three comma-separated numbers, with decimal
+        /// points whatever the culture. Any other reply returns false with position (0,0,0).
         /// </summary>
         public override bool ParsePositionReadResponse(byte[] response, out NeedlePosition position, out bool isError, out int errorNumber, out string errorInformation)
         {
@@ -604,7 +605,7 @@ namespace WelmeTia.Devices.AS
                 string[] splitedData = responseBody.Split(new string[] { "," }, StringSplitOptions.RemoveEmptyEntries);
                 if (splitedData.Length == 3)
                 {
-                    if (double.TryParse(splitedData[0], out double x) && double.TryParse(splitedData[1], out double y) && double.TryParse(splitedData[2], out double z))
+                    if (double.TryParse(splitedData[0], NumberStyles.Float, CultureInfo.InvariantCulture, out double x) && double.TryParse(splitedData[1], NumberStyles.Float, CultureInfo.InvariantCulture, out double y) && double.TryParse(splitedData[2], NumberStyles.Float, CultureInfo.InvariantCulture, out double z))
                     {
                         position = new NeedlePosition(x, y, z);
                         return true;

@@ -40,7 +40,7 @@ public class Rack_Syrelor_3_By_5_Oversize_3X : Rack
 
                 // Offsets are added to the wash station position, so the result moves with the
                 // tray calibration.
-                var sCommand = $"move_xy({washstationPosition.X + samplesXpos}, {washstationPosition.Y + samplesYpos})" + Environment.NewLine;
+                var sCommand = FormattableString.Invariant($"move_xy({washstationPosition.X + samplesXpos}, {washstationPosition.Y + samplesYpos})") + Environment.NewLine;
                 
                 var asCommand = new ASCommand()
                 {

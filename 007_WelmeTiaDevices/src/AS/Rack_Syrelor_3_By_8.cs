@@ -32,7 +32,7 @@ public class Rack_Syrelor_3_By_8 : Rack
                 var samplesXpos = WelmeTia.Utilities.AutoSamplerTools.Syrelor_3_By_8_Rack_SampleXPos(rackIndex, sampleIndex);
                 var samplesYpos = WelmeTia.Utilities.AutoSamplerTools.Syrelor_3_By_8_Rack_SampleYPos(rackIndex, sampleIndex);
 
-                var sCommand = $"move_xy({washstationPosition.X + samplesXpos}, {washstationPosition.Y + samplesYpos})" + Environment.NewLine;
+                var sCommand = FormattableString.Invariant($"move_xy({washstationPosition.X + samplesXpos}, {washstationPosition.Y + samplesYpos})") + Environment.NewLine;
                 var asCommand = new ASCommand()
                 {
                     IsStringCommand = true,
