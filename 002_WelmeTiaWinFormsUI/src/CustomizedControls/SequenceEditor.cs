@@ -1191,10 +1191,9 @@ namespace WelmeTia.WinFormsUI.CustomizedControls
                     _ = int.TryParse(val1.ToString(), out var intVal1);
                     _ = int.TryParse(val2.ToString(), out var intVal2);
 
-                    // Only greater-than yields 1, so equal times return -1 in both directions;
-                    // rows with the same time get no stable relative order. Unparsable values
-                    // count as 0 because TryParse leaves the out value at zero.
-                    e.SortResult = intVal1 > intVal2 ? 1 : -1;
+                    // Equal times compare as equal. Unparsable values count as 0 because
+                    // TryParse leaves the out value at zero.
+                    e.SortResult = intVal1.CompareTo(intVal2);
                     e.Handled = true;
                 }
                 else
