@@ -225,17 +225,17 @@ public class AnaylserEvaluator
     public double CalibrationSpanDiff =>
         (CalibrationSpanAverageA - CalibrationSpanAverageB) / System.Math.Max(CalibrationSpanAverageA, CalibrationSpanAverageB);
 
-    public int CalibrationVolumeMinA =>
-        (int)_recordCalibrations.Where(s => s.Value.IsCartridgeA).Min(s => s.Value.InstrumentSampleVolume);
+    public double CalibrationVolumeMinA =>
+        _recordCalibrations.Where(s => s.Value.IsCartridgeA).Min(s => s.Value.InstrumentSampleVolume);
 
-    public int CalibrationVolumeMinB =>
-        (int)_recordCalibrations.Where(s => s.Value.IsCartridgeB).Min(s => s.Value.InstrumentSampleVolume);
+    public double CalibrationVolumeMinB =>
+        _recordCalibrations.Where(s => s.Value.IsCartridgeB).Min(s => s.Value.InstrumentSampleVolume);
 
-    public int CalibrationVolumeMaxA =>
-        (int)_recordCalibrations.Where(s => s.Value.IsCartridgeA).Max(s => s.Value.InstrumentSampleVolume);
+    public double CalibrationVolumeMaxA =>
+        _recordCalibrations.Where(s => s.Value.IsCartridgeA).Max(s => s.Value.InstrumentSampleVolume);
 
-    public int CalibrationVolumeMaxB =>
-        (int)_recordCalibrations.Where(s => s.Value.IsCartridgeB).Max(s => s.Value.InstrumentSampleVolume);
+    public double CalibrationVolumeMaxB =>
+        _recordCalibrations.Where(s => s.Value.IsCartridgeB).Max(s => s.Value.InstrumentSampleVolume);
 
     public double CalibrationVolumeAverageA =>
         _recordCalibrations.Where(s => s.Value.IsCartridgeA).Sum(s => s.Value.InstrumentSampleVolume) / CalibrationCountA;
@@ -246,17 +246,17 @@ public class AnaylserEvaluator
     public double CalibrationVolumeDiff =>
         (CalibrationVolumeAverageA - CalibrationVolumeAverageB) / System.Math.Max(CalibrationVolumeAverageA, CalibrationVolumeAverageB);
 
-    public int CalibrationBaselineMinA =>
-        (int)_recordCalibrations.Where(s => s.Value.IsCartridgeA).Min(s => s.Value.InstrumentBaselineVoltage);
+    public double CalibrationBaselineMinA =>
+        _recordCalibrations.Where(s => s.Value.IsCartridgeA).Min(s => s.Value.InstrumentBaselineVoltage);
 
-    public int CalibrationBaselineMinB =>
-        (int)_recordCalibrations.Where(s => s.Value.IsCartridgeB).Min(s => s.Value.InstrumentBaselineVoltage);
+    public double CalibrationBaselineMinB =>
+        _recordCalibrations.Where(s => s.Value.IsCartridgeB).Min(s => s.Value.InstrumentBaselineVoltage);
 
-    public int CalibrationBaselineMaxA =>
-        (int)_recordCalibrations.Where(s => s.Value.IsCartridgeA).Max(s => s.Value.InstrumentBaselineVoltage);
+    public double CalibrationBaselineMaxA =>
+        _recordCalibrations.Where(s => s.Value.IsCartridgeA).Max(s => s.Value.InstrumentBaselineVoltage);
 
-    public int CalibrationBaselineMaxB =>
-        (int)_recordCalibrations.Where(s => s.Value.IsCartridgeB).Max(s => s.Value.InstrumentBaselineVoltage);
+    public double CalibrationBaselineMaxB =>
+        _recordCalibrations.Where(s => s.Value.IsCartridgeB).Max(s => s.Value.InstrumentBaselineVoltage);
 
     public double CalibrationBaselineAverageA =>
         _recordCalibrations.Where(s => s.Value.IsCartridgeA).Sum(s => s.Value.InstrumentBaselineVoltage) / CalibrationCountA;
@@ -264,17 +264,17 @@ public class AnaylserEvaluator
     public double CalibrationBaselineAverageB =>
         _recordCalibrations.Where(s => s.Value.IsCartridgeB).Sum(s => s.Value.InstrumentBaselineVoltage) / CalibrationCountB;
 
-    public int CalibrationBaselineDevMinA =>
-        (int)_recordCalibrations.Where(s => s.Value.IsCartridgeA).Min(s => s.Value.InstrumentBaselineStdDev);
+    public double CalibrationBaselineDevMinA =>
+        _recordCalibrations.Where(s => s.Value.IsCartridgeA).Min(s => s.Value.InstrumentBaselineStdDev);
 
-    public int CalibrationBaselineDevMinB =>
-        (int)_recordCalibrations.Where(s => s.Value.IsCartridgeB).Min(s => s.Value.InstrumentBaselineStdDev);
+    public double CalibrationBaselineDevMinB =>
+        _recordCalibrations.Where(s => s.Value.IsCartridgeB).Min(s => s.Value.InstrumentBaselineStdDev);
 
-    public int CalibrationBaselineDevMaxA =>
-        (int)_recordCalibrations.Where(s => s.Value.IsCartridgeA).Max(s => s.Value.InstrumentBaselineStdDev);
+    public double CalibrationBaselineDevMaxA =>
+        _recordCalibrations.Where(s => s.Value.IsCartridgeA).Max(s => s.Value.InstrumentBaselineStdDev);
 
-    public int CalibrationBaselineDevMaxB =>
-        (int)_recordCalibrations.Where(s => s.Value.IsCartridgeB).Max(s => s.Value.InstrumentBaselineStdDev);
+    public double CalibrationBaselineDevMaxB =>
+        _recordCalibrations.Where(s => s.Value.IsCartridgeB).Max(s => s.Value.InstrumentBaselineStdDev);
 
     public double CalibrationBaselineDevAverageA =>
         _recordCalibrations.Where(s => s.Value.IsCartridgeA).Sum(s => s.Value.InstrumentBaselineStdDev) / CalibrationCountA;
@@ -286,17 +286,17 @@ public class AnaylserEvaluator
     /// Peak height for calibrations uses span records only. Baseline and volume use every record of
     /// the cartridge.
     /// </summary>
-    public int CalibrationPeakHeightMinA =>
-        (int)_recordCalibrations.Where(s => s.Value.IsSpanA).Min(s => s.Value.InstrumentPeakMaxVoltage);
+    public double CalibrationPeakHeightMinA =>
+        _recordCalibrations.Where(s => s.Value.IsSpanA).Min(s => s.Value.InstrumentPeakMaxVoltage);
 
-    public int CalibrationPeakHeightMinB =>
-        (int)_recordCalibrations.Where(s => s.Value.IsSpanB).Min(s => s.Value.InstrumentPeakMaxVoltage);
+    public double CalibrationPeakHeightMinB =>
+        _recordCalibrations.Where(s => s.Value.IsSpanB).Min(s => s.Value.InstrumentPeakMaxVoltage);
 
-    public int CalibrationPeakHeightMaxA =>
-        (int)_recordCalibrations.Where(s => s.Value.IsSpanA).Max(s => s.Value.InstrumentPeakMaxVoltage);
+    public double CalibrationPeakHeightMaxA =>
+        _recordCalibrations.Where(s => s.Value.IsSpanA).Max(s => s.Value.InstrumentPeakMaxVoltage);
 
-    public int CalibrationPeakHeightMaxB =>
-        (int)_recordCalibrations.Where(s => s.Value.IsSpanB).Max(s => s.Value.InstrumentPeakMaxVoltage);
+    public double CalibrationPeakHeightMaxB =>
+        _recordCalibrations.Where(s => s.Value.IsSpanB).Max(s => s.Value.InstrumentPeakMaxVoltage);
 
     /// <summary>
     /// The divisor is the span count, to match the span-only filter above.

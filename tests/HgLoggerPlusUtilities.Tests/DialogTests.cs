@@ -169,6 +169,17 @@ namespace HgLoggerPlusUtilities.Tests
             Assert.Equal(new[] { "2024-06-01 12:20", "2024-06-01 12:25", TestDb.Line("12:30:00", "CONT", "A", 15.204, 1.530) }, measurements.Skip(2));
         }
 
+        [Fact]
+        public void CalibrationStatisticsKeepTheFractionsOfVolumesAndVoltages()
+        {
+            var parser = new FileParser(TestDb.Device);
+            Assert.True(parser.Parse(new TestDb().AnalyserFile));
+            var records = parser.Records.OfType<RecordMeasurement>().ToList();
+            var evaluator = new AnaylserEvaluator(records.Where(r => r.IsMeasurementData).ToList(), records.Where(r => r.IsCalibrationReadingForEvaluation).ToList());
+
+            Assert.Equal((7.5, 0.017, 0.0008, 0.412), (evaluator.CalibrationVolumeMinA, evaluator.CalibrationBaselineMaxA, evaluator.CalibrationBaselineDevMinB, evaluator.CalibrationPeakHeightMaxB));
+        }
+
         /// <summary>
         ///     A file holding its lines twice (the stand-in sends its file again on each reconnect)
         ///     ends the evaluation with its failure in the log.
