@@ -129,6 +129,15 @@ namespace HgLoggerPlusUtilities
             TokenSource = null;
         }
 
+        /// <summary>
+        /// A task that throws ends here: its error goes to the log and the buttons come back.
+        /// </summary>
+        private void TaskFailed(Task task)
+        {
+            AppendLog("Failed: " + task.Exception!.GetBaseException().Message, 2);
+            TaskPostCleanup();
+        }
+
         private void SwitchButtons(bool startTask)
         {
             WinFormsUITools.SwitchButtonEnable(buttonPurgeMeasurements, !startTask);
@@ -270,7 +279,7 @@ namespace HgLoggerPlusUtilities
                 // TokenSource is read inside the lambda on the pool thread, so it must still be
                 // set when the task starts. TaskPreInit just above sets it, and only
                 // TaskPostCleanup clears it.
-                _ = Task.Run(() => ProcessDataFilesAsync(sortedFileNameList.ToArray(), TokenSource!.Token));
+                _ = Task.Run(() => ProcessDataFilesAsync(sortedFileNameList.ToArray(), TokenSource!.Token)).ContinueWith(TaskFailed, TaskContinuationOptions.OnlyOnFaulted);
             }
         }
 
@@ -434,8 +443,8 @@ namespace HgLoggerPlusUtilities
 
             AppendLog($"Succeeded to import {totalInsertedRecords} rows of records.", 2);
 
-            // This is the only place that ends an import task, and it is reached on both the
-            // cancelled and the completed paths.
+            // This ends an import task on both the cancelled and the completed paths; one that
+            // throws ends in TaskFailed.
             TaskPostCleanup();
 
             return totalInsertedRecords;
@@ -578,9 +587,9 @@ namespace HgLoggerPlusUtilities
                         // Both bounds are inclusive and compared as DateTime ticks, the unit the
                         // time columns are read in. How far cancellation reaches is up to
                         // PurgeAsync. The buttons come back in
-                        // PurgeDataTableObject_PurgeFinishedEvent.
+                        // PurgeDataTableObject_PurgeFinishedEvent, or in TaskFailed.
                         _ = Task.Run(() => PurgeDataTableObject!.PurgeAsync(MeasurementsTableName, ConnectionName!, $" InstrumentTime >= {beginDT.Ticks} AND InstrumentTime <= {endDT.Ticks}",
-                            TokenSource!.Token));
+                            TokenSource!.Token)).ContinueWith(TaskFailed, TaskContinuationOptions.OnlyOnFaulted);
                     }
                 }
             }
@@ -610,7 +619,7 @@ namespace HgLoggerPlusUtilities
                     AppendLog($"Purging data from table {SensorsTableName} (1130/1135)...", 2);
 
                     _ = Task.Run(() => PurgeDataTableObject!.PurgeAsync(SensorsTableName, ConnectionName!, $" ComputerRxTimeLocal >= {beginDT.Ticks} AND ComputerRxTimeLocal <= {endDT.Ticks}",
-                        TokenSource!.Token));
+                        TokenSource!.Token)).ContinueWith(TaskFailed, TaskContinuationOptions.OnlyOnFaulted);
                 }
             }
         }
@@ -639,7 +648,7 @@ namespace HgLoggerPlusUtilities
                         AppendLog($"Purging data from table {TransmissionLinesTableName} (Transmission Lines)...", 2);
 
                         _ = Task.Run(() => PurgeDataTableObject!.PurgeAsync(TransmissionLinesTableName, ConnectionName!, $" InstrumentRxTimeLocal >= {beginDT.Ticks} AND InstrumentRxTimeLocal <= {endDT.Ticks}",
-                            TokenSource!.Token));
+                            TokenSource!.Token)).ContinueWith(TaskFailed, TaskContinuationOptions.OnlyOnFaulted);
                     }
                 }
             }
@@ -648,12 +657,12 @@ namespace HgLoggerPlusUtilities
         private void ButtonPurgeUnreachableData_Click(object? sender, EventArgs e)
         {
             // Starts without a confirmation or a time range. The buttons come back in
-            // PurgeDataTableObject_PurgeUnreachableRowsFinishedEvent.
+            // PurgeDataTableObject_PurgeUnreachableRowsFinishedEvent, or in TaskFailed.
             TaskPreInit();
 
             WinFormsUITools.AppendTextBoxWithTimeStamp(textBoxTransactionLog, "Purging unreachable data...", 2);
 
-            _ = Task.Run(() => PurgeDataTableObject!.PurgeUnreachableRecordsAsync(TokenSource!.Token));
+            _ = Task.Run(() => PurgeDataTableObject!.PurgeUnreachableRecordsAsync(TokenSource!.Token)).ContinueWith(TaskFailed, TaskContinuationOptions.OnlyOnFaulted);
         }
 
         protected DialogResult ShowDateTimePicker(string customizedInfo, DateTime setBeginDT, DateTime setEndDT, out DateTime beginDT, out DateTime endDT)

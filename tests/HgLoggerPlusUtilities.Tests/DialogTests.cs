@@ -1,5 +1,6 @@
 using System.IO;
 using System.Reflection;
+using System.Text.RegularExpressions;
 using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml.Spreadsheet;
 using HgLoggerPlusUtilities.Forms;
@@ -60,6 +61,21 @@ namespace HgLoggerPlusUtilities.Tests
             Assert.Equal(TestDb.Execute(db.Data, "SELECT ID FROM Measurements WHERE InstrumentTime = @p0", TestDb.Ticks("12:10:00")),
                 TestDb.Execute(db.Data, "SELECT IDMeasurement FROM Sensors WHERE ComputerRxTimeLocal = @p0", TestDb.Ticks("12:11:00")));
             Assert.Equal(TestDb.Ticks("12:10:00"), TestDb.Execute(db.Data, "SELECT InstrumentRxTimeUTC FROM Measurements WHERE InstrumentTime = @p0", TestDb.Ticks("12:10:00")));
+        }
+
+        [Fact]
+        public void AnImportOrPurgeOnADatabaseThatCannotBeOpenedEndsAndReportsTheFailure()
+        {
+            var db = new TestDb();
+            using var form = new FormDatabaseMaintenance();
+            form.InitShow(TestDb.Device, $"Data Source={Path.Combine(db.Folder, "missing", "HgLoggerPlus.readings")}", db.Config);
+            var log = form.Controls.Find("textBoxTransactionLog", true)[0];
+
+            typeof(FormDatabaseMaintenance).GetMethod("ProcessDataFiles", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(form, new object[] { new[] { db.AnalyserFile } });
+            TestDb.Wait(() => !form.IsATaskRunning && Regex.Matches(log.Text, "Failed: ").Count == 1);
+
+            Click(form, "buttonPurgeUnreachableData");
+            TestDb.Wait(() => !form.IsATaskRunning && Regex.Matches(log.Text, "Failed: ").Count == 2);
         }
 
         [Fact]
