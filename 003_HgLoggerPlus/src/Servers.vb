@@ -48,11 +48,11 @@ Public Module Servers
 
         If Internal Then
             ' Adapters are chosen by enumeration position: index 0 when Internal is True,
-            ' index 2 otherwise. A query failure is swallowed, so fewer than three entries
-            ' make the indexer throw ArgumentOutOfRangeException.
-            Return netList(0)
+            ' index 2 otherwise. A failed query or too few entries give Nothing, which
+            ' SetNetworking reports as a failure.
+            Return If(netList.Count > 0, netList(0), Nothing)
         Else
-            Return netList(2)
+            Return If(netList.Count > 2, netList(2), Nothing)
         End If
 
     End Function

@@ -346,12 +346,12 @@ Public Module uModbus_11301135_Sensors
         End Sub 'Add1135
 
         ''' <summary>
-        ''' Builds a new list separate from SensorList, always with both the 1130 and 1135 items.
+        ''' Builds a new list separate from SensorList, with the 1130 items and, once added, the 1135 items.
         ''' </summary>
         Public Function CreateASensorItemListOfSensorView() As List(Of SensorItem)
             Dim aList As New List(Of SensorItem)
             SensorListAdd1130(aList)
-            SensorListAdd1135(aList)
+            If Has1135Datapoints() Then SensorListAdd1135(aList)
             Return aList
         End Function
 

@@ -64,8 +64,17 @@ Public Class SlipTests
     Public Sub Remove1135RemovesThe1135SensorItems()
         Dim Device As New uModbus_11301135_Sensors.SensorDevice(Nothing)
         Device.Add1135()
+        Assert.Equal(8, Device.CreateASensorItemListOfSensorView().Count)
         Device.Remove1135()
         Assert.Equal(5, Device.SensorList.Count)
+        Assert.Equal(5, Device.CreateASensorItemListOfSensorView().Count)
+    End Sub
+
+    <Fact>
+    Public Sub AFailedNetworkAdapterQueryGivesNothing()
+        ' WMI throws here, as on any machine where its query fails.
+        Assert.Null(Servers.GetNetadapter(False))
+        Assert.Null(Servers.GetNetadapter(True))
     End Sub
 
     <Fact>
