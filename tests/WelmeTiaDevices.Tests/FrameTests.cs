@@ -1,6 +1,7 @@
 using System.Globalization;
 using System.Text;
 using WelmeTia.Devices;
+using WelmeTia.Devices.AS;
 using WelmeTia.Devices.DataFrame;
 using Xunit;
 
@@ -66,8 +67,8 @@ namespace WelmeTiaDevices.Tests
                 var device = new Device26002700(Types.InstrumentTypeOf26002700.Instrument2700);
                 var command = device.Activate2700Heater1To4Command(device.CurrentDevId, Types.ActivateChannelListOf2700.TrapHeater, 150.5, 60);
                 Assert.EndsWith(",150.5,60", Encoding.ASCII.GetString(command).TrimEnd('\r', '\n'));
-                var sampler = WelmeTia.Devices.AS.AutoSamplerFactory.Create(WelmeTia.Devices.AS.AutoSampler.AutoSamplerModel.AIM3300,
-                    new[] { WelmeTia.Devices.AS.Rack.AutoSamplerRackType.Standards_AIM3300_1_By_6 }, new[] { WelmeTia.Devices.AS.Rack.AutoSamplerRackType.Original_3_By_7 });
+                var sampler = AutoSamplerFactory.Create(AutoSampler.AutoSamplerModel.AIM3300,
+                    new[] { Rack.AutoSamplerRackType.Standards_AIM3300_1_By_6 }, new[] { Rack.AutoSamplerRackType.Original_3_By_7 });
                 Assert.True(sampler.ParsePositionReadResponse(Encoding.ASCII.GetBytes("OK(10.5,20,40)\r"), out var position, out _, out _, out _));
                 Assert.Equal(10.5, position.X);
                 Assert.StartsWith("move_xy(10.5, 20)", sampler.GetCommandMoveToXYPosition(position).StringCommand);

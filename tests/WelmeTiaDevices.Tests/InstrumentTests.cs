@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Threading;
@@ -106,8 +107,8 @@ namespace WelmeTiaDevices.Tests
         {
             using var standIn = new StandIn();
             var device = new Device26002700(I2700);
-            var culture = System.Globalization.CultureInfo.CurrentCulture;
-            System.Globalization.CultureInfo.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+            var culture = CultureInfo.CurrentCulture;
+            CultureInfo.CurrentCulture = new CultureInfo("de-DE");
             try
             {
                 Assert.True(device.Connect(I2700, standIn.Port));
@@ -120,7 +121,7 @@ namespace WelmeTiaDevices.Tests
             }
             finally
             {
-                System.Globalization.CultureInfo.CurrentCulture = culture;
+                CultureInfo.CurrentCulture = culture;
                 device.Disconnect();
             }
         }
